@@ -1,0 +1,139 @@
+Imports System.Data.OleDb
+Module Reports
+    Public gRepConn As OleDbConnection
+
+    Public Sub InitReports()
+        ' Errors are only passed to DealError and are not raised, so callers check gRepConn.State
+        ' to learn whether the open worked.
+        On Error GoTo PROC_ERR
+        gRepConn = New OleDbConnection
+        If gRepConn Is Nothing Then Exit Sub
+        ' gCurrPath is joined straight to the file name, so it must end with a path separator.
+        gRepConn.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & gCurrPath & "Reports.lib"
+        gRepConn.Open()
+
+PROC_ERR:
+        If Err.Number <> 0 Then
+            DealError(Err.Description & " @ basReport.InitReports")
+            Resume PROC_EXIT
+        End If
+PROC_EXIT:
+    End Sub
+
+
+    Public Function GetReportDefinitions(ByVal Msg As QueueMessage) As Response
+        Dim rs As OleDbDataReader
+        Dim rs1 As OleDbDataReader
+        Dim rs2 As OleDbDataReader
+        Dim sCommand As OleDbCommand
+        On Error GoTo PROC_ERR
+        InitReports()
+        If gRepConn.State <> ConnectionState.Open Then
+            GetReportDefinitions = New Response("FAILURE", "NOTAVAILABLE")
+            Exit Function
+        End If
+
+        Dim packet As New dbPacket
+        Dim pTabs, pSections, pReports As dbPacket
+        Dim packetTabs As New dbPacket("Tabs")
+        pSections = New dbPacket("Section")
+
+        ' Builds Tabs > Tab > Section > Report, each level sorted by its [Order] column; ORDER is
+        ' bracketed because it is a reserved word.
+        sCommand = New OleDbCommand("SELECT Id,Title from Tabs order by [Order]", gRepConn)
+        rs2 = sCommand.ExecuteReader
+        If rs2 Is Nothing Then
+            Return New Response("FAILURE", "DATAERROR")
+        End If
+        Do While rs2.Read
+            pTabs = New dbPacket("Tab")
+            ' Appending "" turns a DBNull column into an empty string.
+            pTabs.Attribute("Id") = rs2("Id") & ""
+            pTabs.Attribute("Title") = rs2("Title") & ""
+            sCommand = New OleDbCommand("SELECT Id,Picture,Title from Sections where TabId=? order by [Order]", gRepConn)
+            sCommand.Parameters.AddWithValue("@TabId", rs2("Id") & "")
+            rs1 = sCommand.ExecuteReader
+            Do While rs1.Read
+                pSections = New dbPacket("Section")
+                pSections.Attribute("Id") = rs1("Id") & ""
+                pSections.Attribute("Picture") = rs1("Picture") & ""
+                pSections.Attribute("Title") = rs1("Title") & ""
+
+                sCommand = New OleDbCommand("SELECT Id,Picture,Title from Reports where SectionId=? order by [Order]", gRepConn)
+                sCommand.Parameters.AddWithValue("@SectionId", rs1("Id") & "")
+                rs = sCommand.ExecuteReader
+                Do While rs.Read
+                    pReports = New dbPacket("Report")
+                    pReports.Attribute("Id") = rs("Id") & ""
+                    pReports.Attribute("Picture") = rs("Picture") & ""
+                    pReports.Attribute("Title") = rs("Title") & ""
+                    pSections.Append(pReports)
+                Loop
+
+                pTabs.Append(pSections)
+            Loop
+
+            pTabs.Append(pSections)
+            packetTabs.Append(pTabs)
+        Loop
+
+        packet.Append(packetTabs)
+        GetReportDefinitions = New Response("SUCCESS", packet)
+
+PROC_EXIT:
+        Exit Function
+
+' The return value is never set on this path, so callers get Nothing after an error.
+PROC_ERR:
+        If Err.Number <> 0 Then
+            DealError(Err.Description & "  @  GetReportDefinitions")
+            Resume PROC_EXIT
+        End If
+    End Function
+
+
+    Public Function GetReportDefinition(ByVal Msg As QueueMessage) As Response
+        Dim rs As OleDbDataReader
+        Dim sCommand As OleDbCommand
+        On Error GoTo PROC_ERR
+        InitReports()
+        If gRepConn.State <> ConnectionState.Open Then GoTo PROC_BROKEN
+
+        Dim packet As New dbPacket
+        Dim pReportDefinition As dbPacket
+
+        ' The left outer join still finds a report whose SectionId matches no section; its
+        ' SectionTitle then comes back as an empty string.
+        sCommand = New OleDbCommand("SELECT Reports.*,Sections.Title as SectionTitle from [Reports]  left outer join Sections on Sections.Id=Reports.SectionId where Reports.Id=?", gRepConn)
+        sCommand.Parameters.AddWithValue("@ReportId", UCase(Msg.Packet.Value("ReportDefinitionId")) & "")
+        rs = sCommand.ExecuteReader
+        ' Only the first matching row is used; no match falls through to the same NOTAVAILABLE
+        ' reply as a closed connection.
+        If rs.Read Then
+            packet = New dbPacket("Packet")
+            ' The Settings column holds XML whose root becomes the definition; Id, Title and
+            ' SectionTitle are set from the columns after it is parsed.
+            pReportDefinition = New dbPacket(XmlHelper.StringToElement(rs("Settings") & ""))
+            If pReportDefinition Is Nothing Then pReportDefinition = New dbPacket("ReportDefinition")
+            pReportDefinition.Value("Id") = rs("Id")
+            pReportDefinition.Value("Title") = rs("Title") & ""
+            pReportDefinition.Value("SectionTitle") = rs("SectionTitle") & ""
+            packet.Append(pReportDefinition)
+            GetReportDefinition = New Response("SUCCESS", packet)
+            Exit Function
+        End If
+
+PROC_BROKEN:
+        GetReportDefinition = New Response("FAILURE", "NOTAVAILABLE")
+
+PROC_EXIT:
+        Exit Function
+
+PROC_ERR:
+        If Err.Number <> 0 Then
+            DealError(Err.Description & "  @  GetReportDefinition")
+            Resume PROC_EXIT
+        End If
+    End Function
+
+End Module

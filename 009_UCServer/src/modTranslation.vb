@@ -1,0 +1,3 @@
+Module modTranslation
+    Public trPool As New Dictionary(Of String, Translation)
+End Module
