@@ -1038,7 +1038,7 @@ ErrorHandler:
             ' Monitors. Example: step 10 and a count of 5 give 0.05.
             If Rnd() < (0.001 * m_Step * Occur(Monitors, "\)")) Then
                 If Len(m_AutoExts) > 0 Then
-                    sDev = m_AutoExts
+                    sDev = m_AutoExts & ","
                 Else
                     sDev = Replace(Replace(Monitors, "(", ""), ")", ",")
                 End If

@@ -523,9 +523,9 @@ Err_Handler:
         If Call1.Direction = "I" Then
             ' Call 1 is an inbound call, call 2 needs to be inbound as well
             iMAXPERC += 5
-            If Call2.Direction = "IN" Then      ' Call two is inbound
+            If Call2.Direction = "I" Then      ' Call two is inbound
                 iU = 5
-            ElseIf Call2.Direction = "OUT" Then     ' Call two is outbound
+            ElseIf Call2.Direction = "O" Then     ' Call two is outbound
             Else
                 iU = 2                                              ' Call two is internal or unknown (e.g. call monitoring call) - still might be correct!
             End If

@@ -53,7 +53,7 @@ Public Class BaseService
         '
         'BaseService
         '
-        Me.ServiceName = "UCTelephony"
+        Me.ServiceName = My.Application.Info.AssemblyName
 
     End Sub
 
