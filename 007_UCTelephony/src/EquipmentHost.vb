@@ -160,8 +160,8 @@ PROC_ERR:
 
                             ' Monitor the devices once connected
                             If Connected Then
-                                For Each Row In Devices
-                                    If Not IsTrue(CStr(Row.Value("DontMonitor", "0"))) Then MonitorDevice(Row)
+                                For Each xDevice As dbPacket In Devices
+                                    If Not IsTrue(CStr(xDevice.Value("DontMonitor", "0"))) Then MonitorDevice(xDevice)
                                 Next
                             End If
 
