@@ -248,6 +248,9 @@ PROC_ERR:
             Exit Sub
         End If
 
+        ' The driver raises its events on pool threads: EventNo keeps a connection's order
+        If con IsNot Nothing AndAlso Val(Packet.Value("EventNo")) < Val(con.Value("_EventNo")) Then Exit Sub
+
         If con Is Nothing Then
             ' New Connection: a MakeCall from the server names the ids to use
             sEvent = "ADD"
@@ -286,6 +289,7 @@ PROC_ERR:
             End SyncLock
         End If
 
+        con.Value("_EventNo") = Packet.Value("EventNo")
         For Each sField As String In New String() {"State", "CallerTel", "CallerName", "CalledTel", "CalledName", "Trunk"}
             If Len(Packet.Value(sField)) > 0 Then con.Value(sField) = Packet.Value(sField)
         Next
