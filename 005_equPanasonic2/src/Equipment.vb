@@ -2302,7 +2302,7 @@ ErrorHandler:
         DealError(Err.Description & " @ Equipment.DebugOutput")
         Resume Next
     End Sub
-    Public Property [DebugMode]() As Integer
+    Public Property [DebugMode]() As Integer Implements UCClient.Interfaces.IEquipment.DebugMode
         Get
             Return m_Debug
         End Get
