@@ -1,0 +1,70 @@
+Public Class PacketTests
+
+	<Fact> Public Sub PathsIgnoreCaseAndCreate()
+		Dim p As dbPacket = StringToPacket("<Packet><Values><State>IDLE</State><Call><Id>c1</Id></Call><Call><Id>c2</Id></Call></Values></Packet>")
+		Assert.Equal("IDLE", p.Value("values\STATE"))
+		Assert.Equal("c2", p.Value("Values\#2\id"))
+		Assert.Equal("c1", p("VALUES\!C1").Id)
+		Assert.False(p.HasSubPacket("Values\#3"))
+		p.Value("Values\New\Leaf") = "x"
+		Assert.Equal("<New><Leaf>x</Leaf></New>", p("values\new").OuterXml)
+	End Sub
+
+	<Fact> Public Sub DefaultPropertyAsValueAndAsSubPacket()
+		Dim p As New dbPacket("Packet", "Tag=old")
+		p("Tag") = "x"
+		p("Num") = 6
+		p("Sub", True)("Leaf") = "y"
+		Dim s As String = p("Tag", Nothing)
+		Assert.Equal("x", s)
+		Assert.Equal("X", UCase(p("Tag")))
+		Assert.Equal("6", p("Num", ""))
+		Assert.Equal(7, p("Missing", 7))
+		Assert.Equal("y", p("Sub")("Leaf", ""))
+		Assert.True(p("Tag") = "x" And p("Tag") & "!" = "x!" And p("Tag") <> p("Num"))
+		Dim o As Object = p
+		o("Late") = "z"
+		Assert.Equal("Z", UCase(o("Late")))
+		Assert.Equal("x", Trim(o("None", p("Tag"))))
+	End Sub
+
+	<Fact> Public Sub MergeReplacesOrKeeps()
+		Dim p As New dbPacket("Connection", "Id=1,State=IDLE")
+		p.Merge(New dbPacket("Vars", "State=CONNECTED,Device=200"), False)
+		Assert.Equal("<Connection><Id>1</Id><State>CONNECTED</State><Device>200</Device></Connection>", p.OuterXml)
+		p.Merge(New dbPacket("Vars", "State=HELD,Tel=9"), True)
+		Assert.Equal("CONNECTED", p("State", ""))
+		Assert.Equal("9", p("Tel", ""))
+	End Sub
+
+	<Fact> Public Sub StringToPacketRoundTrip()
+		Dim sXml As String = "<Packet><Command>Get</Command><Filter Type=""x""><Id>1</Id><Id>2</Id></Filter></Packet>"
+		Assert.Equal(sXml, StringToPacket(StringToPacket(sXml).OuterXml).OuterXml)
+		Assert.Equal(2, StringToPacket(sXml)("Filter").SubPackets.Count)
+	End Sub
+
+	<Fact> Public Sub ResultFromReply()
+		Dim r As New dbResult(StringToPacket("<Packet><Result>SUCCESS</Result><Entities><Device><Id>d1</Id></Device><Device><Id>d2</Id></Device></Entities></Packet>"))
+		Assert.True(r.Success)
+		Assert.Equal("d1", r.FirstEntity.Id)
+		Dim sIds As String = ""
+		For Each xRow As dbRow In r.Rows("Entities")
+			sIds &= xRow("Id")
+		Next
+		Assert.Equal("d1d2", sIds)
+		Dim f As New dbResult(StringToPacket("<Packet><Result>FAILURE</Result><ErrorCode>NOROWS</ErrorCode></Packet>"))
+		Assert.False(f.Success Or f.Pending)
+		Assert.Equal("NOROWS", f.ErrorCode)
+		Assert.Equal("No matching items were found.", f.ErrorText)
+		Assert.Equal("", f.FirstEntity.Id)
+	End Sub
+
+	<Fact> Public Sub RequestShapesTheServerReads()
+		Assert.Equal("<Fields><All /><LocationArea><All /></LocationArea></Fields>", New dbFields("All,LocationArea\All").OuterXml)
+		Assert.Equal("<Hosts><Host><Id>EP1</Id><HostId></HostId></Host><Host><Id>OCS</Id></Host></Hosts>", New dbHosts("EP1=,OCS").OuterXml)
+		Dim f As New dbFilter("ClassType", "DE")
+		f.Add("ClassType", "DA")
+		Assert.Equal("<Filter><ClassType>DE</ClassType><ClassType>DA</ClassType></Filter>", f.OuterXml)
+	End Sub
+
+End Class
