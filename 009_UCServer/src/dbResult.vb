@@ -13,8 +13,6 @@ Public Class dbResult
 		m_Result = sResult
 		m_ErrorCode = sErrorCode
 		m_Packet = New dbPacket("Packet")
-		m_Packet.Value("Result") = sResult
-		m_Packet.Value("ErrorCode") = sErrorCode
 	End Sub
 
 	'A result that hands back a packet (e.g. a configuration)
