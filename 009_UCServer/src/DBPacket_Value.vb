@@ -102,8 +102,8 @@ ErrorHandler:
 		Return TypeCode.String
 	End Function
 
-	Public Overloads Function ToString(ByVal provider As IFormatProvider) As String Implements IConvertible.ToString
-		Return InnerText
+	Private Overloads Function ToString(ByVal provider As IFormatProvider) As String Implements IConvertible.ToString
+		Return ToString()
 	End Function
 
 	Private Function ToBoolean(ByVal provider As IFormatProvider) As Boolean Implements IConvertible.ToBoolean

@@ -26,6 +26,8 @@ Public Class PacketTests
 		o("Late") = "z"
 		Assert.Equal("Z", UCase(o("Late")))
 		Assert.Equal("x", Trim(o("None", p("Tag"))))
+		p.ToStringName = "Num"
+		Assert.Equal("6", Convert.ToString(CObj(p)))
 	End Sub
 
 	<Fact> Public Sub MergeReplacesOrKeeps()
