@@ -1,4 +1,4 @@
-'dbPacket's value default, its String conversions, Item and Merge
+'dbPacket's value default, its String conversions and operators, Item and Merge
 Partial Public Class dbPacket
 	Implements IConvertible
 
