@@ -281,6 +281,7 @@ ErrorHandler:
 				End If
 			End If
 
+			If m_xNode Is Nothing Then m_xNode = CreateElement("xml")
 			Dim oNode As XmlElement = GetElement(m_xNode, sField, oDefaultOrForce Or Len(value.ToString & "") > 0)
 			If oNode Is Nothing Then Exit Property
 
