@@ -3,7 +3,7 @@
 ''' </summary>
 Public Class EquipmentHost
 
-    Public Config As dbPacket = Nothing
+    Public Config As New dbPacket
     Public WithEvents Devices As Entities = Nothing
     Public WithEvents Equipment As Interfaces.IEquipment = Nothing
     Public Connected As Boolean = False
@@ -22,7 +22,7 @@ Public Class EquipmentHost
 
         Dim sPbxType As String
 
-        If Config Is Nothing Then Config = Packet
+        If Not Config.Valid Then Config = Packet
 
         ' Dialling codes come from the equipment, else from its location's country
         TrunkAccess = CStr(Config.Value("TrunkAccess"))
@@ -224,27 +224,24 @@ PROC_ERR:
         Dim sKey As String = Config.Id & ":" & CStr(Packet.Value("Connection"))
         Dim sCall As String
         Dim sEvent As String = "UPDATE"
+        Dim sCallEvent As String = "UPDATE"
         Dim con As Connection = Nothing
         Dim Row As Entity
-        Dim xValues As dbValues
+        Dim xValues As New dbValues
+        Dim xCall As New dbValues
 
         SyncLock Connections_Lock
             Connections.TryGetValue(sKey, con)
         End SyncLock
 
         If UCase(Packet.Value("Event")) = "REMOVE" Then
+            ' The server removes the call with its last connection
             If con Is Nothing Then Exit Sub
             SyncLock Connections_Lock
                 Connections.Remove(sKey)
             End SyncLock
-            SendEvent("REMOVE", "CONNECTION", con.Id, con.Value("Connection"), Nothing)
-
-            ' The call goes with its last connection
-            sCall = CStr(con.Value("Call"))
-            If Not CallInUse(sCall) AndAlso Calls.ContainsKey(sCall) Then
-                SendEvent("REMOVE", "CALL", Calls(sCall), sCall, Nothing)
-                Calls.Remove(sCall)
-            End If
+            SendEvent("REMOVE", "CONNECTION", con.Id, Nothing)
+            If Not CallInUse(CStr(con.Value("Call"))) Then Calls.Remove(CStr(con.Value("Call")))
             Exit Sub
         End If
 
@@ -256,61 +253,63 @@ PROC_ERR:
             sEvent = "ADD"
             con = New Connection
             con.Created = Now
-            Row = Devices("ShortName", CStr(Packet.Value("Device")))
             con.Value("Id") = GetGuid()
-            If Row IsNot Nothing Then
-                con.Value("DeviceId") = Row.Id
-                If Len(Row.Value("_NextConnectionId")) > 0 Then
-                    con.Value("Id") = LCase(Replace(Replace(CStr(Row.Value("_NextConnectionId")), "{", ""), "}", ""))
-                    Row.Value("_NextConnectionId") = ""
-                End If
-            End If
             con.Value("Connection") = Packet.Value("Connection")
             con.Value("Device") = Packet.Value("Device")
             con.Value("EquipmentId") = Config.Id
-            con.Value("Start") = Now
             con.Value("Direction") = IIf(UCase(Packet.Value("State")) = "RINGING", "I", "O")
+            Row = Devices("ShortName", CStr(Packet.Value("Device")))
+            If Row IsNot Nothing Then
+                con.Value("DeviceId") = Row.Id
+                If Len(Row.Value("_NextConnectionId")) > 0 Then con.Value("Id") = GuidText(Row.Value("_NextConnectionId"))
+                Row.Value("_NextConnectionId") = ""
+            End If
 
             sCall = CStr(Packet.Value("Call"))
             If Len(sCall) = 0 Then sCall = CStr(Packet.Value("Connection"))
             con.Value("Call") = sCall
             If Not Calls.ContainsKey(sCall) Then
+                sCallEvent = "ADD"
                 Calls(sCall) = GetGuid()
-                If Row IsNot Nothing AndAlso Len(Row.Value("_NextCallId")) > 0 Then
-                    Calls(sCall) = LCase(Replace(Replace(CStr(Row.Value("_NextCallId")), "{", ""), "}", ""))
-                    Row.Value("_NextCallId") = ""
-                End If
-                SendEvent("ADD", "CALL", Calls(sCall), sCall, New dbValues("Id=" & Calls(sCall) & ",HostId=" & sCall & ",EquipmentId=" & Config.Id & ",Direction=" & con.Value("Direction") & ",Start=" & Format(Now, "yyyy-MM-dd HH:mm:ss")))
+                If Row IsNot Nothing AndAlso Len(Row.Value("_NextCallId")) > 0 Then Calls(sCall) = GuidText(Row.Value("_NextCallId"))
+                If Row IsNot Nothing Then Row.Value("_NextCallId") = ""
+                xCall.Value("HostId") = sCall
+                xCall.Value("EquipmentId") = Config.Id
+                xCall.Value("Direction") = con.Value("Direction")
+                xCall.Value("State") = Packet.Value("State")
+                xCall.Value("Start") = Now
             End If
             con.Value("CallId") = Calls(sCall)
+
+            xValues.Value("HostId") = con.Value("Connection")
+            xValues.Value("HostCallId") = sCall
+            For Each sField As String In New String() {"CallId", "DeviceId", "EquipmentId", "Direction"}
+                xValues.Value(sField) = con.Value(sField)
+            Next
+            xValues.Value("Start") = Now
 
             SyncLock Connections_Lock
                 Connections(sKey) = con
             End SyncLock
         End If
-
         con.Value("_EventNo") = Packet.Value("EventNo")
+
+        ' Changed values go to the connection; numbers and trunk also to its call
         For Each sField As String In New String() {"State", "CallerTel", "CallerName", "CalledTel", "CalledName", "Trunk"}
-            If Len(Packet.Value(sField)) > 0 Then con.Value(sField) = Packet.Value(sField)
+            If Len(Packet.Value(sField)) > 0 AndAlso CStr(Packet.Value(sField)) <> CStr(con.Value(sField)) Then
+                con.Value(sField) = Packet.Value(sField)
+                xValues.Value(sField) = Packet.Value(sField)
+                If sField <> "State" Then xCall.Value(Replace(Replace(sField, "Caller", "CallerContact\"), "Called", "CalledContact\")) = Packet.Value(sField)
+            End If
         Next
-
-        xValues = New dbValues
-        For Each sField As String In New String() {"Id", "CallId", "DeviceId", "EquipmentId", "State", "Direction", "CallerTel", "CalledTel", "Trunk"}
-            xValues.Value(sField) = con.Value(sField)
-        Next
-        xValues.Value("HostId") = con.Value("Connection")
-        xValues.Value("HostCallId") = con.Value("Call")
-        xValues.Value("ContactTel") = IIf(con.Value("Direction") = "I", con.Value("CallerTel"), con.Value("CalledTel"))
-        SendEvent(sEvent, "CONNECTION", con.Id, con.Value("Connection"), xValues)
-
-        ' The call follows its connections
-        xValues = New dbValues
-        xValues.Value("State") = con.Value("State")
-        xValues.Value("Trunk") = con.Value("Trunk")
-        xValues.Value("External") = IIf(Len(con.Value("Trunk")) > 0 Or Len(con.Value("CallerTel")) > MaxExtLength Or Len(con.Value("CalledTel")) > MaxExtLength, "1", "0")
-        xValues.Value("CallerContact\Tel") = con.Value("CallerTel")
-        xValues.Value("CalledContact\Tel") = con.Value("CalledTel")
-        SendEvent("UPDATE", "CALL", con.Value("CallId"), con.Value("Call"), xValues)
+        If xValues.HasSubPacket("CallerTel") Or xValues.HasSubPacket("CalledTel") Then
+            xValues.Value("ContactTel") = con.Value(IIf(con.Value("Direction") = "I", "CallerTel", "CalledTel"))
+        End If
+        If xCall.Count > 0 Then
+            xCall.Value("External") = IIf(Len(con.Value("Trunk")) > 0 Or Len(con.Value("CallerTel")) > MaxExtLength Or Len(con.Value("CalledTel")) > MaxExtLength, "1", "0")
+            SendEvent(sCallEvent, "CALL", con.Value("CallId"), xCall)
+        End If
+        If xValues.Count > 0 Then SendEvent(sEvent, "CONNECTION", con.Id, xValues)
 
         Exit Sub
 
@@ -329,15 +328,19 @@ PROC_ERR:
         Return False
     End Function
 
+    ' "{AB...}" as the server keeps ids: "ab..."
+    Private Function GuidText(ByVal sId As String) As String
+        Return LCase(Replace(Replace(sId, "{", ""), "}", ""))
+    End Function
+
     ' A host event: ADD and UPDATE set (or create) the entity, REMOVE deletes it
-    Private Sub SendEvent(ByVal sEvent As String, ByVal sEntity As String, ByVal sId As String, ByVal sHostId As String, ByVal xValues As dbPacket)
+    Private Sub SendEvent(ByVal sEvent As String, ByVal sEntity As String, ByVal sId As String, ByVal xValues As dbPacket)
         On Error GoTo PROC_ERR
 
         Dim xPacket As New dbPacket("Packet")
         xPacket.Value("Event") = sEvent
         xPacket.Value("Entity") = sEntity
         xPacket.Value("Id") = sId
-        xPacket.Value("HostId") = sHostId
         xPacket.Value("Filter\Id") = sId
         If xValues IsNot Nothing Then xPacket.Append(xValues)
         scSession.Send(xPacket.OuterXml)
