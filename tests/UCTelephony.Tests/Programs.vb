@@ -1,7 +1,7 @@
 ' Starts the programs under test as a user does: mono with MONO_IOMAP=all, from their own build folders
 Public Module Programs
 
-    Private ReadOnly Here As String = IO.Path.GetDirectoryName(GetType(Programs).Assembly.Location)
+    Private ReadOnly Here As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c)
 
     ' <root>/<part>/src/bin/<configuration of this run>/net48/<name>
     Public Function Exe(ByVal sPart As String, ByVal sName As String) As String
@@ -27,7 +27,8 @@ Public Module Programs
     ' A server on a free port with a new database folder
     Public Function StartServer(ByRef iPort As Integer) As Process
         iPort = 30000 + New Random().Next(0, 3000) * 10
-        Return Start(Exe("009_UCServer", "UCServer.exe"), "-debug -Port=" & iPort & " -DbInstance=" & IO.Path.Combine(IO.Path.GetTempPath(), "ucdb" & iPort))
+        Dim sDb As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "ucdb" & iPort)).FullName
+        Return Start(Exe("009_UCServer", "UCServer.exe"), "-debug -Port=" & iPort & " -DbInstance=" & sDb)
     End Function
 
     ' The run's display for the programs' windows, else a new Xvfb

@@ -58,8 +58,13 @@ Public Class TelephonyTests
     Public Sub MakeCallAndHangup()
         Assert.True(WaitFor(Function() Online("201") And Online("202"), 40))
         Dim sDevice As String = F.Device("201").Id
-        Dim r = F.Client.dbCommand("DEVICE", "MakeCall", New dbPacket("Packet", "Id=" & sDevice & ",Destination=202"))
-        Assert.True(r.Success, r.ErrorCode)
+        ' The server answers PENDING, then relays UCTelephony's reply
+        Dim sReply As String = ""
+        AddHandler F.Client.AsyncMonitor, Sub(sId As String, sResult As String, p As dbPacket)
+                                              If sId = "mk" Then sReply = sResult
+                                          End Sub
+        F.Client.dbCommand("DEVICE", "MakeCall", New dbPacket("Packet", "Id=" & sDevice & ",Destination=202"), "mk")
+        Assert.True(WaitFor(Function() sReply = "SUCCESS"))
 
         ' The caller and the called extension each get a connection of one call
         Dim Conns As List(Of dbPacket) = Nothing
@@ -72,7 +77,7 @@ Public Class TelephonyTests
         Assert.Single(F.Rows("CALL", New dbFilter("Id", sCall)))
 
         Dim sConn As String = Conns.First(Function(c) c.Value("DeviceId") = sDevice).Id
-        Assert.True(F.Client.dbCommand("CONNECTION", "Hangup", New dbPacket("Packet", "Id=" & sConn)).Success)
+        F.Client.dbCommand("CONNECTION", "Hangup", New dbPacket("Packet", "Id=" & sConn))
         Assert.True(WaitFor(Function() F.Rows("CONNECTION", New dbFilter("CallId", sCall)).Count = 0 And F.Rows("CALL", New dbFilter("Id", sCall)).Count = 0))
         Assert.Single(F.Rows("CALLHISTORY", New dbFilter("Id", sCall)))
     End Sub
@@ -80,7 +85,7 @@ Public Class TelephonyTests
     <Fact>
     Public Sub GetDirectoryCreatesTheDemoExtensions()
         Assert.True(WaitFor(Function() Online("201"), 40))
-        Assert.True(F.Client.dbCommand("EQUIPMENT", "Directory", New dbPacket("Packet", "Id=" & F.EquipmentId)).Success)
+        F.Client.dbCommand("EQUIPMENT", "Directory", New dbPacket("Packet", "Id=" & F.EquipmentId))
         Assert.True(WaitFor(Function() F.Device("204") IsNot Nothing))
         Assert.Equal("Nina Kowalski", F.Device("204").Value("Name"))
         ' New devices are monitored
