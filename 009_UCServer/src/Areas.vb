@@ -308,7 +308,7 @@ DealError:
         DealError(Err.Description & " @ basLocation.GetSpecialRes")
         Resume Next
     End Function
-    Private Function GetTimeZone(ByVal sName As String, ByVal TimeZoneId) As dbPacket
+    Private Function GetTimeZone(ByVal sName As String, ByVal TimeZoneId As Object) As dbPacket
         On Error GoTo DealError
         Dim lCommand As OleDbCommand, lRes As OleDbDataReader
         Dim Loc As dbPacket = Nothing
@@ -343,7 +343,7 @@ DealError:
             gLocConn.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data source=" & gCurrPath & "Areas.lib"
             gLocConn.Open()
             ' Callers test gLocConn Is Nothing, so a connection that failed to open is discarded.
-            If gLocConn.State <> ConnectionState.Open Then gLocConn = Nothing
+            If gLocConn.State <> System.Data.ConnectionState.Open Then gLocConn = Nothing
         End If
 
         Exit Sub

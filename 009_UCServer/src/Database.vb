@@ -198,7 +198,7 @@ HandleErr:
         End If
 
         ' Check to see if SYSTEM user is defined, if so, get the user id
-        gSystemUserId = dbQuickScalar("select ShortName from [User] where shortname='SYSTEM'") & ""
+        gSystemUserId = dbQuickScalar("select Id from [User] where shortname='SYSTEM'") & ""
         If (Len(gSystemUserId) = 0) Then
             gSystemUserId = Common.GetGuid(False)
             dbQuickScalar("INSERT INTO [User] (Id, ShortName, Name, PolicyId, Password, ClassType, Settings) VALUES('" _
@@ -289,7 +289,7 @@ HandleErr:
             End If
             oConn.Open()
             On Error GoTo HandleErr
-            If (oConn.State = ConnectionState.Open) Then
+            If (oConn.State = System.Data.ConnectionState.Open) Then
                 Return oConn
             End If
             If (UCase(sDbName) = "MASTER") Then Exit For
@@ -319,7 +319,7 @@ HandleErr:
         On Error GoTo HandleErr
         Static dLast As Date = Now()
 
-        If (dbConn.State = ConnectionState.Open) Then
+        If (dbConn.State = System.Data.ConnectionState.Open) Then
             Exit Sub
         End If
         If (DateDiff(DateInterval.Second, dLast, Now()) <= 15) Then

@@ -28,7 +28,7 @@ PROC_EXIT:
         Dim sCommand As OleDbCommand
         On Error GoTo PROC_ERR
         InitReports()
-        If gRepConn.State <> ConnectionState.Open Then
+        If gRepConn.State <> System.Data.ConnectionState.Open Then
             GetReportDefinitions = New Response("FAILURE", "NOTAVAILABLE")
             Exit Function
         End If
@@ -97,7 +97,7 @@ PROC_ERR:
         Dim sCommand As OleDbCommand
         On Error GoTo PROC_ERR
         InitReports()
-        If gRepConn.State <> ConnectionState.Open Then GoTo PROC_BROKEN
+        If gRepConn.State <> System.Data.ConnectionState.Open Then GoTo PROC_BROKEN
 
         Dim packet As New dbPacket
         Dim pReportDefinition As dbPacket

@@ -18,7 +18,7 @@ EndSub:
             Dim sMonitorId As String
             Dim xMonitor As StatisticMonitor = Nothing
 
-            Response = New dbPacket
+            Response = New dbPacket("Packet")
             sStatId = Msg.Packet.Value("Id")
             If Len(sStatId) = 0 Then
                 Return New Response("FAILURE", "MISSINGPARAMETER")

@@ -119,7 +119,7 @@ L1:
     ReadOnly Property Ready() As Boolean
         Get
             ' False when no dictionary file was found, and in TEST mode.
-            Return m_Conn Is Nothing = False AndAlso m_Conn.State = ConnectionState.Open
+            Return m_Conn Is Nothing = False AndAlso m_Conn.State = System.Data.ConnectionState.Open
         End Get
     End Property
 #End Region
@@ -458,7 +458,7 @@ L1:
                 ElseIf oValue >= DateAdd(DateInterval.Day, -7, System.DateTime.Today) And oValue <= DateAdd(DateInterval.Day, -2, System.DateTime.Today) Then
                     oValue = Choose(Weekday(oValue, FirstDayOfWeek.Sunday), "{{Sunday}}", "{{Monday}}", "{{Tuesday}}", "{{Wednesday}}", "{{Thursday}}", "{{Friday}}", "{{Saturday}}")
                 Else
-                    oValue = Day(oValue) & " {{" & Choose(Month(oValue), "Jan", "Feb", "Mar", "Apr", "May", "Jun", "Jul", "Aug", "Sep", "Oct", "Nov", "Dec") & "}} " & Year(oValue)
+                    oValue = DateAndTime.Day(oValue) & " {{" & Choose(Month(oValue), "Jan", "Feb", "Mar", "Apr", "May", "Jun", "Jul", "Aug", "Sep", "Oct", "Nov", "Dec") & "}} " & Year(oValue)
                 End If
 
             Case "DATE2"
@@ -468,7 +468,7 @@ L1:
                     oValue = Mid(oValue, 2)
                 End If
                 oValue = DateSerial(Val(Mid(oValue, 1, 4)), Val(Mid(oValue, 6, 2)), Val(Mid(oValue, 9, 2)))
-                oValue = Day(oValue) & " {{" & Choose(Month(oValue), "Jan", "Feb", "Mar", "Apr", "May", "Jun", "Jul", "Aug", "Sep", "Oct", "Nov", "Dec") & "}} " & Year(oValue)
+                oValue = DateAndTime.Day(oValue) & " {{" & Choose(Month(oValue), "Jan", "Feb", "Mar", "Apr", "May", "Jun", "Jul", "Aug", "Sep", "Oct", "Nov", "Dec") & "}} " & Year(oValue)
 
             Case "DIRECTION"
                 Select Case UCase(oValue)
@@ -1022,7 +1022,7 @@ L1:
         Dim xData As New dbPacket("Data")
 
         ' Without an open dictionary, an empty packet is returned.
-        If m_Conn Is Nothing OrElse m_Conn.State = ConnectionState.Closed Then Return xData
+        If m_Conn Is Nothing OrElse m_Conn.State = System.Data.ConnectionState.Closed Then Return xData
 
         xCmd = New OleDb.OleDbCommand("select * from [Words] where [English] = @English", m_Conn)
         xCmd.Parameters.AddWithValue("@English", sText & "")

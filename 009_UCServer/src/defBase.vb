@@ -126,7 +126,7 @@ ProcessMessage_error:
     Dim oPacket As dbPacket
 
     On Error GoTo ProcessCount_error
-    oPacket = New dbPacket
+    oPacket = New dbPacket("Packet")
     If (Storage = "LIVE") Then
       dwCount = GetEntities(Msg.SubPacket("Filter")).Count
     Else

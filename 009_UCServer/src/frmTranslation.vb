@@ -1,0 +1,35 @@
+''' <summary>
+''' The translator's window, shown only in translator mode (Language\Debug, -Translator,
+''' -CreateDictionary or language TEST): each phrase the server translates, with its context.
+''' </summary>
+Friend Class frmTranslation
+	Inherits Form
+
+	Friend lblApplication As New Label
+	Friend lblLanguage As New Label
+	Friend lstPhrases As New ListView
+	Friend oTranslation As Translation = Nothing
+
+	Public Sub New()
+		Text = "Translation"
+		Width = 600
+		Height = 400
+		lblApplication.SetBounds(8, 8, 280, 20)
+		lblLanguage.SetBounds(300, 8, 280, 20)
+		lstPhrases.SetBounds(8, 32, 568, 320)
+		lstPhrases.Anchor = AnchorStyles.Top Or AnchorStyles.Left Or AnchorStyles.Right Or AnchorStyles.Bottom
+		lstPhrases.View = View.Details
+		lstPhrases.Columns.Add("Context", 120)
+		lstPhrases.Columns.Add("Phrase", 220)
+		lstPhrases.Columns.Add("Translation", 220)
+		Controls.AddRange(New Control() {lblApplication, lblLanguage, lstPhrases})
+	End Sub
+
+	Public Sub AddPhrase(ByVal sContext As String, ByVal sOld As String, ByVal sNew As String)
+		If InvokeRequired Then
+			BeginInvoke(New Action(Of String, String, String)(AddressOf AddPhrase), sContext, sOld, sNew)
+			Exit Sub
+		End If
+		lstPhrases.Items.Insert(0, New ListViewItem(New String() {sContext, sOld, sNew}))
+	End Sub
+End Class
