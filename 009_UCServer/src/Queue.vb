@@ -159,7 +159,7 @@ ProcessQueueMessage_error:
 			xReply.Value("Result") = oResponse.Result
 			xReply.Value("ErrorCode") = oResponse.ErrorCode
 			SendPacket(oSession, xReply.OuterXml)
-		ElseIf UCase(Msg.Item("Command", "")) = "TEXTCOMMAND" And UCase(Msg.Item("Tag", "")) = "TELNET" Then
+		ElseIf UCase(Msg.Item("Command", "")) <> "TEXTINIT" And UCase(Msg.Item("Tag", "")) = "TELNET" Then
 			xReply = oResponse.Packet
 			oSession.Send(Trim(oResponse.Result & " " & oResponse.ErrorCode) & vbCrLf & IIf(xReply Is Nothing, "", xReply.DebugOutput & vbCrLf) & vbCrLf & "> ")
 		End If

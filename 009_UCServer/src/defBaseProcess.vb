@@ -266,6 +266,12 @@ ProcessSet_error:
 		If Not Cache Is Nothing Then
 			If Not Cache.GetItem(sId) Is Nothing Then Return New Response("FAILURE", "DUPLICATE")
 			oEntity = Cache.AddNew(sId, xValues)
+			' An entity a host adds (an ADD event) is hosted by that session
+			If Len(oEntity.Value("HostId", "")) = 0 And xValues.HasValue("HostId") Then
+				oEntity.HostId = xValues.Value("HostId", "")
+				oEntity.HostSession = Msg.m_TcpSession
+				oEntity.Remove("HostId")
+			End If
 		Else
 			oEntity = New dbEntity(sTableName, xValues)
 		End If
