@@ -1,0 +1,163 @@
+' One test per job of the server (JOBS.md S2-S16), each through the started server and a TCP
+' client, plus the licence refusal.
+<Collection("Server")>
+Public Class ServerJobsTests
+	Private ReadOnly m_Server As ServerProcess
+
+	Public Sub New(oServer As ServerProcess)
+		m_Server = oServer
+	End Sub
+
+	Private Shared Function Entities(xReply As dbPacket) As dbPacketList
+		Return xReply.SubPacket("Entities").SubPackets
+	End Function
+
+	<Fact>
+	Public Sub DiscoveryAnswersServerIsHere()
+		Using oUdp As New Net.Sockets.UdpClient()
+			oUdp.Client.ReceiveTimeout = 5000
+			oUdp.Send(New Byte() {1}, 1, "127.0.0.1", m_Server.Port + 9)
+			Dim oFrom As New Net.IPEndPoint(Net.IPAddress.Any, 0)
+			Assert.Contains("ServerIsHere", Text.Encoding.Unicode.GetString(oUdp.Receive(oFrom)))
+		End Using
+	End Sub
+
+	<Fact>
+	Public Sub LoginServiceChecksItsHash()
+		Using c = m_Server.Connect()
+			Assert.Equal("SUCCESS", c.Login("Tester").Value("Result"))
+			Assert.Equal("SUCCESS", c.Request("<Packet><Command>Ping</Command><RequestId>p</RequestId></Packet>").Value("Result"))
+			Assert.Equal("INVALIDUSER", c.Request("<Packet><Command>LoginService</Command><Application>Tester</Application><Password>x</Password><RequestId>b</RequestId></Packet>").Value("ErrorCode"))
+		End Using
+	End Sub
+
+	<Fact>
+	Public Sub UnlicensedResourceIsRefused()
+		Using c = m_Server.Connect()
+			Dim xReply As dbPacket = c.Request("<Packet><Command>RequestResource</Command><Resource>SDK</Resource><RequestId>r</RequestId></Packet>")
+			Assert.Equal("FAILURE", xReply.Value("Result"))
+			Assert.Equal("NOPERMISSION", xReply.Value("ErrorCode"))
+			Dim sSessionId As String = c.Request("<Packet><Command>GetId</Command><RequestId>id</RequestId></Packet>").Value("SessionId", "")
+			Assert.Equal("NOPERMISSION", c.Request("<Packet><Command>LoginService</Command><Application>OCS</Application><Resource>OCS</Resource><Password>" & Common.EncodeHash("OCS:SVC:" & UCase(sSessionId)) & "</Password><RequestId>l</RequestId></Packet>").Value("ErrorCode"))
+		End Using
+	End Sub
+
+	<Fact>
+	Public Sub UserAndCompanyCreateGetSetDelete()
+		Using c = m_Server.Connect()
+			Dim sUser As String = c.Request("<Packet><Command>Create</Command><Entity>User</Entity><RequestId>1</RequestId><Values><ShortName>crud</ShortName><Name>Crud One</Name><Department>Support</Department></Values></Packet>").Value("Id", "")
+			c.Request("<Packet><Command>Set</Command><Entity>User</Entity><RequestId>2</RequestId><Id>" & sUser & "</Id><Values><Name>Crud Two</Name></Values></Packet>")
+			Dim xUser As dbPacket = Entities(c.Request("<Packet><Command>Get</Command><Entity>User</Entity><RequestId>3</RequestId><Filter><ShortName>crud</ShortName></Filter><Fields><Name/><Department/></Fields></Packet>"))(0)
+			Assert.Equal("Crud Two", xUser.Value("Name"))
+			Assert.Equal("Support", xUser.Value("Department"))
+			Assert.Equal(1, Entities(c.Request("<Packet><Command>Get</Command><Entity>Group</Entity><RequestId>4</RequestId><Filter><Name>Support</Name></Filter></Packet>")).Count)
+			Assert.Equal(1.0, c.Request("<Packet><Command>Delete</Command><Entity>User</Entity><RequestId>5</RequestId><Id>" & sUser & "</Id></Packet>").Value("RowsAffected"))
+			Assert.Equal(0, Entities(c.Request("<Packet><Command>Get</Command><Entity>User</Entity><RequestId>6</RequestId><Id>" & sUser & "</Id></Packet>")).Count)
+
+			Dim sCompany As String = c.Request("<Packet><Command>Create</Command><Entity>Company</Entity><RequestId>7</RequestId><Values><Company>Zebra Tools</Company><Contact>Ida Quill</Contact></Values></Packet>").Value("Id", "")
+			c.Request("<Packet><Command>Set</Command><Entity>Company</Entity><RequestId>8</RequestId><Id>" & sCompany & "</Id><Values><Company>Zebra Tools</Company><Contact>Max Quill</Contact></Values></Packet>")
+			Dim xFound As dbPacketList = Entities(c.Request("<Packet><Command>Get</Command><Entity>Company</Entity><RequestId>9</RequestId><Filter><CompanyWord><Who>zebr</Who></CompanyWord></Filter></Packet>"))
+			Assert.Equal(1, xFound.Count)
+			Assert.Equal("Max Quill, Zebra Tools", xFound(0).Value("DisplayName"))
+			c.Request("<Packet><Command>Delete</Command><Entity>Company</Entity><RequestId>10</RequestId><Id>" & sCompany & "</Id></Packet>")
+			Assert.Equal(0, Entities(c.Request("<Packet><Command>Get</Command><Entity>Company</Entity><RequestId>11</RequestId><Filter><CompanyWord><Who>zebr</Who></CompanyWord></Filter></Packet>")).Count)
+		End Using
+	End Sub
+
+	<Fact>
+	Public Sub MonitorGetsAddUpdateRemove()
+		Using m = m_Server.Connect(), c = m_Server.Connect()
+			Assert.Equal("SUCCESS", m.Request("<Packet><Command>Monitor</Command><Entity>Device</Entity><MonitorId>dev</MonitorId><RequestId>m</RequestId><Filter><ClassType>DM</ClassType></Filter><Fields><ShortName/></Fields></Packet>").Value("Result"))
+			Dim sId As String = c.Request("<Packet><Command>Create</Command><Entity>Device</Entity><RequestId>1</RequestId><Values><ShortName>700</ShortName><ClassType>DM</ClassType></Values></Packet>").Value("Id", "")
+			c.Request("<Packet><Command>Set</Command><Entity>Device</Entity><RequestId>2</RequestId><Id>" & sId & "</Id><Values><ShortName>701</ShortName></Values></Packet>")
+			c.Request("<Packet><Command>Delete</Command><Entity>Device</Entity><RequestId>3</RequestId><Id>" & sId & "</Id></Packet>")
+			Assert.Equal("ADD", m.NextEvent("dev").Value("Event"))
+			Dim xUpdate As dbPacket = m.NextEvent("dev")
+			Assert.Equal("UPDATE", xUpdate.Value("Event"))
+			Assert.Equal("701", xUpdate.Value("Values\ShortName"))
+			Assert.Equal("REMOVE", m.NextEvent("dev").Value("Event"))
+		End Using
+	End Sub
+
+	<Fact>
+	Public Sub HostedMakeCallReachesHostAndReplyReturns()
+		Using h = m_Server.Connect(), r = m_Server.Connect()
+			Dim sDevice As String = h.Request("<Packet><Command>Create</Command><Entity>Device</Entity><RequestId>1</RequestId><Values><ShortName>800</ShortName><ClassType>DE</ClassType></Values></Packet>").Value("Id", "")
+			h.Request("<Packet><Command>Host</Command><Entity>Device</Entity><RequestId>2</RequestId><Hosts><Host><Id>" & sDevice & "</Id><HostId>800</HostId></Host></Hosts></Packet>")
+			Assert.Equal("PENDING", r.Request("<Packet><Command>MakeCall</Command><Entity>Device</Entity><Id>" & sDevice & "</Id><Destination>801</Destination><RequestId>mk</RequestId></Packet>").Value("Result"))
+			Dim xCommand As dbPacket = h.Receive()
+			Assert.Equal("MakeCall", xCommand.Value("Command"))
+			Assert.Equal("801", xCommand.Value("Destination"))
+			h.Send("<Packet><Command>MakeCall</Command><HostRequestId>" & xCommand.Value("HostRequestId", "") & "</HostRequestId><Result>SUCCESS</Result></Packet>")
+			Dim xReply As dbPacket = r.Receive()
+			Assert.Equal("mk", xReply.Value("RequestId"))
+			Assert.Equal("SUCCESS", xReply.Value("Result"))
+		End Using
+	End Sub
+
+	<Fact>
+	Public Sub DeviceLoginBindsUserToDevice()
+		Using c = m_Server.Connect()
+			Dim sDevice As String = c.Request("<Packet><Command>Create</Command><Entity>Device</Entity><RequestId>1</RequestId><Values><ShortName>900</ShortName><ClassType>DE</ClassType></Values></Packet>").Value("Id", "")
+			Dim sUser As String = c.Request("<Packet><Command>Create</Command><Entity>User</Entity><RequestId>2</RequestId><Values><ShortName>dl</ShortName></Values></Packet>").Value("Id", "")
+			Assert.Equal("SUCCESS", c.Request("<Packet><Command>DeviceLogin</Command><Entity>User</Entity><Id>" & sUser & "</Id><DeviceId>" & sDevice & "</DeviceId><RequestId>3</RequestId></Packet>").Value("Result"))
+			Dim xUser As dbPacket = Entities(c.Request("<Packet><Command>Get</Command><Entity>User</Entity><RequestId>4</RequestId><Id>" & sUser & "</Id></Packet>"))(0)
+			Assert.Equal("900", xUser.Value("CurrentTel"))
+			Assert.Equal(sDevice, xUser.Value("DeviceId"))
+		End Using
+	End Sub
+
+	<Fact>
+	Public Sub MessageReachesInbox()
+		Using c = m_Server.Connect()
+			c.Login("Mailer")
+			Dim sUser As String = c.Request("<Packet><Command>Create</Command><Entity>User</Entity><RequestId>1</RequestId><Values><ShortName>inbox</ShortName></Values></Packet>").Value("Id", "")
+			Assert.Equal("SUCCESS", c.Request("<Packet><Command>CreateAndSend</Command><Entity>Message</Entity><RequestId>2</RequestId><Values><Subject>Hello</Subject><Destination>inbox</Destination></Values></Packet>").Value("Result"))
+			Dim xMessage As dbPacket = Entities(c.Request("<Packet><Command>Get</Command><Entity>Message</Entity><RequestId>3</RequestId><Filter><UserId>" & sUser & "</UserId></Filter></Packet>"))(0)
+			Assert.Equal("Hello", xMessage.Value("Subject"))
+			Dim sInbox As String = Entities(c.Request("<Packet><Command>Get</Command><Entity>Folder</Entity><RequestId>4</RequestId><Filter><UserId>" & sUser & "</UserId><ClassType>FI</ClassType></Filter></Packet>"))(0).Id
+			Assert.Equal(sInbox, xMessage.Value("FolderId"))
+		End Using
+	End Sub
+
+	<Fact>
+	Public Sub StatisticCountsAndUpdates()
+		Using c = m_Server.Connect()
+			Dim sStat As String = c.Request("<Packet><Command>Create</Command><Entity>Statistic</Entity><RequestId>1</RequestId><Values><Name>Media</Name><Entity>Media</Entity><Calculation>COUNT</Calculation></Values></Packet>").Value("Id", "")
+			Assert.Equal(0.0, c.Request("<Packet><Command>MonitorValue</Command><Entity>Statistic</Entity><Id>" & sStat & "</Id><MonitorId>st</MonitorId><RequestId>2</RequestId></Packet>").Value("Value"))
+			c.Request("<Packet><Command>Create</Command><Entity>Media</Entity><RequestId>3</RequestId><Values><Name>One</Name></Values></Packet>")
+			Dim xEvent As dbPacket = c.NextEvent("st")
+			Assert.Equal("UPDATEVALUE", xEvent.Value("Event"))
+			Assert.Equal(1.0, xEvent.Value("Value"))
+		End Using
+	End Sub
+
+	<Fact>
+	Public Sub CompressedPortFramesGzip()
+		Using oTcp As New Net.Sockets.TcpClient("127.0.0.1", m_Server.Port + 2)
+			Dim oSession As New TcpSession
+			Dim aRequest() As Byte = oSession.EncryptData("<Packet><Command>GetId</Command><RequestId>z</RequestId></Packet>")
+			oTcp.GetStream().Write(aRequest, 0, aRequest.Length)
+			Dim aReply(65535) As Byte
+			Threading.Thread.Sleep(500)
+			Dim iRead As Integer = oTcp.GetStream().Read(aReply, 0, aReply.Length)
+			Assert.Equal(CByte(2), aReply(0))
+			Assert.Equal(CByte(3), aReply(iRead - 1))
+			Assert.Contains("<RequestId>z</RequestId>", oSession.DecryptData(aReply, 0, iRead))
+		End Using
+	End Sub
+
+	<Fact>
+	Public Sub SessionTraceSendsSentAndReceived()
+		Using w = m_Server.Connect(), t = m_Server.Connect()
+			Dim sTraced As String = t.Request("<Packet><Command>GetId</Command><RequestId>id</RequestId></Packet>").Value("SessionId", "")
+			Assert.Equal("SUCCESS", w.Request("<Packet><Entity>Session</Entity><Command>Debug</Command><Filter><SessionId>" & sTraced & "</SessionId></Filter><MonitorId>trace</MonitorId><RequestId>d</RequestId></Packet>").Value("Result"))
+			Assert.Equal("UPDATE", w.NextEvent("trace").Value("Event"))
+			t.Request("<Packet><Command>Ping</Command><RequestId>traced</RequestId></Packet>")
+			Dim xReceived As dbPacket = w.NextEvent("trace")
+			Assert.Equal("Received", xReceived.Value("Event"))
+			Assert.Contains("traced", xReceived.Value("Data"))
+			Assert.Equal("Sent", w.NextEvent("trace").Value("Event"))
+		End Using
+	End Sub
+End Class
