@@ -1,0 +1,15 @@
+#!/usr/bin/env bash
+# Installs what is missing, builds BackEnd.sln and runs every test; ends with "N passed, N failed".
+cd "$(dirname "$0")"
+need=""
+for p in mono-complete libgdiplus xvfb xauth libsqlite3-0; do
+  dpkg -s "$p" >/dev/null 2>&1 || need="$need $p"
+done
+if [ -n "$need" ]; then
+  apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $need || exit 1
+fi
+export MONO_IOMAP=all
+dotnet build BackEnd.sln -clp:ErrorsOnly || exit 1
+xvfb-run -a dotnet test BackEnd.sln --no-build 2>&1 | tee /tmp/backend-test.log
+awk '/(Passed|Failed)! +- +Failed:/ { gsub(",", ""); f += $4; p += $6 }
+  END { printf "%d passed, %d failed\n", p, f; exit (f > 0 || p == 0) }' /tmp/backend-test.log
