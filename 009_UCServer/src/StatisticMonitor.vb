@@ -417,6 +417,16 @@ EndSub:
         End Set
     End Property
 
+    ' Callers read and write an entity's values through Item as well (defBase, dbEntityArray).
+    Public Shadows Property Item(sField As String, Optional oDefaultOrForce As Object = Nothing) As Object
+        Get
+            Return Value(sField, oDefaultOrForce)
+        End Get
+        Set(value As Object)
+            Me.Value(sField, oDefaultOrForce) = value
+        End Set
+    End Property
+
     Public Function Valid() As Boolean
         On Error GoTo ErrorHandler
         GoTo EndSub

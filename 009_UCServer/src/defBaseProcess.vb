@@ -346,7 +346,7 @@ ProcessMonitor_error:
 		oCommand.Parameters.AddWithValue("@Id", oEntity.Id)
 		oCommand.ExecuteNonQuery()
 		oCommand.Dispose()
-		WriteEntity(Name & "HISTORY", oEntity, True)
+		If WriteEntity(Name & "HISTORY", oEntity, True) Then CheckMatch("ADD", Name & "HISTORY", oEntity)
 		Exit Sub
 
 Commit_error:
