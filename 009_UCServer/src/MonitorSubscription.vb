@@ -170,7 +170,7 @@ SendEvent_error:
 		End If
 		If xFields Is Nothing Then Return xValues
 		For Each xField As dbPacket In xFields.SubPackets
-			If UCase(xField.Name) = "ALL" Then Continue For
+			If UCase(xField.Name) = "ALL" Or UCase(xField.Name) = "ID" Then Continue For
 			If xField.Count > 0 Then
 				oSub = QuickEntity(xField.Name, CStr(oEntity(xField.Name & "Id", "")))
 				If oSub Is Nothing Then Continue For

@@ -576,7 +576,7 @@ ProcessDelete_fillerror:
     If (Len(sOldId) = 0) Then Return New Response("FAILURE", "MISSINGPARAMETER")
 
     xEntity = GetEntity((sOldId))
-    oXEntity = xEntity.Clone("Values")
+    oXEntity = CType(xEntity, dbPacket).Clone("Values")
 
     oXEntity.value("Id", Nothing) = ""
     oXEntity.value("ShortName", Nothing) = ""

@@ -255,7 +255,7 @@ ProcessSet_error:
 		sTableName = UCase((IIf(Name = "GENERAL", Msg.Item("Entity", "Session", False), Name)))
 
 		xValues = Msg.SubPacket("Values", True)
-		sId = xValues.Value("Id", Msg.Item("Id", ""))
+		sId = xValues.Value("Id", "")
 		If Len(sId) = 0 Then sId = GetGuid(False)
 		xValues.Value("Id", Nothing) = sId
 		Msg.Packet.Value("Id", Nothing) = sId
