@@ -2,7 +2,8 @@
 ' T-SQL that the server emits into SQLite's dialect, and SQLite's values into SQL Server's types.
 '  - [brackets] -> "quotes"; N'text' -> 'text'; comments dropped
 '  - CREATE DATABASE x [ON (...) LOG ON (...)] -> a new file in the folder; sys.databases -> a temp table
-'  - CREATE TABLE: text and uniqueidentifier columns compare without regard to case (COLLATE NOCASE)
+'  - CREATE TABLE: text and uniqueidentifier columns compare without regard to case (COLLATE NOCASE);
+'    (max) sizes dropped
 '  - TOP n -> LIMIT n; CAST(x AS uniqueidentifier|datetime|smalldatetime|int|varchar...);
 '    CONVERT(char(n), d, 111); NEWID(); + between strings -> ||
 '  - literals: GUIDs to lower case without braces, yyyy/MM/dd[ HH:mm:ss] to yyyy-MM-dd HH:mm:ss,
@@ -345,6 +346,7 @@ Namespace Global.System.Data.SqlClient
 				If (aStmt(i).Kind = "W"c OrElse aStmt(i).Kind = "I"c) AndAlso aStmt(i + 1).Kind = "W"c AndAlso TextTypes.Contains(aStmt(i + 1).Text) AndAlso
 				   Not (aStmt(i).Is_("CONSTRAINT") OrElse aStmt(i).Is_("PRIMARY") OrElse aStmt(i).Is_("UNIQUE") OrElse aStmt(i).Is_("FOREIGN") OrElse aStmt(i).Is_("CHECK")) Then
 					iAt = i + 2
+					If iAt + 2 < aStmt.Count AndAlso aStmt(iAt).Is_("(") AndAlso aStmt(iAt + 1).Is_("max") Then aStmt.RemoveRange(iAt, 3)
 					If iAt < aStmt.Count AndAlso aStmt(iAt).Is_("(") Then iAt = CloseOf(aStmt, iAt) + 1
 					aStmt.Insert(iAt, New Tok("R"c, "COLLATE NOCASE"))
 				End If
