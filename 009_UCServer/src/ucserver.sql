@@ -7,7 +7,7 @@ CREATE TABLE Policy (Id uniqueidentifier NOT NULL PRIMARY KEY, Name nvarchar(100
 
 CREATE TABLE [User] (Id uniqueidentifier NOT NULL PRIMARY KEY, ShortName nvarchar(100) NULL, Name nvarchar(100) NULL,
 	PolicyId uniqueidentifier NULL, Password nvarchar(64) NULL, ClassType char(2) NULL, DeviceId uniqueidentifier NULL,
-	EnterpriseId uniqueidentifier NULL, Mobile nvarchar(50) NULL, Email nvarchar(100) NULL, Deleted bit NOT NULL DEFAULT 0, Settings ntext NULL);
+	Mobile nvarchar(50) NULL, Deleted bit NOT NULL DEFAULT 0, Settings ntext NULL);
 
 CREATE TABLE Enterprise (Id uniqueidentifier NOT NULL PRIMARY KEY, Name nvarchar(100) NULL, Local bit NOT NULL DEFAULT 0,
 	Domain nvarchar(100) NULL, Settings ntext NULL);
@@ -16,7 +16,7 @@ CREATE TABLE SystemPage (Id nvarchar(50) NOT NULL PRIMARY KEY, Name nvarchar(100
 
 CREATE TABLE Site (Id uniqueidentifier NOT NULL PRIMARY KEY, Name nvarchar(100) NULL, ClassType char(2) NULL, Settings ntext NULL);
 
-CREATE TABLE Equipment (Id uniqueidentifier NOT NULL PRIMARY KEY, Name nvarchar(100) NULL, ShortName nvarchar(50) NULL,
+CREATE TABLE Equipment (Id uniqueidentifier NOT NULL PRIMARY KEY, Name nvarchar(100) NULL,
 	ClassType char(2) NULL, Service nvarchar(100) NULL, SiteId uniqueidentifier NULL, EnterpriseId uniqueidentifier NULL,
 	Remote bit NOT NULL DEFAULT 0, AutoDevices bit NOT NULL DEFAULT 0, LocationAreaId int NULL, Settings ntext NULL);
 
@@ -61,7 +61,7 @@ CREATE TABLE Folder (Id uniqueidentifier NOT NULL PRIMARY KEY, UserId uniqueiden
 CREATE TABLE Message (Id uniqueidentifier NOT NULL PRIMARY KEY, Created datetime NULL, Sent datetime NULL,
 	ThreadMessageId uniqueidentifier NULL, Unread bit NOT NULL DEFAULT 0, ClassType char(2) NULL, FolderId uniqueidentifier NULL,
 	CreateUserId uniqueidentifier NULL, UserId uniqueidentifier NULL, Destination nvarchar(1000) NULL,
-	ReplyAddress nvarchar(255) NULL, Subject nvarchar(255) NULL, Settings ntext NULL);
+	ReplyAddress nvarchar(255) NULL, Settings ntext NULL);
 
 CREATE TABLE [Group] (Id uniqueidentifier NOT NULL PRIMARY KEY, Name nvarchar(100) NULL, ShortName nvarchar(20) NULL,
 	ClassType char(2) NULL, ParentGroupId uniqueidentifier NULL, Settings ntext NULL);
