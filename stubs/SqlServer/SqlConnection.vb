@@ -10,6 +10,7 @@ Namespace Global.System.Data.SqlClient
 		Private m_State As Global.System.Data.ConnectionState = Global.System.Data.ConnectionState.Closed
 		Friend Folder As String = ""
 		Friend DatabaseName As String = ""
+		Private m_File As String
 
 		Public ReadOnly Property State As Global.System.Data.ConnectionState
 			Get
@@ -32,7 +33,8 @@ Namespace Global.System.Data.SqlClient
 			Next
 			If Folder = "" Then Throw New InvalidOperationException("The ConnectionString property has not been initialized.")
 			Global.System.IO.Directory.CreateDirectory(Folder)
-			If Not IsMaster AndAlso FindFile(DatabaseName) Is Nothing Then
+			m_File = If(IsMaster, Nothing, FindFile(DatabaseName))
+			If Not IsMaster AndAlso m_File Is Nothing Then
 				Throw New InvalidOperationException("Cannot open database """ & DatabaseName & """ requested by the login. The login failed.")
 			End If
 			m_State = Global.System.Data.ConnectionState.Open
@@ -84,7 +86,7 @@ Namespace Global.System.Data.SqlClient
 			If IsMaster Then
 				oLite = New Global.Microsoft.Data.Sqlite.SqliteConnection("Data Source=:memory:")
 			Else
-				oLite = New Global.Microsoft.Data.Sqlite.SqliteConnection("Data Source=" & FindFile(DatabaseName) & ";Mode=ReadWrite;Pooling=False")
+				oLite = New Global.Microsoft.Data.Sqlite.SqliteConnection("Data Source=" & m_File & ";Mode=ReadWrite;Pooling=False")
 			End If
 			oLite.Open()
 			Return oLite
