@@ -82,26 +82,28 @@ RemoveInvalidSessions_error:
 	Private Sub Match(ByVal sEvent As String, ByVal sType As String, ByVal oEntity As dbEntity, ByVal sChanges As String)
 		Dim bIn, bMatch As Boolean
 
-		bIn = Ids.Contains(oEntity.Id)
 		bMatch = oEntity.TestFilter(Filter, False) Or Filter.Count = 0
-		Select Case sEvent
-			Case "REMOVE"
-				If Not bIn And Not bMatch Then Exit Sub
-				Ids.Remove(oEntity.Id)
-			Case "ADD"
-				If Not bMatch Then Exit Sub
-				Ids.Add(oEntity.Id)
-			Case Else
-				If bMatch And Not bIn Then
-					sEvent = "ADD"
-					Ids.Add(oEntity.Id)
-				ElseIf bIn And Not bMatch Then
-					sEvent = "REMOVE"
+		SyncLock Ids
+			bIn = Ids.Contains(oEntity.Id)
+			Select Case sEvent
+				Case "REMOVE"
+					If Not bIn And Not bMatch Then Exit Sub
 					Ids.Remove(oEntity.Id)
-				ElseIf Not bMatch Then
-					Exit Sub
-				End If
-		End Select
+				Case "ADD"
+					If Not bMatch Then Exit Sub
+					Ids.Add(oEntity.Id)
+				Case Else
+					If bMatch And Not bIn Then
+						sEvent = "ADD"
+						Ids.Add(oEntity.Id)
+					ElseIf bIn And Not bMatch Then
+						sEvent = "REMOVE"
+						Ids.Remove(oEntity.Id)
+					ElseIf Not bMatch Then
+						Exit Sub
+					End If
+			End Select
+		End SyncLock
 
 		If Left(MonitorId, 7) = "$#STAT-" Then
 			Dim oStat As Statistics.StatisticMonitor = Nothing

@@ -324,7 +324,9 @@ ProcessCreate_error:
 		oResponse = ProcessGet(Msg)
 		If oResponse.Result <> "SUCCESS" Then Return oResponse
 		For Each xEntity As dbPacket In oResponse.Packet.SubPacket("Entities").SubPackets
-			oMonitor.Ids.Add(xEntity.Id)
+			SyncLock oMonitor.Ids
+				oMonitor.Ids.Add(xEntity.Id)
+			End SyncLock
 			If Msg.HasValue("InitialValues") Or Not Msg.HasValue("SendValues") Then
 				oMonitor.SendEvent("INITIAL", sTableName, xEntity.Id, xEntity, "")
 			End If
