@@ -460,7 +460,7 @@ EndSub:
             If InStr(TestFail, MatchName) > 0 Then Continue For
             If UCase(Right(xPacket.Name, 2)) = "ID" Then
                 ' If its an ID and ANY ID matches then its deemed to match.  ID is comprised of DomainId and module:EntitieId
-                If InStr(xPacket.ToString(), EntityValue, CompareMethod.Text) <> 0 Then
+                If Len(EntityValue) > 0 AndAlso InStr(xPacket.ToString(), EntityValue, CompareMethod.Text) <> 0 Then
                     TestPass = Replace(TestPass, MatchName, "", , , CompareMethod.Text)
                     TestFail &= MatchName
                 Else
