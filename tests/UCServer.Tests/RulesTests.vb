@@ -1,6 +1,6 @@
-' The rules the entity layer rests on: the SQL where-clause built from a Filter, and the cache's
-' filtered, sorted and paged snapshot.
-Public Class FilterTests
+' The rules the server rests on: the SQL where-clause built from a Filter, the cache's filtered,
+' sorted and paged snapshot, and the licence seats behind RequestResource.
+Public Class RulesTests
 
 	<Fact>
 	Public Sub FilterBuildsWhereClause()
@@ -21,5 +21,17 @@ Public Class FilterTests
 		Assert.Equal("b", xPage.SubPacket(0).Value("Name"))
 		Assert.Equal("a", xPage.SubPacket(1).Value("Name"))
 		Assert.False(xPage.SubPacket(0).HasValue("ClassType"))
+	End Sub
+
+	<Fact>
+	Public Sub LicenceSeatsAreCountedAndReleased()
+		gLicenses = UCDatabase.StringToPacket("<Licenses><MATCHING>1</MATCHING></Licenses>")
+		Assert.True(gDefSession.RequestResource("s1", "MATCHING"))
+		Assert.False(gDefSession.RequestResource("s2", "MATCHING"))
+		Assert.False(gDefSession.RequestResource("s2", "OCS"))
+		gDefSession.ReleaseResource("s1", "*")
+		Assert.True(gDefSession.RequestResource("s2", "MATCHING"))
+		gLicenses = New dbPacket
+		Assert.False(gDefSession.RequestResource("s3", "MATCHING"))
 	End Sub
 End Class
