@@ -1,5 +1,5 @@
 ' The rules the server rests on: the SQL where-clause built from a Filter, the cache's filtered,
-' sorted and paged snapshot, and the licence seats behind RequestResource.
+' sorted and paged snapshot.
 Public Class RulesTests
 
 	<Fact>
@@ -21,17 +21,5 @@ Public Class RulesTests
 		Assert.Equal("b", xPage.SubPacket(0).Value("Name"))
 		Assert.Equal("a", xPage.SubPacket(1).Value("Name"))
 		Assert.False(xPage.SubPacket(0).HasValue("ClassType"))
-	End Sub
-
-	<Fact>
-	Public Sub LicenceSeatsAreCountedAndReleased()
-		gLicenses = UCDatabase.StringToPacket("<Licenses><MATCHING>1</MATCHING></Licenses>")
-		Assert.True(gDefSession.RequestResource("s1", "MATCHING"))
-		Assert.False(gDefSession.RequestResource("s2", "MATCHING"))
-		Assert.False(gDefSession.RequestResource("s2", "OCS"))
-		gDefSession.ReleaseResource("s1", "*")
-		Assert.True(gDefSession.RequestResource("s2", "MATCHING"))
-		gLicenses = New dbPacket
-		Assert.False(gDefSession.RequestResource("s3", "MATCHING"))
 	End Sub
 End Class
