@@ -18,7 +18,7 @@ EndSub:
             Dim sMonitorId As String
             Dim xMonitor As StatisticMonitor = Nothing
 
-            Response = New dbPacket
+            Response = New dbPacket("Packet")
             sStatId = Msg.Packet.Value("Id")
             If Len(sStatId) = 0 Then
                 Return New Response("FAILURE", "MISSINGPARAMETER")
@@ -417,6 +417,16 @@ EndSub:
         End Set
     End Property
 
+    ' Callers read and write an entity's values through Item as well (defBase, dbEntityArray).
+    Public Shadows Property Item(sField As String, Optional oDefaultOrForce As Object = Nothing) As Object
+        Get
+            Return Value(sField, oDefaultOrForce)
+        End Get
+        Set(value As Object)
+            Me.Value(sField, oDefaultOrForce) = value
+        End Set
+    End Property
+
     Public Function Valid() As Boolean
         On Error GoTo ErrorHandler
         GoTo EndSub
@@ -450,7 +460,7 @@ EndSub:
             If InStr(TestFail, MatchName) > 0 Then Continue For
             If UCase(Right(xPacket.Name, 2)) = "ID" Then
                 ' If its an ID and ANY ID matches then its deemed to match.  ID is comprised of DomainId and module:EntitieId
-                If InStr(xPacket.ToString(), EntityValue, CompareMethod.Text) <> 0 Then
+                If Len(EntityValue) > 0 AndAlso InStr(xPacket.ToString(), EntityValue, CompareMethod.Text) <> 0 Then
                     TestPass = Replace(TestPass, MatchName, "", , , CompareMethod.Text)
                     TestFail &= MatchName
                 Else
