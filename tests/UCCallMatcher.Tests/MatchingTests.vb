@@ -1,10 +1,10 @@
 ' The matching code behind the MATCHING licence, called directly
 Public Class MatchingTests
 
-    Friend Shared Function NewCall(ByVal sId As String, ByVal sDirection As String, ByVal sCaller As String, ByVal sCalled As String, Optional ByVal sTrunk As String = "") As clsCall
+    Friend Shared Function NewCall(ByVal sId As String, ByVal sDirection As String, ByVal sCaller As String, ByVal sCalled As String, Optional ByVal sTrunk As String = "", Optional ByVal sChannel As String = "") As clsCall
         Dim c As New clsCall
         c.Id = sId
-        c.Packet = New dbPacket("Values", "Direction=" & sDirection & ",Trunk=" & sTrunk)
+        c.Packet = New dbPacket("Values", "Direction=" & sDirection & ",Trunk=" & sTrunk & ",Channel=" & sChannel)
         c.Packet.Value("CallerContact\Tel") = sCaller
         c.Packet.Value("CalledContact\Tel") = sCalled
         Return c

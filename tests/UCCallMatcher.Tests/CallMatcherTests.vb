@@ -1,0 +1,58 @@
+' UCCallMatcher against a started server, which has no licence
+Public Class CallMatcherTests
+
+    <Fact>
+    Public Sub RegistrationEndsAtNoLicence()
+        Dim iPort As Integer
+        Dim Xvfb As Process = Nothing, Matcher As Process = Nothing
+        Dim Server As Process = StartServer(iPort)
+        Try
+            Dim c As Session = Login(iPort)
+            c.dbCreate("SYSTEMPAGE", New dbValues("Id=MATCHING,Name=Matching"))
+            Matcher = Start(Exe("006_UCCallMatcher", "UCCallMatcher.exe"), "-debug -server=127.0.0.1:" & iPort, Display(Xvfb))
+            Assert.True(WaitFor(Function() c.dbGet("SYSTEMPAGE", New dbFilter("Id", "MATCHING")).FirstEntity.Value("State") = "NOLICENSE"))
+        Finally
+            Kill(Matcher, Server, Xvfb)
+        End Try
+    End Sub
+
+    ' Behind the licence: the matcher's session connects without asking for MATCHING, and its
+    ' own CONNECTED handling loads the channels and monitors the calls
+    <Fact>
+    Public Sub CallsOnTwoEquipmentsAreMatchedAndJoined()
+        Dim iPort As Integer
+        Dim Server As Process = StartServer(iPort)
+        Try
+            Dim c As Session = Login(iPort)
+            c.dbCreate("SYSTEMPAGE", New dbValues("Id=MATCHING,Name=Matching"))
+            c.dbCreate("CHANNEL", New dbValues("Name=E1,Trunks=C1-C30,Channels=C101-C130,Exact=1"))
+            scSession = New Session
+            scSession.AutoConnectService("127.0.0.1:" & iPort, "UC Call Matcher", "SVC", "")
+            Assert.True(WaitFor(Function() Channels IsNot Nothing AndAlso Channels.Count = 1))
+
+            ' The channel rule: trunk and channel at the same place in their ranges
+            Assert.True(WaitFor(Function() CompareCallsChannel(MatchingTests.NewCall("a", "I", "", "", "C5", "C105"), MatchingTests.NewCall("b", "I", "", "")) = 100))
+            Assert.Equal(0, CompareCallsChannel(MatchingTests.NewCall("a", "I", "", "", "C5", "C106"), MatchingTests.NewCall("b", "I", "", "")))
+            Assert.Equal(10, CompareCallsChannel(MatchingTests.NewCall("a", "I", "", "", "C40", "C105"), MatchingTests.NewCall("b", "I", "", "")))
+
+            ' One inbound call seen by two equipments, each with its connection
+            Dim sCalls As New List(Of String)
+            For Each sEquipment As String In New String() {"PBX", "Recorder"}
+                Dim v As New dbValues("Direction=I,Trunk=C7,Channel=C107,EquipmentId=" & sEquipment)
+                v.Value("CallerContact\Tel") = "01234556677"
+                sCalls.Add(c.dbCreate("CALL", v).Packet.Value("Id"))
+                c.dbCreate("CONNECTION", New dbValues("CallId=" & sCalls.Last()))
+            Next
+            Assert.True(WaitFor(Function() Calls.Count(Function(x) x IsNot Nothing) = 2))
+
+            Timer1_Timer(Nothing)
+            Assert.True(Calls.All(Function(x) x.Matched))
+            Assert.True(WaitFor(Function() c.dbGet("CALL").Rows("Entities").Count = 1))
+            Dim sLeft As String = c.dbGet("CALL").FirstEntity.Id
+            Assert.All(c.dbGet("CONNECTION").Rows("Entities").Cast(Of dbPacket), Sub(p) Assert.Equal(sLeft, p.Value("CallId")))
+        Finally
+            Kill(Server)
+        End Try
+    End Sub
+
+End Class
