@@ -364,7 +364,7 @@ PROC_ERR:
         For Each sCategory In New String() {"Extensions=DE", "Groups=DG", "Trunks=DT", "Agents=DA"}
             sClassType = Mid(sCategory, InStr(sCategory, "=") + 1)
             sCategory = Left(sCategory, InStr(sCategory, "=") - 1)
-            If Packet.SubPacket(sCategory) Is Nothing Then Continue For
+            If Not Packet.SubPacket(sCategory).Valid Then Continue For
 
             For Each xItem In Packet.SubPacket(sCategory).SubPackets
                 If Devices("ShortName", CStr(xItem.Value("ShortName"))) Is Nothing Then
