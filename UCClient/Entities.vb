@@ -80,6 +80,8 @@ Public Class Entities
 			ElseIf xValues IsNot Nothing Then
 				If xRow Is Nothing Then
 					bNew = True
+					' A new row takes the name of the rows already there.
+					If m_xNode.FirstChild IsNot Nothing Then m_RowName = m_xNode.FirstChild.Name
 					xRow = m_xNode.OwnerDocument.CreateElement(m_RowName)
 					xRow.AppendChild(m_xNode.OwnerDocument.CreateElement("Id")).InnerText = sId
 					m_xNode.AppendChild(xRow)

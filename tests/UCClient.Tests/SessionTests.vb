@@ -1,0 +1,187 @@
+''' <summary>
+''' A UCServer started as its users start it (-debug, its own port and database folder).
+''' </summary>
+Public Class UCServerProcess
+	Implements IDisposable
+
+	Public ReadOnly Port As Integer = 30000 + New Random().Next(2500) * 10
+	Private ReadOnly m_Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "ucclient-tests-" & Port)
+	Private m_Process As Process
+
+	Public Sub New()
+		IO.Directory.CreateDirectory(m_Folder)
+		Start()
+	End Sub
+
+	Public Sub Start()
+		Dim sBin As New IO.DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+		Dim sExe As String = IO.Path.Combine(sBin.Parent.Parent.Parent.Parent.Parent.FullName, "009_UCServer", "src", "bin", sBin.Parent.Name, "net48", "UCServer.exe")
+		Dim psi As New ProcessStartInfo("mono", """" & sExe & """ -debug -Port=" & Port & " -DbInstance=""" & m_Folder & """")
+		psi.UseShellExecute = False
+		psi.EnvironmentVariables("MONO_IOMAP") = "all"
+		psi.EnvironmentVariables("MONO_EVENTLOG_TYPE") = "local:" & m_Folder
+		m_Process = Process.Start(psi)
+		For i As Integer = 1 To 120
+			Try
+				Using tcl As New Net.Sockets.TcpClient("127.0.0.1", Port)
+					Exit Sub
+				End Using
+			Catch ex As Net.Sockets.SocketException
+				Threading.Thread.Sleep(500)
+			End Try
+		Next
+	End Sub
+
+	Public Sub [Stop]()
+		m_Process.Kill()
+		m_Process.WaitForExit()
+	End Sub
+
+	Public Sub Dispose() Implements IDisposable.Dispose
+		[Stop]()
+	End Sub
+
+End Class
+
+Public Class SessionTests
+	Implements IClassFixture(Of UCServerProcess)
+
+	Private ReadOnly Server As UCServerProcess
+
+	Public Sub New(ByVal oServer As UCServerProcess)
+		Server = oServer
+	End Sub
+
+	Private Function Login() As Session
+		Dim scSession As New Session
+		scSession.AutoConnectService("127.0.0.1:" & Server.Port, "UCClient Tests", "SVC", "")
+		Return scSession
+	End Function
+
+	Private Function CreateCompany(ByVal scSession As Session, ByVal sName As String) As String
+		Dim Result As dbResult = scSession.dbCreate("COMPANY", New dbValues("DisplayName=" & sName))
+		Assert.True(Result.Success, Result.ErrorCode)
+		Return Result.Packet.Value("Id", "")
+	End Function
+
+	<Fact>
+	Public Sub AutoConnectServiceFindsTheServerAndLogsIn()
+		Dim scSession As New Session
+		Dim sEvents As String = ""
+		AddHandler scSession.AsyncEvent, Sub(sCategory, sName, xPacket) sEvents &= sName & ","
+
+		Dim Result As dbResult = scSession.AutoConnectService("255.255.255.255:" & Server.Port, "UCClient Tests", "SVC", "")
+
+		Assert.True(Result.Success, Result.ErrorCode)
+		Assert.True(scSession.Connected)
+		Assert.Equal("CONNECTED,", sEvents)
+		scSession.Disconnect()
+	End Sub
+
+	<Fact>
+	Public Sub AnUnlicensedResourceIsRefusedButTheSessionStays()
+		Dim scSession As New Session
+		Dim Result As dbResult = scSession.AutoConnectService("127.0.0.1:" & Server.Port, "UCClient Tests", "SVC", "OCS")
+
+		Assert.Equal("NOPERMISSION", Result.ErrorCode)
+		Assert.True(scSession.dbGet("COMPANY").Success)
+		scSession.Disconnect()
+	End Sub
+
+	<Fact>
+	Public Sub GetBlocksUntilItsReply()
+		Dim scSession As Session = Login()
+		Dim sId As String = CreateCompany(scSession, "Blocking Ltd")
+
+		Dim Result As dbResult = scSession.dbGet("COMPANY", New dbFilter("Id", sId), New dbFields("Id,DisplayName"))
+
+		Assert.True(Result.Success, Result.ErrorCode)
+		Assert.Equal("Blocking Ltd", Result.FirstEntity.Value("DisplayName", ""))
+		scSession.Disconnect()
+	End Sub
+
+	<Fact>
+	Public Sub GetWithARequestIdRepliesThroughAsyncMonitor()
+		Dim scSession As Session = Login()
+		Dim sId As String = CreateCompany(scSession, "Async Ltd")
+		Dim xReply As dbPacket = Nothing
+		Dim mrReply As New Threading.ManualResetEvent(False)
+		AddHandler scSession.AsyncMonitor, Sub(sMonitorId, sEvent, xPacket)
+											   If sMonitorId = "r1" And sEvent = "SUCCESS" Then xReply = xPacket : mrReply.Set()
+										   End Sub
+
+		Assert.True(scSession.dbGet("COMPANY", New dbFilter("Id", sId), Nothing, Nothing, Nothing, "r1").Pending)
+
+		Assert.True(mrReply.WaitOne(20000))
+		Assert.Equal("Async Ltd", xReply.SubPacket("Entities\#0").Value("DisplayName", ""))
+		scSession.Disconnect()
+	End Sub
+
+	<Fact>
+	Public Sub AMonitorRaisesTheChange()
+		Dim scSession As Session = Login()
+		Dim sId As String = CreateCompany(scSession, "Monitor Ltd")
+		Dim sName As String = ""
+		Dim mrEvent As New Threading.ManualResetEvent(False)
+		AddHandler scSession.AsyncMonitor, Sub(sMonitorId, sEvent, xPacket)
+											   If sMonitorId = "m1" And sEvent = "UPDATE" Then sName = xPacket.Value("Values\DisplayName", "") : mrEvent.Set()
+										   End Sub
+		Assert.True(scSession.dbMonitor("COMPANY", "m1", New dbFilter("Id", sId), Nothing).Success)
+
+		scSession.dbSet("COMPANY", New dbFilter("Id", sId), New dbValues("DisplayName=Monitor Two Ltd"))
+
+		Assert.True(mrEvent.WaitOne(20000))
+		Assert.Equal("Monitor Two Ltd", sName)
+		scSession.Disconnect()
+	End Sub
+
+	<Fact>
+	Public Sub EntitiesFollowASetAndADelete()
+		Dim scSession As Session = Login()
+		Dim sId As String = CreateCompany(scSession, "Live Ltd")
+		Dim sChanges As String = ""
+		Dim mrUpdated As New Threading.ManualResetEvent(False)
+		Dim mrRemoved As New Threading.ManualResetEvent(False)
+		Dim oList As Entities = scSession.dbGetEntities("COMPANY", New dbFilter("Id", sId), New dbFields("Id,DisplayName"), True)
+		AddHandler oList.Updated, Sub(sEntityId, _Entity, sChanged)
+									  sChanges = sChanged
+									  mrUpdated.Set()
+								  End Sub
+		AddHandler oList.Removed, Sub(sEntityId) mrRemoved.Set()
+		Assert.Equal(1, oList.Count)
+
+		scSession.dbSet("COMPANY", New dbFilter("Id", sId), New dbValues("DisplayName=Live Two Ltd"))
+		Assert.True(mrUpdated.WaitOne(20000))
+		Assert.Equal("DisplayName", sChanges)
+		Assert.Equal("Live Two Ltd", oList(sId).Value("DisplayName", ""))
+
+		scSession.dbCommand("COMPANY", "Delete", New dbPacket("Packet", "Id=" & sId))
+		Assert.True(mrRemoved.WaitOne(20000))
+		Assert.Equal(0, oList.Count)
+		scSession.Disconnect()
+	End Sub
+
+	<Fact>
+	Public Sub ASessionReconnectsAfterTheServerRestarts()
+		Using oServer As New UCServerProcess
+			Dim scSession As New Session
+			Dim mrDisconnected As New Threading.ManualResetEvent(False)
+			Dim mrConnected As New Threading.ManualResetEvent(False)
+			scSession.AutoConnectService("127.0.0.1:" & oServer.Port, "UCClient Tests", "SVC", "")
+			AddHandler scSession.AsyncEvent, Sub(sCategory, sName, xPacket)
+												 If sName = "DISCONNECTED" Then mrDisconnected.Set()
+												 If sName = "CONNECTED" Then mrConnected.Set()
+											 End Sub
+			Assert.True(scSession.Connected)
+
+			oServer.Stop()
+			Assert.True(mrDisconnected.WaitOne(20000))
+			oServer.Start()
+
+			Assert.True(mrConnected.WaitOne(60000))
+			Assert.True(scSession.Connected)
+			scSession.Disconnect()
+		End Using
+	End Sub
+
+End Class
