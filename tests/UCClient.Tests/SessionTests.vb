@@ -162,6 +162,29 @@ Public Class SessionTests
 	End Sub
 
 	<Fact>
+	Public Sub AHostCommandReachesTheHostAndItsReplyTheRequester()
+		Dim scHost As Session = Login()
+		Dim scRequester As Session = Login()
+		Dim sId As String = scHost.dbCreate("ADDRESSBOOK", New dbValues("Name=Test book")).Packet.Value("Id", "")
+		Dim sAnswer As String = ""
+		Dim mrReply As New Threading.ManualResetEvent(False)
+		AddHandler scHost.AsyncEvent, Sub(sCategory, sName, xPacket)
+										  If sName = "" Then scHost.Send(New dbResult("SUCCESS", New dbPacket("Packet", "Answer=42")), xPacket.Value("HostRequestId", ""), xPacket.Value("Command", ""))
+									  End Sub
+		AddHandler scRequester.AsyncMonitor, Sub(sMonitorId, sEvent, xPacket)
+												 If sMonitorId = "h1" And sEvent = "SUCCESS" Then sAnswer = xPacket.Value("Answer", "") : mrReply.Set()
+											 End Sub
+		Assert.True(scHost.dbHost("ADDRESSBOOK", "", New dbHosts(sId & "=")).Success)
+
+		Assert.True(scRequester.dbCommand("ADDRESSBOOK", "Search", New dbPacket("Packet", "Id=" & sId), "h1").Pending)
+
+		Assert.True(mrReply.WaitOne(20000))
+		Assert.Equal("42", sAnswer)
+		scHost.Disconnect()
+		scRequester.Disconnect()
+	End Sub
+
+	<Fact>
 	Public Sub ASessionReconnectsAfterTheServerRestarts()
 		Using oServer As New UCServerProcess
 			Dim scSession As New Session
