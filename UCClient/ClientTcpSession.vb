@@ -43,9 +43,9 @@ ErrorHandler:
 		On Error GoTo ErrorHandler
 
 		' The caller attaches its handlers only after New returns, and a local connect can finish
-		' before that. Wait up to two seconds for them.
+		' before that. Wait up to two seconds for the first of them.
 		Dim i As Integer
-		Do While AsyncEventEvent Is Nothing And i < 200
+		Do While AsyncEventEvent Is Nothing And AsyncResponseEvent Is Nothing And AsyncDataEvent Is Nothing And i < 200
 			System.Threading.Thread.Sleep(10)
 			i += 1
 		Loop
