@@ -11,6 +11,8 @@ Public Class Entities
 	Public Event Updated(ByVal sEntityId As String, ByVal _Entity As Entity, ByVal sChanges As String)
 	Public Event Removed(ByVal sEntityId As String)
 
+	' The Monitor request behind the list, sent again after a reconnect
+	Friend Request As dbPacket
 	Private m_Session As Session
 	Private m_MonitorId As String
 	Private m_RowName As String
@@ -58,6 +60,27 @@ Public Class Entities
 		Next
 		Return Nothing
 	End Function
+
+	''' <summary>
+	''' Brings the list up to date with a fresh copy of its rows, raising the events of the
+	''' differences.
+	''' </summary>
+	Friend Sub Resync(ByVal xRows As XmlElement)
+		Dim sIds As String = ","
+		Dim xEvent As dbPacket
+
+		If xRows Is Nothing Then Exit Sub
+		For Each xNode As XmlNode In xRows.ChildNodes
+			If Not TypeOf xNode Is XmlElement Then Continue For
+			xEvent = New dbPacket("Packet", "Event=UPDATE")
+			xEvent.Append(New dbPacket(CType(xNode, XmlElement)).Clone("Values"))
+			ApplyEvent(xEvent)
+			sIds = sIds & xEvent.Value("Values\Id", "") & ","
+		Next
+		For Each sId As String In Split(GetIDs, ",")
+			If Len(sId) > 0 And InStr(sIds, "," & sId & ",", CompareMethod.Text) = 0 Then ApplyEvent(New dbPacket("Packet", "Event=REMOVE,Id=" & sId))
+		Next
+	End Sub
 
 	Friend Sub ApplyEvent(ByVal Packet As dbPacket)
 		On Error GoTo ErrorHandler

@@ -10,7 +10,8 @@
 ''' - Host commands (Type="Command") are raised as AsyncEvent(General, "", packet); the host answers
 '''   with Send(result, HostRequestId, Command).
 ''' - AutoConnectService logs in, raises CONNECTED, CONNECTIONFAILED or DISCONNECTED, and while
-'''   not connected tries again every 5 seconds.
+'''   not connected tries again every 5 seconds. After a new login the live lists are monitored
+'''   again and brought up to date.
 ''' </summary>
 Public Class Session
 
@@ -141,6 +142,17 @@ ErrorHandler:
 			xPacket.Value("Resource") = m_Resource
 			Result = Request(xPacket, "")
 		End If
+
+		' The server forgot the monitors of the lost session: monitor the live lists again and
+		' bring them up to date.
+		Dim aLists() As Entities
+		SyncLock m_Lists
+			aLists = New List(Of Entities)(m_Lists.Values).ToArray()
+		End SyncLock
+		For Each oList As Entities In aLists
+			Dim ListResult As dbResult = Request(oList.Request, "")
+			If ListResult.Success Then oList.Resync(ListResult.Packet.XmlElement("Entities"))
+		Next
 
 		m_LoggingIn = 0
 		RaiseEvent AsyncEvent(EventCategory.System, EventName.Connected, New dbPacket("Packet"))
@@ -313,13 +325,17 @@ ErrorHandler:
 	End Function
 
 	Public Function dbMonitor(ByVal sEntity As String, ByVal sMonitorId As String, ByVal Filter As dbFilter, ByVal Events As dbEvents, Optional ByVal Fields As dbFields = Nothing, Optional ByVal Options As dbOptions = Nothing) As dbResult
+		Return Request(MonitorRequest(sEntity, sMonitorId, Filter, Events, Fields, Options), "")
+	End Function
+
+	Private Function MonitorRequest(ByVal sEntity As String, ByVal sMonitorId As String, ByVal Filter As dbFilter, ByVal Events As dbEvents, ByVal Fields As dbFields, ByVal Options As dbOptions) As dbPacket
 		Dim xPacket As dbPacket = NewRequest("Monitor", sEntity)
 		xPacket.Value("MonitorId") = sMonitorId
 		xPacket.Append(Filter)
 		xPacket.Append(Events)
 		xPacket.Append(Fields)
 		AppendChildren(xPacket, Options)
-		Return Request(xPacket, "")
+		Return xPacket
 	End Function
 
 	''' <summary>
@@ -341,10 +357,12 @@ ErrorHandler:
 		Dim sMonitorId As String = ""
 		Dim xRows As XmlElement
 		Dim oList As Entities
+		Dim xRequest As dbPacket = Nothing
 
 		If bMonitor Then
 			sMonitorId = "SE-" & System.Threading.Interlocked.Increment(m_LastId)
-			Result = dbMonitor(sEntity, sMonitorId, Filter, Nothing, Fields, New dbOptions("SendValues"))
+			xRequest = MonitorRequest(sEntity, sMonitorId, Filter, Nothing, Fields, New dbOptions("SendValues"))
+			Result = Request(xRequest, "")
 		Else
 			Result = dbGet(sEntity, Filter, Fields)
 		End If
@@ -354,6 +372,7 @@ ErrorHandler:
 		If Not (bMonitor And Result.Success) Then Return New Entities(xRows, sEntity, Nothing, "")
 
 		oList = New Entities(xRows, sEntity, Me, sMonitorId)
+		oList.Request = xRequest
 		SyncLock m_Lists
 			m_Lists(sMonitorId) = oList
 		End SyncLock

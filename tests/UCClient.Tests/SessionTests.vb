@@ -190,7 +190,11 @@ Public Class SessionTests
 			Dim scSession As New Session
 			Dim mrDisconnected As New Threading.ManualResetEvent(False)
 			Dim mrConnected As New Threading.ManualResetEvent(False)
+			Dim mrUpdated As New Threading.ManualResetEvent(False)
 			scSession.AutoConnectService("127.0.0.1:" & oServer.Port, "UCClient Tests", "SVC", "")
+			Dim sId As String = CreateCompany(scSession, "Restart Ltd")
+			Dim oList As Entities = scSession.dbGetEntities("COMPANY", New dbFilter("Id", sId), Nothing, True)
+			AddHandler oList.Updated, Sub(sEntityId, _Entity, sChanges) mrUpdated.Set()
 			AddHandler scSession.AsyncEvent, Sub(sCategory, sName, xPacket)
 												 If sName = "DISCONNECTED" Then mrDisconnected.Set()
 												 If sName = "CONNECTED" Then mrConnected.Set()
@@ -203,6 +207,8 @@ Public Class SessionTests
 
 			Assert.True(mrConnected.WaitOne(60000))
 			Assert.True(scSession.Connected)
+			scSession.dbSet("COMPANY", New dbFilter("Id", sId), New dbValues("DisplayName=Restart Two Ltd"))
+			Assert.True(mrUpdated.WaitOne(20000))
 			scSession.Disconnect()
 		End Using
 	End Sub
