@@ -12,6 +12,8 @@
 ''' - AutoConnectService logs in, raises CONNECTED, CONNECTIONFAILED or DISCONNECTED, and while
 '''   not connected tries again every 5 seconds. After a new login the live lists are monitored
 '''   again and brought up to date.
+''' Replies and events are raised on the link's receive thread, so a handler must not wait for a
+''' reply itself: services hand them to an EventQueue, windows to BeginInvoke.
 ''' </summary>
 Public Class Session
 

@@ -39,6 +39,7 @@ Public Class UCServerProcess
 
 	Public Sub Dispose() Implements IDisposable.Dispose
 		[Stop]()
+		IO.Directory.Delete(m_Folder, True)
 	End Sub
 
 End Class
