@@ -29,8 +29,9 @@ Module TextCommands
             sText = Left(sText, Math.Max(0, InStr(sText, Chr(8)) - 2)) & Mid(sText, InStr(sText, Chr(8)) + 1)
         Loop
         '
-        ' Process according to protocol
+        ' Process according to protocol (a link closed by EXIT or a licence refusal runs nothing more)
         '
+        If Not Msg.m_TcpSession.Connected Then Exit Function
         Select Case Msg.Item("Tag", "", True)
             Case "TELNET"
                 qm = New QueueMessage
@@ -74,7 +75,7 @@ Module TextCommands
                 '
             Case "OAI"
                 If Left(sText, 1) = Chr(135) Then
-                    SendOAI(Msg.m_TcpSession, "RS,0," & Format(Now, "hh:mm,ddMMyy") & ",V07.00,V07.005,3,1,0,3,0")
+                    SendOAI(Msg.m_TcpSession, "RS,0," & Format(Now, "HH:mm,ddMMyy") & ",V07.00,V07.005,3,1,0,3,0")
                     SendOAI(Msg.m_TcpSession, "RD,0,")
                 Else
                     ProcessOAI(Msg.m_TcpSession, sText)
@@ -120,7 +121,7 @@ ErrorHandler:
                 qmSDK.m_TcpSession = Msg.m_TcpSession
                 rSDK = gDefSession.ProcessOther(qmSDK)
                 If rSDK.Result = "SUCCESS" Then
-                    SendOAI(Msg.m_TcpSession, "RS,0," & Format(Now, "hh:mm,ddMMyy") & ",V07.00,V07.005,3,1,0,3,0")
+                    SendOAI(Msg.m_TcpSession, "RS,0," & Format(Now, "HH:mm,ddMMyy") & ",V07.00,V07.005,3,1,0,3,0")
                 Else
                     Msg.m_TcpSession.m_Socket.Close()
                 End If
@@ -136,6 +137,7 @@ ErrorHandler:
                     Queue.EnqueuePacket(StringToPacket("<Packet><Command>Monitor</Command><Entity>Connection</Entity><MonitorId>$#APICONNS-ALL</MonitorId><Fields><All/><Call><All/></Call></Fields></Packet>"), Msg.m_TcpSession, Nothing)
                 Else
                     SendAPI(Msg.m_TcpSession, "REJE{[9]}No license")
+                    Msg.m_TcpSession.m_Socket.Close()
                 End If
                 '
             Case "SMDR"
@@ -491,7 +493,7 @@ ErrorHandler:
                 SendAPI(Session, "RESP{[9]}" & sInvokeId & "{[9]}SUCCESS")
                 '
             Case "TIM"
-                SendAPI(Session, "RESP{[9]}" & sInvokeId & "{[9]}" & Format(Now, "yyyy/MM/dd hh:mm:ss"))
+                SendAPI(Session, "RESP{[9]}" & sInvokeId & "{[9]}" & Format(Now, "yyyy/MM/dd HH:mm:ss"))
                 '
             Case "DIR"
                 rSearch = gDefDevice.ProcessGet(New QueueMessage("<Packet><Filter><ClassType>D" & XmlValue(Left(apiParam(sText, 3) & "E", 1)) & "</ClassType></Filter><Fields><ShortName/><Name/></Fields><Sort><ShortName/></Sort></Packet>"))
@@ -748,6 +750,15 @@ ErrorHandler:
         On Error GoTo ErrorHandler
         '
         If Left(Packet.Value("MonitorId", Nothing), 12) = "$#SMDRCONNS-" Then
+            ' One record per finished connection: its history row is written while it is still live
+            sConnectionId = Packet.Value("Id", Nothing)
+            qsConn = gDefConnection.Cache.GetEntity(sConnectionId)
+            If qsConn Is Nothing Then Exit Sub
+            sDN = Packet.Value("Values\Contact\Tel", Nothing)
+            sSmdr = Format(Packet.Value("Values\Start", Now), "yyyy/MM/dd HH:mm:ss") & "{[9]}" & Packet.Value("Values\DurationTotal", 0) & "{[9]}" & sDN & "{[9]}" & Packet.Value("Values\Direction", "{[-]}") & "{[9]}" & sConnectionId
+            sOldSMDR = qsConn("_LastSmdrSend-" & CType(Session, ServerTcpSession).m_Session.Id, Nothing)
+            If sOldSMDR = sSmdr Then Exit Sub
+            qsConn("_LastSmdrSend-" & CType(Session, ServerTcpSession).m_Session.Id, Nothing) = sSmdr
             SendAPI(Session, sSmdr)
         End If
         '
