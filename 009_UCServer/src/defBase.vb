@@ -99,6 +99,8 @@ Init_error:
         Return ProcessMonitor(Msg)
       Case "COUNT"
         Return ProcessCount(Msg)
+      Case "GETSCHEMA"
+        Return ProcessGetSchema(Msg)
       Case "RELOAD"
         Init((Name))
         Return New Response("SUCCESS")

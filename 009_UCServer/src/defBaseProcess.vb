@@ -340,6 +340,42 @@ ProcessMonitor_error:
 		Resume Next
 	End Function
 
+	' GetSchema: the entity's columns, one <Column> each in <Schema>. A live Call, Connection or
+	' Session has those of the history table Commit writes it to; other live entities the fields
+	' of their cached rows.
+	Public Function ProcessGetSchema(ByRef Msg As QueueMessage) As Response
+		Dim oCols As New Dictionary(Of String, String)
+		Dim xResponse As New dbPacket("Packet")
+		Dim xSchema As dbPacket
+
+		On Error GoTo ProcessGetSchema_error
+		If Storage <> "LIVE" Then
+			oCols = TableColumns(Name)
+		ElseIf InStr(",CALL,CONNECTION,SESSION,ACDSESSION,", "," & Name & ",") > 0 Then
+			oCols = TableColumns(Name & "HISTORY")
+		Else
+			SyncLock Cache.m_Dictionary
+				For Each oEntity As dbEntity In Cache.m_Dictionary.Values
+					For Each xField As dbPacket In oEntity.SubPackets
+						If Left(xField.Name, 1) <> "_" Then oCols(UCase(xField.Name)) = xField.Name
+					Next
+				Next
+			End SyncLock
+		End If
+		If oCols.Count = 0 Then Return New Response("FAILURE", "NOENTITY")
+
+		xSchema = xResponse.SubPacket("Schema", True)
+		For Each sCol As String In oCols.Values
+			xSchema.AppendValues("Column=" & sCol)
+		Next
+		Return New Response("SUCCESS", xResponse)
+		Exit Function
+
+ProcessGetSchema_error:
+		DealError(Err.Description & "  @  ProcessGetSchema")
+		Resume Next
+	End Function
+
 	' Writes a live Call or Connection into its history table (CallHistory, ConnectionHistory).
 	Public Sub Commit(ByVal oEntity As dbEntity)
 		On Error GoTo Commit_error

@@ -102,6 +102,19 @@ Public Class SessionTests
 	End Sub
 
 	<Fact>
+	Public Sub GetSchemaListsTheColumnsOfASqlAndALiveTable()
+		Dim scSession As Session = Login()
+
+		Dim Result As dbResult = scSession.GetSchema("", "Device")
+
+		Assert.True(Result.Success, Result.ErrorCode)
+		Assert.Equal("Id", Result.Packet.SubPacket("Schema\#0").InnerText)
+		Assert.Contains("<Column>ShortName</Column>", Result.Packet.SubPacket("Schema").OuterXml)
+		Assert.Contains("<Column>CallerContactId</Column>", scSession.GetSchema("", "Call").Packet.SubPacket("Schema").OuterXml)
+		scSession.Disconnect()
+	End Sub
+
+	<Fact>
 	Public Sub GetWithARequestIdRepliesThroughAsyncMonitor()
 		Dim scSession As Session = Login()
 		Dim sId As String = CreateCompany(scSession, "Async Ltd")
