@@ -169,6 +169,29 @@ L1:
     End Sub
 
     ''' <summary>
+    ''' A connection that a host sets or adds in a live state (one not empty, UNKNOWN, DISCONNECTED,
+    ''' COMPLETED or CLEARED) is _Valid, and so is its call: EventRemove then keeps both in history.
+    ''' </summary>
+    Public Overrides Sub ProcessCustom(sCommand As String, ByRef Msg As QueueMessage)
+
+        On Error GoTo L0
+        GoTo L1
+L0:     DealError(Err.Description & "  @  defLiveConnection.ProcessCustom")
+        Resume Next
+L1:
+
+        Dim entConn As dbEntity = Nothing
+        If sCommand = "SET" Or sCommand = "CREATE" Then entConn = Cache.GetItem(Msg.Packet.Id)
+        If entConn IsNot Nothing AndAlso InStr(",,UNKNOWN,DISCONNECTED,COMPLETED,CLEARED,", "," & UCase(entConn.State) & ",") = 0 Then
+            entConn.Value("_Valid") = "1"
+            Dim entCall As dbEntity = gDefCall.Cache.GetItem(entConn.Value("CallId"))
+            If entCall IsNot Nothing Then entCall.Value("_Valid") = "1"
+        End If
+        MyBase.ProcessCustom(sCommand, Msg)
+
+    End Sub
+
+    ''' <summary>
     ''' Does nothing when no address books are cached. Otherwise it asks them, via SEARCHTEL, to
     ''' search the number for this contact.
     ''' </summary>

@@ -65,7 +65,7 @@ Public Class TextLinksTests
 	Public Sub SmdrWritesRecordWhenConnectionIsRemoved()
 		Using s As New Net.Sockets.TcpClient("127.0.0.1", m_Server.Port + 8), c = m_Server.Connect()
 			Assert.Equal("Unified Communications SMDR output" & vbCrLf, ReadTo(s, vbCrLf))
-			Dim sConn As String = c.Request("<Packet><Command>Create</Command><Entity>Connection</Entity><RequestId>1</RequestId><Values><Contact><Tel>320</Tel></Contact><Direction>O</Direction><Start Type=""Date"">2026/12/15 09:30:00</Start><_Valid>1</_Valid></Values></Packet>").Value("Id", "")
+			Dim sConn As String = c.Request("<Packet><Command>Create</Command><Entity>Connection</Entity><RequestId>1</RequestId><Values><Contact><Tel>320</Tel></Contact><Direction>O</Direction><Start Type=""Date"">2026/12/15 09:30:00</Start><State>CONNECTED</State></Values></Packet>").Value("Id", "")
 			c.Send("<Packet><Event>Remove</Event><Entity>Connection</Entity><Id>" & sConn & "</Id></Packet>")
 			Dim aRecord() As String = ReadTo(s, vbCrLf).Split(vbTab)
 			Assert.Equal({"2026/12/15 09:30:00", "320", "O", sConn & vbCrLf}, {aRecord(1), aRecord(3), aRecord(4), aRecord(5)})
