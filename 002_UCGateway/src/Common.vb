@@ -615,7 +615,7 @@ L0: DealError(Err.Description & "  @  Common.CreateNetObjectFrom") : Resume Next
 L1:
 
     If Not System.IO.File.Exists(sAssembly) Then Return Nothing
-    Dim a As [Reflection].Assembly = [Reflection].Assembly.LoadFile(sAssembly)
+    Dim a As [Reflection].Assembly = [Reflection].Assembly.LoadFile(System.IO.Path.GetFullPath(sAssembly))
     On Error Resume Next
     Return a.CreateInstance(sClass, True)
 
