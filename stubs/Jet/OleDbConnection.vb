@@ -30,6 +30,11 @@ Namespace Global.System.Data.OleDb
             Db = oDb
         End Sub
 
+        Public Sub Close()
+            If Db IsNot Nothing Then Db.Dispose()
+            Db = Nothing
+        End Sub
+
         ''' <summary>
         ''' The file named by the "Data Source" key. The other keys (Provider, the Jet password)
         ''' have nothing to do on a plain script.

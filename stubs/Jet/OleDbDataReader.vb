@@ -73,9 +73,9 @@ Namespace Global.System.Data.OleDb
             End Get
         End Property
 
+        ' Past the last row: Read gives False from now on.
         Public Sub Close()
-            m_Rows.Clear()
-            m_Row = -1
+            m_Row = m_Rows.Count
         End Sub
 
     End Class
