@@ -1,0 +1,104 @@
+' A server on a free port with a new database folder, an ADDRESSBOOK row for the Access plug-in on
+' the shipped Contacts.mdb, and UCDirectory started as a user does: mono, -debug, its window
+Public Class DirectoryFixture
+    Implements IDisposable
+
+    Public Client As New Session
+    Public AddressBookId As String
+    Private Server, Directory, Xvfb As Process
+    Private ReadOnly Here As String = IO.Path.GetDirectoryName(GetType(DirectoryFixture).Assembly.Location)
+
+    Public Sub New()
+        Dim iPort As Integer = 30000 + New Random().Next(0, 3000) * 10
+        Server = Start(Exe("009_UCServer", "UCServer.exe"), "-debug -Port=" & iPort & " -DbInstance=" & IO.Path.Combine(IO.Path.GetTempPath(), "ucdir" & iPort))
+        WaitFor(Function() Client.AutoConnectService("127.0.0.1:" & iPort, "Tests", "SVC", "").Success, 60)
+        AddressBookId = Create("Contacts", Exe("008_UCDirectory", "addinAccess.dll"))
+        Dim sDisplay As String = Environment.GetEnvironmentVariable("DISPLAY")
+        If Len(sDisplay) = 0 Then
+            sDisplay = ":" & New Random().Next(100, 900)
+            Xvfb = Process.Start("Xvfb", sDisplay & " -nolisten tcp")
+        End If
+        Directory = Start(Exe("008_UCDirectory", "UCDirectory.exe"), "-debug -Server=127.0.0.1 -Port=" & iPort, sDisplay)
+    End Sub
+
+    ' An ADDRESSBOOK row for addinAccess.Access in the plug-in file given, on Contacts.mdb
+    Public Function Create(ByVal sName As String, ByVal sPlugin As String) As String
+        Return Client.dbCreate("ADDRESSBOOK", New dbValues("Name=" & sName & ",ShortName=addinAccess.Access,Filename=" & sPlugin & ",Database=" & Exe("008_UCDirectory", "Contacts.mdb"))).Packet.Value("Id")
+    End Function
+
+    Public Function State(ByVal sId As String) As String
+        Return Client.dbGet("ADDRESSBOOK", New dbFilter("Id", sId)).FirstEntity.Value("State")
+    End Function
+
+    ' <root>/<part>/src/bin/<configuration of this run>/net48/<name>
+    Public Function Exe(ByVal sPart As String, ByVal sName As String) As String
+        Dim sRoot As String = Here
+        Do Until IO.File.Exists(IO.Path.Combine(sRoot, "Directory.Build.props"))
+            sRoot = IO.Path.GetDirectoryName(sRoot)
+        Loop
+        Return IO.Path.Combine(sRoot, sPart, "src", "bin", IO.Path.GetFileName(IO.Path.GetDirectoryName(Here)), "net48", sName)
+    End Function
+
+    Private Function Start(ByVal sExe As String, ByVal sArgs As String, Optional ByVal sDisplay As String = Nothing) As Process
+        Dim si As New ProcessStartInfo("mono", """" & sExe & """ " & sArgs)
+        si.UseShellExecute = False
+        si.WorkingDirectory = IO.Path.GetDirectoryName(sExe)
+        si.EnvironmentVariables("MONO_IOMAP") = "all"
+        If sDisplay IsNot Nothing Then si.EnvironmentVariables("DISPLAY") = sDisplay
+        Return Process.Start(si)
+    End Function
+
+    Public Shared Function WaitFor(ByVal f As Func(Of Boolean), Optional ByVal iSeconds As Integer = 30) As Boolean
+        For i As Integer = 1 To iSeconds * 4
+            If f() Then Return True
+            Thread.Sleep(250)
+        Next
+        Return False
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each p As Process In New Process() {Directory, Server, Xvfb}
+            If p IsNot Nothing AndAlso Not p.HasExited Then p.Kill()
+        Next
+    End Sub
+
+End Class
+
+Public Class DirectoryTests
+    Implements IClassFixture(Of DirectoryFixture)
+
+    Private F As DirectoryFixture
+
+    Public Sub New(ByVal Fixture As DirectoryFixture)
+        F = Fixture
+    End Sub
+
+    <Fact>
+    Public Sub AddressBookRowGetsLoaded()
+        Assert.True(DirectoryFixture.WaitFor(Function() F.State(F.AddressBookId) = "LOADED"), "State " & F.State(F.AddressBookId))
+    End Sub
+
+    <Fact>
+    Public Sub SearchTelReturnsTheContactThroughTheServer()
+        Assert.True(DirectoryFixture.WaitFor(Function() F.State(F.AddressBookId) = "LOADED"))
+        ' Phone1 "+44 20 7946 0001" in Contacts.mdb
+        Dim r As dbResult = F.Client.dbCommand("ADDRESSBOOK", "SEARCHTEL", New dbPacket("Packet", "Tel=442079460001"))
+        Assert.True(r.Success, r.ErrorCode)
+        Assert.Equal("Jane Smith", r.FirstEntity.Value("Contact"))
+    End Sub
+
+    <Fact>
+    Public Sub MissingPluginFileGivesFailed()
+        ' Added while UCDirectory runs, so it arrives through the monitor; removed again so that
+        ' searches reach only the loaded address book
+        Dim sId As String = F.Create("Missing", F.Exe("008_UCDirectory", "missing.dll"))
+        Try
+            Assert.True(DirectoryFixture.WaitFor(Function() F.State(sId) = "FAILED"), "State " & F.State(sId))
+        Finally
+            Dim xDelete As New dbPacket("Packet", "")
+            xDelete.Append(New dbFilter("Id", sId))
+            F.Client.dbCommand("ADDRESSBOOK", "Delete", xDelete)
+        End Try
+    End Sub
+
+End Class
