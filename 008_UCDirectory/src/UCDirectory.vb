@@ -99,14 +99,13 @@ PROC_ERR:
             Case "HOST"
                 xResult = HostEvent(CStr(pEvent.Value("Command")), pEvent)
 
-                ' Every other host command is answered with its result, keyed by the caller's
-                ' HostRequestId.
-                Select Case UCase(pEvent.Value("Command"))
-                    Case "SET", "CREATE", "DELETE"
-
-                    Case Else
-                        scSession.Send(xResult, CStr(pEvent.Value("HostRequestId")), CStr(pEvent.Value("Command")))
-                End Select
+                ' Only the commands the host runs are answered, keyed by the caller's HostRequestId.
+                ' The server also passes each Get, Set, Create, Delete and Monitor of the rows on to
+                ' their hosts (PREGET, PRESET, SET, ...); these are notices, and an answer would
+                ' take the place of the server's own reply to the caller.
+                If xResult IsNot Nothing Then
+                    scSession.Send(xResult, CStr(pEvent.Value("HostRequestId")), CStr(pEvent.Value("Command")))
+                End If
 
             Case "MONITOR"
                 MonitorEvent(CStr(pEvent.Value("MonitorId")), CStr(pEvent.Value("Command")), pEvent)
@@ -268,6 +267,7 @@ PROC_ERR:
     ''' <summary>
     ''' Runs a command that the server passes on to the host of an ADDRESSBOOK row. SEARCHTEL
     ''' searches the row's address book for the packet's Tel and shows the search in the window.
+    ''' Any other command gives Nothing, and so no answer.
     ''' </summary>
     Private Function HostEvent(ByVal sCmd As String, ByVal xPacket As UCClient.dbPacket) As UCClient.dbResult
         On Error GoTo PROC_ERR
@@ -282,17 +282,14 @@ PROC_ERR:
 
         Select Case UCase(xPacket.Value("Entity"))
             Case "ADDRESSBOOK"
-                If Not Directories.TryGetValue(CStr(xPacket.Value("Id")), oHost) Then
-                    Return New dbResult("FAILURE", "NOENTITY")
-                End If
-
                 Select Case UCase(sCmd)
                     Case "SEARCHTEL"
+                        If Not Directories.TryGetValue(CStr(xPacket.Value("Id")), oHost) Then
+                            Return New dbResult("FAILURE", "NOENTITY")
+                        End If
+
                         xResult = oHost.Search(xPacket)
                         If gfrmDebug IsNot Nothing Then gfrmDebug.AddSearch(xPacket, xResult)
-
-                    Case Else
-                        xResult = New dbResult("FAILURE", "COMMANDNOTSUPPORTED")
 
                 End Select
 

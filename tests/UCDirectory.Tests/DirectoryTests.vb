@@ -6,7 +6,7 @@ Public Class DirectoryFixture
     Public Client As New Session
     Public AddressBookId As String
     Private Server, Directory, Xvfb As Process
-    Private ReadOnly Here As String = IO.Path.GetDirectoryName(GetType(DirectoryFixture).Assembly.Location)
+    Private ReadOnly Here As String = IO.Path.GetDirectoryName(New Uri(GetType(DirectoryFixture).Assembly.CodeBase).LocalPath)
 
     Public Sub New()
         Dim iPort As Integer = 30000 + New Random().Next(0, 3000) * 10
@@ -81,24 +81,26 @@ Public Class DirectoryTests
     <Fact>
     Public Sub SearchTelReturnsTheContactThroughTheServer()
         Assert.True(DirectoryFixture.WaitFor(Function() F.State(F.AddressBookId) = "LOADED"))
+        ' The server answers PENDING at once and passes on the host's answer later, both under the
+        ' request's own id
+        Dim xAnswer As dbPacket = Nothing
+        Dim h As Delegate_Monitor = Sub(sId As String, sEvent As String, x As dbPacket)
+                                        If sId = "Search1" AndAlso sEvent <> "PENDING" Then xAnswer = x
+                                    End Sub
+        AddHandler F.Client.AsyncMonitor, h
         ' Phone1 "+44 20 7946 0001" in Contacts.mdb
-        Dim r As dbResult = F.Client.dbCommand("ADDRESSBOOK", "SEARCHTEL", New dbPacket("Packet", "Tel=442079460001"))
-        Assert.True(r.Success, r.ErrorCode)
-        Assert.Equal("Jane Smith", r.FirstEntity.Value("Contact"))
+        F.Client.dbCommand("ADDRESSBOOK", "SEARCHTEL", New dbPacket("Packet", "Id=" & F.AddressBookId & ",Tel=442079460001"), "Search1")
+        Assert.True(DirectoryFixture.WaitFor(Function() xAnswer IsNot Nothing))
+        RemoveHandler F.Client.AsyncMonitor, h
+        Assert.Equal("SUCCESS", xAnswer.Value("Result"))
+        Assert.Equal("Jane Smith", New dbResult(xAnswer).FirstEntity.Value("Contact"))
     End Sub
 
     <Fact>
     Public Sub MissingPluginFileGivesFailed()
-        ' Added while UCDirectory runs, so it arrives through the monitor; removed again so that
-        ' searches reach only the loaded address book
+        ' Added while UCDirectory runs, so it arrives through the monitor
         Dim sId As String = F.Create("Missing", F.Exe("008_UCDirectory", "missing.dll"))
-        Try
-            Assert.True(DirectoryFixture.WaitFor(Function() F.State(sId) = "FAILED"), "State " & F.State(sId))
-        Finally
-            Dim xDelete As New dbPacket("Packet", "")
-            xDelete.Append(New dbFilter("Id", sId))
-            F.Client.dbCommand("ADDRESSBOOK", "Delete", xDelete)
-        End Try
+        Assert.True(DirectoryFixture.WaitFor(Function() F.State(sId) = "FAILED"), "State " & F.State(sId))
     End Sub
 
 End Class
