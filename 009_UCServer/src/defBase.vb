@@ -126,7 +126,7 @@ ProcessMessage_error:
     Dim oPacket As dbPacket
 
     On Error GoTo ProcessCount_error
-    oPacket = New dbPacket
+    oPacket = New dbPacket("Packet")
     If (Storage = "LIVE") Then
       dwCount = GetEntities(Msg.SubPacket("Filter")).Count
     Else
@@ -576,7 +576,7 @@ ProcessDelete_fillerror:
     If (Len(sOldId) = 0) Then Return New Response("FAILURE", "MISSINGPARAMETER")
 
     xEntity = GetEntity((sOldId))
-    oXEntity = xEntity.Clone("Values")
+    oXEntity = CType(xEntity, dbPacket).Clone("Values")
 
     oXEntity.value("Id", Nothing) = ""
     oXEntity.value("ShortName", Nothing) = ""
