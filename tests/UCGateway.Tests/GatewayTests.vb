@@ -1,0 +1,148 @@
+' A server on free ports with its own database, devices 101 and 102 (101 hosted by Admin), and the gateway's
+' session logged in without a licence (NOPERMISSION), which starts its SIP listener on SipPort.
+Public Class GatewayFixture
+    Implements IDisposable
+
+    Public Const Ns As String = "http://www.ecma-international.org/standards/ecma-323/csta/ed3"
+    Public Port As Integer
+    Public SipPort As Integer
+    Public Admin As New Session
+    Public Device101 As String
+    Public Device102 As String
+    Public LoginResult As dbResult
+    Private m_Procs As New List(Of Process)
+
+    Public Sub New()
+        Dim rnd As New Random
+        ' frmDebug is built when the gateway's module loads, so it needs a display.
+        If Len(Environment.GetEnvironmentVariable("DISPLAY")) = 0 Then
+            Dim d As Integer = rnd.Next(300, 900)
+            m_Procs.Add(Process.Start("Xvfb", ":" & d))
+            Environment.SetEnvironmentVariable("DISPLAY", ":" & d)
+            Threading.Thread.Sleep(1500)
+        End If
+        Port = 30000 + rnd.Next(0, 2500) * 10
+        SipPort = Port + 6
+
+        Dim sDir As String = AppDomain.CurrentDomain.BaseDirectory.Replace("tests/UCGateway.Tests", "009_UCServer/src")
+        Dim psi As New ProcessStartInfo("mono", "UCServer.exe -debug -Port=" & Port & " -DbInstance=" & IO.Path.Combine(IO.Path.GetTempPath, "ucgw" & Port))
+        psi.WorkingDirectory = sDir
+        psi.UseShellExecute = False
+        psi.RedirectStandardInput = True
+        psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        m_Procs.Add(Process.Start(psi))
+
+        For i As Integer = 1 To 60
+            If Admin.AutoConnectService("127.0.0.1:" & Port, "Test", "SVC", "").Success Then Exit For
+            Threading.Thread.Sleep(1000)
+        Next
+        Device101 = Admin.dbCreate("DEVICE", New dbValues("ShortName=101,Name=Ext 101,ClassType=DE")).Packet("Id")
+        Device102 = Admin.dbCreate("DEVICE", New dbValues("ShortName=102,Name=Ext 102,ClassType=DE")).Packet("Id")
+        Admin.dbHost("DEVICE", "", New dbHosts(Device101 & "=H101," & Device102 & "=H102"))
+
+        gConfig = New dbPacket("SystemPage")
+        gConfig("TcpPort") = SipPort
+        scSession = New Session
+        LoginResult = scSession.AutoConnectService("127.0.0.1:" & Port, "UCGateway", "SVC", "OCS")
+        gDevices = scSession.dbGetEntities("DEVICE", Nothing, New dbFields("Id,ShortName,Name,ForwardState,Equipment\LocationAreaId"), True)
+        Threading.Thread.Sleep(1000)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Signalling.UninitializeGateway()
+        For Each p As Process In m_Procs
+            p.Kill()
+        Next
+    End Sub
+
+    ' Writes a SIP request of dialog sCallId (from tag "t1") with a CSTA body.
+    Public Shared Sub SendSip(ByVal c As Net.Sockets.TcpClient, ByVal sCallId As String, ByVal sMethod As String, ByVal sBody As String, ByVal iCSeq As Integer, Optional ByVal sToTag As String = "")
+        Dim b As Byte() = Text.Encoding.UTF8.GetBytes(sBody)
+        Dim s As String = sMethod & " sip:rcc@localhost SIP/2.0" & vbCrLf & "Via: SIP/2.0/TCP 127.0.0.1;branch=z9hG4bK" & iCSeq & vbCrLf &
+            "From: <sip:ocs@test>;tag=t1" & vbCrLf & "To: <sip:rcc@localhost>" & sToTag & vbCrLf & "Call-ID: " & sCallId & vbCrLf &
+            "CSeq: " & iCSeq & " " & sMethod & vbCrLf & "Content-Type: application/csta+xml" & vbCrLf & "Content-Length: " & b.Length & vbCrLf & vbCrLf
+        c.GetStream.Write(Text.Encoding.UTF8.GetBytes(s), 0, Len(s))
+        c.GetStream.Write(b, 0, b.Length)
+    End Sub
+
+    ' What arrives until sUntil is seen (or 10 s pass).
+    Public Shared Function ReadSip(ByVal c As Net.Sockets.TcpClient, ByVal sUntil As String) As String
+        Dim sText As String = ""
+        Dim b(65535) As Byte
+        c.ReceiveTimeout = 10000
+        Do While InStr(sText, sUntil) = 0
+            sText &= Text.Encoding.UTF8.GetString(b, 0, c.GetStream.Read(b, 0, b.Length))
+        Loop
+        Return sText
+    End Function
+End Class
+
+Public Class GatewayTests
+    Implements IClassFixture(Of GatewayFixture)
+
+    Private F As GatewayFixture
+
+    Public Sub New(ByVal fixture As GatewayFixture)
+        F = fixture
+    End Sub
+
+    <Fact>
+    Public Sub InviteForKnownDeviceIsDisabledWithoutLicence()
+        Assert.Equal("NOPERMISSION", F.LoginResult.ErrorCode)
+        Using c As New Net.Sockets.TcpClient("127.0.0.1", F.SipPort)
+            GatewayFixture.SendSip(c, "c1", "INVITE", "<RequestSystemStatus xmlns='" & GatewayFixture.Ns & "'><extensions><privateData><private>tel:101</private></privateData></extensions></RequestSystemStatus>", 1)
+            Dim r As String = GatewayFixture.ReadSip(c, "</RequestSystemStatusResponse>")
+            Assert.Contains("SIP/2.0 200 OK", r)
+            Assert.Contains("<systemStatus>disabled</systemStatus>", r)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub MonitorStartFillsSessionDevices()
+        Dim s As New ocsSession(Nothing)
+        Dim r As String = ProcessSipMessage("<MonitorStart xmlns='" & GatewayFixture.Ns & "'><monitorObject><deviceObject>tel:101;ext=101</deviceObject></monitorObject></MonitorStart>", s)
+        Assert.Contains("<monitorCrossRefID>101</monitorCrossRefID>", r)
+        Assert.Equal(",101,", s.Devices)
+        Assert.Equal("tel:101;ext=101", GetDeviceContext("101"))
+        Assert.Contains("CSTAErrorCode", ProcessSipMessage("<MonitorStart><monitorObject><deviceObject>tel:999</deviceObject></monitorObject></MonitorStart>", s))
+    End Sub
+
+    <Fact>
+    Public Sub UnknownRequestGetsCstaError()
+        Assert.Contains("<CSTAErrorCode", ProcessSipMessage("<SingleStepTransferCall xmlns='" & GatewayFixture.Ns & "'/>", Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub MakeCallReachesServerAndHost()
+        Dim got As dbPacket = Nothing
+        Dim ev As New Threading.ManualResetEvent(False)
+        AddHandler F.Admin.AsyncEvent, Sub(c As String, n As String, p As dbPacket)
+                                           If p("Command") = "MakeCall" Then got = p : ev.Set()
+                                       End Sub
+        Dim r As String = ProcessSipMessage("<MakeCall xmlns='" & GatewayFixture.Ns & "'><callingDevice>tel:101</callingDevice><calledDirectoryNumber>tel:102</calledDirectoryNumber></MakeCall>", Nothing)
+        Assert.Contains("<MakeCallResponse", r)
+        Assert.True(ev.WaitOne(10000))
+        Assert.Equal("102", CStr(got("Destination")))
+        Assert.Contains("<callID>" & CStr(got("NewConnectionId")) & "</callID>", r)
+    End Sub
+
+    <Fact>
+    Public Sub ConnectionStateChangeAndForwardingReachTheWire()
+        Using c As New Net.Sockets.TcpClient("127.0.0.1", F.SipPort)
+            GatewayFixture.SendSip(c, "c2", "INVITE", "<RequestSystemStatus xmlns='" & GatewayFixture.Ns & "'/>", 1)
+            Dim sTag As String = Text.RegularExpressions.Regex.Match(GatewayFixture.ReadSip(c, "</RequestSystemStatusResponse>"), "To: <sip:rcc@localhost>(;tag=\w+)").Groups(1).Value
+            GatewayFixture.SendSip(c, "c2", "ACK", "", 1, sTag)
+            GatewayFixture.SendSip(c, "c2", "INFO", "<MonitorStart xmlns='" & GatewayFixture.Ns & "'><monitorObject><deviceObject>tel:102</deviceObject></monitorObject></MonitorStart>", 2, sTag)
+            Assert.Contains("<monitorCrossRefID>102</monitorCrossRefID>", GatewayFixture.ReadSip(c, "</MonitorStartResponse>"))
+
+            ' The host reports a ringing connection on 102: the session gets a DeliveredEvent as INFO.
+            F.Admin.Send("<Packet><Event>UPDATE</Event><Entity>CONNECTION</Entity><HostId>N102</HostId><Values><DeviceId>" & F.Device102 & "</DeviceId><State>RINGING</State></Values></Packet>")
+            Dim r As String = GatewayFixture.ReadSip(c, "</DeliveredEvent>")
+            Assert.Contains("INFO sip:", r)
+            Assert.Contains("<monitorCrossRefID>102</monitorCrossRefID>", r)
+
+            F.Admin.dbSet("DEVICE", New dbFilter("Id", F.Device102), New dbValues("ForwardState=205"))
+            Assert.Contains("<forwardTo>tel:205</forwardTo>", GatewayFixture.ReadSip(c, "</ForwardingEvent>"))
+        End Using
+    End Sub
+End Class
