@@ -13,14 +13,8 @@ Public Class GatewayFixture
     Private m_Procs As New List(Of Process)
 
     Public Sub New()
+        ' frmDebug is built when the gateway's module loads, so this runs under xvfb-run (as test.sh does).
         Dim rnd As New Random
-        ' frmDebug is built when the gateway's module loads, so it needs a display.
-        If Len(Environment.GetEnvironmentVariable("DISPLAY")) = 0 Then
-            Dim d As Integer = rnd.Next(300, 900)
-            m_Procs.Add(Process.Start("Xvfb", ":" & d))
-            Environment.SetEnvironmentVariable("DISPLAY", ":" & d)
-            Threading.Thread.Sleep(1500)
-        End If
         Port = 30000 + rnd.Next(0, 2500) * 10
         SipPort = Port + 6
 
@@ -45,7 +39,16 @@ Public Class GatewayFixture
         scSession = New Session
         LoginResult = scSession.AutoConnectService("127.0.0.1:" & Port, "UCGateway", "SVC", "OCS")
         gDevices = scSession.dbGetEntities("DEVICE", Nothing, New dbFields("Id,ShortName,Name,ForwardState,Equipment\LocationAreaId"), True)
-        Threading.Thread.Sleep(1000)
+        ' CONNECTED starts the SIP listener through the gateway's queue.
+        For i As Integer = 1 To 50
+            Try
+                Using c As New Net.Sockets.TcpClient("127.0.0.1", SipPort)
+                End Using
+                Exit For
+            Catch
+                Threading.Thread.Sleep(200)
+            End Try
+        Next
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -140,6 +143,12 @@ Public Class GatewayTests
             Dim r As String = GatewayFixture.ReadSip(c, "</DeliveredEvent>")
             Assert.Contains("INFO sip:", r)
             Assert.Contains("<monitorCrossRefID>102</monitorCrossRefID>", r)
+            F.Admin.Send("<Packet><Event>UPDATE</Event><Entity>CONNECTION</Entity><HostId>N102</HostId><Values><DeviceId>" & F.Device102 & "</DeviceId><State>HELD</State></Values></Packet>")
+            Assert.Contains("<HeldEvent", GatewayFixture.ReadSip(c, "</HeldEvent>"))
+            F.Admin.Send("<Packet><Event>UPDATE</Event><Entity>CONNECTION</Entity><HostId>N102</HostId><Values><DeviceId>" & F.Device102 & "</DeviceId><State>CONNECTED</State></Values></Packet>")
+            Assert.Contains("<RetrievedEvent", GatewayFixture.ReadSip(c, "</RetrievedEvent>"))
+            F.Admin.Send("<Packet><Event>REMOVE</Event><Entity>CONNECTION</Entity><Id>" & Text.RegularExpressions.Regex.Match(r, "<callID>([^<]+)").Groups(1).Value & "</Id></Packet>")
+            Assert.Contains("<ConnectionClearedEvent", GatewayFixture.ReadSip(c, "</ConnectionClearedEvent>"))
 
             F.Admin.dbSet("DEVICE", New dbFilter("Id", F.Device102), New dbValues("ForwardState=205"))
             Assert.Contains("<forwardTo>tel:205</forwardTo>", GatewayFixture.ReadSip(c, "</ForwardingEvent>"))
