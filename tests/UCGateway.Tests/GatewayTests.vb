@@ -10,7 +10,8 @@ Public Class GatewayFixture
     Public Device101 As String
     Public Device102 As String
     Public LoginResult As dbResult
-    Private m_Procs As New List(Of Process)
+    Private m_Server As Process
+    Private Folder As String = IO.Path.Combine(IO.Path.GetTempPath, "ucgw" & Guid.NewGuid.ToString("N"))
 
     Public Sub New()
         ' frmDebug is built when the gateway's module loads, so this runs under xvfb-run (as test.sh does).
@@ -19,12 +20,12 @@ Public Class GatewayFixture
         SipPort = Port + 6
 
         Dim sDir As String = AppDomain.CurrentDomain.BaseDirectory.Replace("tests/UCGateway.Tests", "009_UCServer/src")
-        Dim psi As New ProcessStartInfo("mono", "UCServer.exe -debug -Port=" & Port & " -DbInstance=" & IO.Path.Combine(IO.Path.GetTempPath, "ucgw" & Port))
+        Dim psi As New ProcessStartInfo("mono", "UCServer.exe -debug -Port=" & Port & " -DbInstance=" & Folder)
         psi.WorkingDirectory = sDir
         psi.UseShellExecute = False
         psi.RedirectStandardInput = True
         psi.EnvironmentVariables("MONO_IOMAP") = "all"
-        m_Procs.Add(Process.Start(psi))
+        m_Server = Process.Start(psi)
 
         For i As Integer = 1 To 60
             If Admin.AutoConnectService("127.0.0.1:" & Port, "Test", "SVC", "").Success Then Exit For
@@ -53,9 +54,9 @@ Public Class GatewayFixture
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Signalling.UninitializeGateway()
-        For Each p As Process In m_Procs
-            p.Kill()
-        Next
+        m_Server.Kill()
+        m_Server.WaitForExit(5000)
+        IO.Directory.Delete(Folder, True)
     End Sub
 
     ' Writes a SIP request of dialog sCallId (from tag "t1") with a CSTA body.
