@@ -34,6 +34,7 @@ Public Class GatewayFixture
         Device101 = Admin.dbCreate("DEVICE", New dbValues("ShortName=101,Name=Ext 101,ClassType=DE")).Packet("Id")
         Device102 = Admin.dbCreate("DEVICE", New dbValues("ShortName=102,Name=Ext 102,ClassType=DE")).Packet("Id")
         Admin.dbHost("DEVICE", "", New dbHosts(Device101 & "=H101," & Device102 & "=H102"))
+        Admin.dbCreate("SYSTEMPAGE", New dbValues("Id=OCS,Name=OCS"))
 
         gConfig = New dbPacket("SystemPage")
         gConfig("TcpPort") = SipPort
@@ -98,6 +99,7 @@ Public Class GatewayTests
             Dim r As String = GatewayFixture.ReadSip(c, "</RequestSystemStatusResponse>")
             Assert.Contains("SIP/2.0 200 OK", r)
             Assert.Contains("<systemStatus>disabled</systemStatus>", r)
+            Assert.Equal("Rejected: 101", CStr(F.Admin.dbGet("SYSTEMPAGE", New dbFilter("Id", "OCS")).FirstEntity("Text")))
         End Using
     End Sub
 
