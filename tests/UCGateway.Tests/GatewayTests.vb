@@ -1,5 +1,6 @@
-' A server on free ports with its own database, devices 101 and 102 (101 hosted by Admin), and the gateway's
-' session logged in without a licence (NOPERMISSION), which starts its SIP listener on SipPort.
+' A server on random ports with its own database, devices 101 and 102 hosted by Admin, and the gateway's
+' session logged in without a licence (NOPERMISSION), which starts its SIP listener on SipPort. The device
+' list, which Initialize loads only when licensed, is loaded here for the tests behind the licence check.
 Public Class GatewayFixture
     Implements IDisposable
 
