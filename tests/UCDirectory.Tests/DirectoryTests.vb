@@ -6,11 +6,12 @@ Public Class DirectoryFixture
     Public Client As New Session
     Public AddressBookId As String
     Private Server, Directory, Xvfb As Process
+    Private ReadOnly Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "ucdir" & Guid.NewGuid().ToString("N"))
     Private ReadOnly Here As String = IO.Path.GetDirectoryName(New Uri(GetType(DirectoryFixture).Assembly.CodeBase).LocalPath)
 
     Public Sub New()
         Dim iPort As Integer = 30000 + New Random().Next(0, 3000) * 10
-        Server = Start(Exe("009_UCServer", "UCServer.exe"), "-debug -Port=" & iPort & " -DbInstance=" & IO.Path.Combine(IO.Path.GetTempPath(), "ucdir" & iPort))
+        Server = Start(Exe("009_UCServer", "UCServer.exe"), "-debug -Port=" & iPort & " -DbInstance=" & Folder)
         WaitFor(Function() Client.AutoConnectService("127.0.0.1:" & iPort, "Tests", "SVC", "").Success, 60)
         AddressBookId = Create("Contacts", Exe("008_UCDirectory", "addinAccess.dll"))
         Dim sDisplay As String = Environment.GetEnvironmentVariable("DISPLAY")
@@ -60,6 +61,8 @@ Public Class DirectoryFixture
         For Each p As Process In New Process() {Directory, Server, Xvfb}
             If p IsNot Nothing AndAlso Not p.HasExited Then p.Kill()
         Next
+        Server.WaitForExit(5000)
+        If IO.Directory.Exists(Folder) Then IO.Directory.Delete(Folder, True)
     End Sub
 
 End Class
