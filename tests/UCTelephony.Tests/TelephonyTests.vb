@@ -80,6 +80,7 @@ Public Class TelephonyTests
         F.Client.dbCommand("CONNECTION", "Hangup", New dbPacket("Packet", "Id=" & sConn))
         Assert.True(WaitFor(Function() F.Rows("CONNECTION", New dbFilter("CallId", sCall)).Count = 0 And F.Rows("CALL", New dbFilter("Id", sCall)).Count = 0))
         Assert.Single(F.Rows("CALLHISTORY", New dbFilter("Id", sCall)))
+        Assert.Equal(2, F.Rows("CONNECTIONHISTORY", New dbFilter("CallHistoryId", sCall)).Count)
     End Sub
 
     <Fact>
