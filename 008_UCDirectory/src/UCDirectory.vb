@@ -1,5 +1,3 @@
-Option Explicit On
-
 Module UCDirectory
     ' Globals
     Public WithEvents scSession As Session

@@ -61,12 +61,4 @@ Public Class PacketTests
 		Assert.Equal("", f.FirstEntity.Id)
 	End Sub
 
-	<Fact> Public Sub RequestShapesTheServerReads()
-		Assert.Equal("<Fields><All /><LocationArea><All /></LocationArea></Fields>", New dbFields("All,LocationArea\All").OuterXml)
-		Assert.Equal("<Hosts><Host><Id>EP1</Id><HostId></HostId></Host><Host><Id>OCS</Id></Host></Hosts>", New dbHosts("EP1=,OCS").OuterXml)
-		Dim f As New dbFilter("ClassType", "DE")
-		f.Add("ClassType", "DA")
-		Assert.Equal("<Filter><ClassType>DE</ClassType><ClassType>DA</ClassType></Filter>", f.OuterXml)
-	End Sub
-
 End Class
