@@ -77,7 +77,8 @@ Module modUCServer
     Public gArchive As New dbPacket
     Public MaxExtLength As Integer = 5
 
-    Public Declare Ansi Function OpenSCManager Lib "advapi32.dll" Alias "OpenSCManagerA" (ByVal lpMachineName As String, ByVal lpDatabaseName As String, ByVal dwDesiredAccess As Integer) As Integer
+    ' LPStr where a caller passes Nothing: Mono's VBByRefStr marshalling (a Declare's ByVal String) fails on Nothing.
+    Public Declare Ansi Function OpenSCManager Lib "advapi32.dll" Alias "OpenSCManagerA" (<Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.LPStr)> ByVal lpMachineName As String, <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.LPStr)> ByVal lpDatabaseName As String, ByVal dwDesiredAccess As Integer) As Integer
     Public Declare Ansi Function DeleteService Lib "advapi32.dll" (ByVal hService As Integer) As Integer
     Public Declare Ansi Function CreateService Lib "advapi32.dll" Alias "CreateServiceA" ( _
            ByVal hSCManager As Integer, _
@@ -88,15 +89,15 @@ Module modUCServer
            ByVal startType As Integer, _
            ByVal errorcontrol As Integer, _
            ByVal binaryPathName As String, _
-           ByVal loadOrderGroup As String, _
+           <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.LPStr)> ByVal loadOrderGroup As String, _
            ByVal TagBY As Integer, _
-           ByVal dependencies As String, _
-           ByVal serviceStartName As String, _
-           ByVal password As String) As Integer
+           <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.LPStr)> ByVal dependencies As String, _
+           <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.LPStr)> ByVal serviceStartName As String, _
+           <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.LPStr)> ByVal password As String) As Integer
 
     Public Declare Ansi Function CloseServiceHandle Lib "advapi32.dll" (ByVal hSCObject As Integer) As Boolean
     Public Declare Ansi Function ControlService Lib "advapi32.dll" (ByVal hService As Integer, ByVal lControlCode As Integer, ByRef lpServiceStatus As ServiceStatus) As Boolean
-    Public Declare Ansi Function StartService Lib "advapi32.dll" Alias "StartServiceA" (ByVal hService As Integer, ByVal dwNumServiceArgs As Integer, ByVal lpServiceArgVectors As String) As Boolean
+    Public Declare Ansi Function StartService Lib "advapi32.dll" Alias "StartServiceA" (ByVal hService As Integer, ByVal dwNumServiceArgs As Integer, <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.LPStr)> ByVal lpServiceArgVectors As String) As Boolean
     Public Declare Ansi Function OpenService Lib "advapi32.dll" Alias "OpenServiceA" (ByVal hSCManager As Integer, ByVal lpServiceName As String, ByVal dwDesiredAccess As Integer) As Integer
     Public Const SC_MANAGER_ALL_ACCESS As Integer = 983103
     Public Const SERVICE_ALL_ACCESS As Integer = 983551
