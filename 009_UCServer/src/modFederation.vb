@@ -114,6 +114,7 @@ Friend Module modFederation
 
                                 Federations(nBase).Packet = entPacket
                                 Federations(nBase).Packet("Domain") = UCase(Federations(nBase).Packet("Domain"))
+                                Federations(nBase).Domain = UCase(Federations(nBase).Packet("Domain"))
                                 Federations(nBase).Changed = True
                             End If
 

@@ -17,6 +17,7 @@ Public Class ServerProcess
 		oStart.WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory
 		oStart.UseShellExecute = False
 		oStart.EnvironmentVariables("MONO_IOMAP") = "all"
+		oStart.EnvironmentVariables("MONO_REGISTRY_PATH") = IO.Path.Combine(Folder, "registry")
 		m_Process = Process.Start(oStart)
 		For i As Integer = 1 To 120
 			Threading.Thread.Sleep(250)
