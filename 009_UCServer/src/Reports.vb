@@ -73,7 +73,6 @@ PROC_EXIT:
                 pTabs.Append(pSections)
             Loop
 
-            pTabs.Append(pSections)
             packetTabs.Append(pTabs)
         Loop
 

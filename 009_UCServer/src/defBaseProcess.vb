@@ -65,7 +65,8 @@ ProcessGet_error:
 		If xPacket Is Nothing OrElse xPacket.Count = 0 Then Return False
 		For Each xChild As dbPacket In xPacket.SubPackets
 			If Len(xChild.Attribute("Expression", "")) > 0 Then Return True
-			If xChild.HasSubPacket("") Or InStr(xChild.Name, ".") > 0 Then Return True
+			' LocationArea is no table: its fields come from Areas.lib (QuickEntity LOCATIONAREA)
+			If (xChild.HasSubPacket("") And UCase(xChild.Name) <> "LOCATIONAREA") Or InStr(xChild.Name, ".") > 0 Then Return True
 			If UCase(Left(xChild.Name, 9)) = "CONDITION" Then Return True
 		Next
 		Return False

@@ -1,4 +1,5 @@
-' S19 federation and S20 service provisioning, each through started servers and TCP clients.
+' S19 federation, S20 service provisioning (and the equipment's location area, S18), each through
+' started servers and TCP clients.
 Public Class CatalogueFederationTests
 	Private Shared Function Entities(xReply As dbPacket) As dbPacketList
 		Return xReply.SubPacket("Entities").SubPackets
@@ -37,7 +38,10 @@ Public Class CatalogueFederationTests
 	<Fact>
 	Public Sub EquipmentCreateProvisionsItsTelephonyService()
 		Using oServer As New ServerProcess(), c = oServer.Connect()
-			Dim sId As String = c.Request("<Packet><Command>Create</Command><Entity>Equipment</Entity><RequestId>1</RequestId><Values><Name>PBX</Name><ClassType>EP</ClassType></Values></Packet>").Value("Id", "")
+			Dim sId As String = c.Request("<Packet><Command>Create</Command><Entity>Equipment</Entity><RequestId>1</RequestId><Values><Name>PBX</Name><ClassType>EP</ClassType><LocationAreaId>1</LocationAreaId></Values></Packet>").Value("Id", "")
+			' Its location area (Areas.lib) joins its fields, as UCTelephony monitors them
+			c.Request("<Packet><Command>Monitor</Command><Entity>Equipment</Entity><MonitorId>eq</MonitorId><RequestId>m</RequestId><Fields><All/><LocationArea><All/></LocationArea></Fields></Packet>")
+			Assert.Equal("London", c.NextEvent("eq").Value("Values\LocationArea\Area\Name"))
 			Dim xEquipment As dbPacketList = WaitFor(c, "<Packet><Command>Get</Command><Entity>Equipment</Entity><RequestId>2</RequestId><Filter><Id>" & sId & "</Id><Service>UCTelephony1</Service></Filter></Packet>", 20)
 			Assert.Equal(1, xEquipment.Count)
 			' The Service Control Manager's record: HKLM\SYSTEM\CurrentControlSet\Services\UCTelephony1 in Mono's registry store

@@ -14,6 +14,7 @@ Public Class CatalogueTests
 			c.Login("Tester")
 			Dim xTab As dbPacket = c.Request("<Packet><Command>GetReportDefinitions</Command><Entity>Session</Entity><RequestId>r1</RequestId></Packet>").SubPacket("Tabs\Tab")
 			Assert.Equal("Calls", xTab.Attribute("Title"))
+			Assert.Equal(1, xTab.SubPackets.Count)
 			Assert.Equal("Calls by start time", xTab.SubPacket("Section\Report").Attribute("Title"))
 			Dim xDefinition As dbPacket = c.Request("<Packet><Command>GetReportDefinition</Command><Entity>Session</Entity><ReportDefinitionId>" & xTab.SubPacket("Section\Report").Attribute("Id") & "</ReportDefinitionId><RequestId>r2</RequestId></Packet>").SubPacket("ReportDefinition")
 			Assert.Equal("CALLHISTORY", xDefinition.Value("Entity"))
