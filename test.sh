@@ -2,7 +2,7 @@
 # Installs what is missing, builds BackEnd.sln and runs every test; ends with "N passed, N failed".
 cd "$(dirname "$0")"
 need=""
-for p in mono-complete libgdiplus xvfb xauth libsqlite3-0; do
+for p in mono-complete libgdiplus xvfb xauth libsqlite3-0 gcc libc6-dev; do
   dpkg -s "$p" >/dev/null 2>&1 || need="$need $p"
 done
 if [ -n "$need" ]; then
