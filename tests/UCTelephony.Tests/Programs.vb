@@ -24,9 +24,22 @@ Public Module Programs
         Return p
     End Function
 
-    ' A server on a free port with a new database folder
+    Private Function Free(ByVal iPort As Integer) As Boolean
+        Try
+            Dim l As New Net.Sockets.TcpListener(Net.IPAddress.Any, iPort)
+            l.Start()
+            l.Stop()
+            Return True
+        Catch
+            Return False
+        End Try
+    End Function
+
+    ' A server on a base port whose ports are free, with a new database folder
     Public Function StartServer(ByRef iPort As Integer) As Process
-        iPort = 30000 + New Random().Next(0, 3000) * 10
+        Do
+            iPort = 30000 + New Random().Next(0, 3000) * 10
+        Loop Until Enumerable.Range(iPort, 9).All(AddressOf Free)
         Dim sDb As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "ucdb" & iPort)).FullName
         Return Start(Exe("009_UCServer", "UCServer.exe"), "-debug -Port=" & iPort & " -DbInstance=" & sDb)
     End Function
