@@ -2,6 +2,7 @@ Option Strict Off
 Option Explicit On
 Public Class frmOld
     Public Delegate Sub Delegate_UpdateDisplay(ByVal state As Object) 'Delegate used for UpdateDisplay
+    Const vbError As VariantType = VariantType.Error 'the VB6 constant GetVar tests against
 
 	Dim dlg As New OpenFileDialog
     Dim dbConn As New System.Data.OleDb.OleDbConnection
