@@ -270,9 +270,9 @@ HandleError:
             UpdateDisplay(xVals)
             nRows = nRows + 1
 
-            ' Sample mode ends once more than 25 rows have been shown. The END packet carries its
+            ' Sample mode ends once 25 rows have been shown. The END packet carries its
             ' own status text.
-            If m_Import = False And nRows > 25 Then
+            If m_Import = False And nRows >= 25 Then
                 UpdateDisplay(New dbValues("Command=END,Status=25 sample rows displayed"))
                 Exit Sub
             End If
