@@ -60,7 +60,7 @@ PROC_ERR:
 
         Dim oForm As Form
         Dim aForms(Application.OpenForms.Count - 1) As Form
-        Application.OpenForms.CopyTo(aForms, 0)
+        CType(Application.OpenForms, ICollection).CopyTo(aForms, 0)
 
         For Each oForm In aForms
             If TypeOf oForm Is frmTable AndAlso CType(oForm, frmTable).MonitorId = sMonitorId Then
