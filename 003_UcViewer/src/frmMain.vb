@@ -14,12 +14,7 @@ Public Class frmMain
         LoadSettings("UcViewer")
         sServer = GetSetting("Machine\Server", "255.255.255.255")
         If Len(Command) > 0 Then sServer = Command()
-        lblServer.Text = "Server: " & sServer
-
-        AddHandler scSession.AsyncEvent, AddressOf scSession_AsyncEvent
-        AddHandler scSession.AsyncMonitor, AddressOf scSession_AsyncMonitor
-        ' The session logs in again by itself after a failure or a lost link.
-        Connected(scSession.AutoConnectService(sServer, "UcViewer", "SVC", "").Success)
+        Connect(sServer)
 
 PROC_EXIT:
         Exit Sub
@@ -27,6 +22,17 @@ PROC_EXIT:
 PROC_ERR:
         DealError(Err.Description & "  @  " & PROC_NAME)
         Resume Next
+    End Sub
+
+    ''' <summary>
+    ''' Connects scSession to sServer ("host[:port]") and takes its events. The session logs in
+    ''' again by itself after a failure or a lost link.
+    ''' </summary>
+    Friend Sub Connect(ByVal sServer As String)
+        lblServer.Text = "Server: " & sServer
+        AddHandler scSession.AsyncEvent, AddressOf scSession_AsyncEvent
+        AddHandler scSession.AsyncMonitor, AddressOf scSession_AsyncMonitor
+        Connected(scSession.AutoConnectService(sServer, "UcViewer", "SVC", "").Success)
     End Sub
 
     ''' <summary>
