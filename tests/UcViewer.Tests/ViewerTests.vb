@@ -9,7 +9,7 @@ Public Class ViewerFixture
     Private Server As Process
 
     Public Sub New()
-        Dim sDir As String = IO.Path.GetDirectoryName(GetType(ViewerFixture).Assembly.Location)
+        Dim sDir As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c)
         Dim sRoot As String = sDir
         Do Until IO.File.Exists(IO.Path.Combine(sRoot, "Directory.Build.props"))
             sRoot = IO.Path.GetDirectoryName(sRoot)
@@ -19,7 +19,8 @@ Public Class ViewerFixture
         si.UseShellExecute = False
         si.EnvironmentVariables("MONO_IOMAP") = "all"
         Server = Process.Start(si)
-        WaitFor(Function() Client.AutoConnectService("127.0.0.1:" & Port, "Tests", "SVC", "").Success, 60)
+        ' Without the server the viewers would stop at a message box
+        If Not WaitFor(Function() Client.AutoConnectService("127.0.0.1:" & Port, "Tests", "SVC", "").Success, 60) Then Throw New Exception("no server")
         Main.Connect("127.0.0.1:" & Port)
     End Sub
 
