@@ -99,12 +99,12 @@ error_handler:
                 ' Set after the update so the countdown runs even when no cell changed.
                 Grid.Rows(iRow).HeaderCell.Tag = DelayColor
 
-            Case "UPDATE", "DELETE"
+            Case "UPDATE", "REMOVE"
                 ' Rows are matched by the key stored in their Tag.
                 For iRow = 0 To Grid.Rows.Count - 1
                     If Grid.Rows(iRow).Tag = sKey Then
 
-                        If sEvent = "DELETE" Then
+                        If sEvent = "REMOVE" Then
                             For iCol = 0 To Grid.ColumnCount - 1
                                 Grid.Rows(iRow).Cells(iCol).Style.BackColor = Color.Red
                                 Grid.Rows(iRow).Cells(iCol).Style.ForeColor = Color.White

@@ -68,6 +68,20 @@ Public Class ViewerTests
         frm.Close()
     End Sub
 
+    ' frmStatistic takes its columns from the server's GetSchema, which the server does not answer yet
+    <Fact(Skip:="needs GetSchema in UCServer")>
+    Public Sub StatisticShowsValueThenItsRemoval()
+        Dim sId As String = F.Client.dbCreate("STATISTIC", New dbValues("Name=Devices,Entity=DEVICE,Calculation=COUNT")).Packet.Value("Id")
+        Dim frm As New frmStatistic With {.Table = "Statistic"}
+        frm.Show()
+        Assert.True(ViewerFixture.WaitFor(Function() RowOf(frm.Grid, sId) IsNot Nothing), "no row for the statistic")
+        Assert.Equal("COUNT", RowOf(frm.Grid, sId).Cells("Calculation").Value)
+
+        F.Client.dbCommand("STATISTIC", "Delete", New dbPacket("Packet", "Id=" & sId))
+        Assert.True(ViewerFixture.WaitFor(Function() RowOf(frm.Grid, sId).HeaderCell.Value = "Deleted"), "removal missed")
+        frm.Close()
+    End Sub
+
     <Fact>
     Public Sub SessionMonitorShowsPacketOfAnotherSession()
         Dim Other As New Session
