@@ -68,8 +68,7 @@ Public Class ViewerTests
         frm.Close()
     End Sub
 
-    ' frmStatistic takes its columns from the server's GetSchema, which the server does not answer yet
-    <Fact(Skip:="needs GetSchema in UCServer")>
+    <Fact>
     Public Sub StatisticShowsValueThenItsRemoval()
         Dim sId As String = F.Client.dbCreate("STATISTIC", New dbValues("Name=Devices,Entity=DEVICE,Calculation=COUNT")).Packet.Value("Id")
         Dim frm As New frmStatistic With {.Table = "Statistic"}
