@@ -97,6 +97,17 @@ Public Class ImportTests
     End Sub
 
     <Fact>
+    Public Sub StopEndsARunningImport()
+        Dim frm As ImportContacts.frmMain = Configured("Umbrella", 300)
+        Dim Click As MethodInfo = frm.GetType().GetMethod("btnImport_Click", BindingFlags.NonPublic Or BindingFlags.Instance)
+        Click.Invoke(frm, New Object() {Nothing, EventArgs.Empty})
+        Assert.Equal("Sto&p", frm.btnImport.Text)
+        Assert.True(WaitFor(Function() frm.grdAdd.Rows.Count > 0))
+        Run(frm, "btnImport_Click")
+        Assert.InRange(frm.grdAdd.Rows.Count, 0, 299)
+    End Sub
+
+    <Fact>
     Public Sub SampleStopsAt25RowsAndWritesNothing()
         Dim frm As ImportContacts.frmMain = Configured("Initech", 30)
         Run(frm, "btnSample_Click")
