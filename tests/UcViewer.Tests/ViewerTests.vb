@@ -3,10 +3,11 @@
 Public Class ViewerFixture
     Implements IDisposable
 
-    Public Port As Integer = 30000 + New Random().Next(0, 3000) * 10
+    Public Port As Integer = FreePort()
     Public Client As New Session
     Public Main As New frmMain
     Private Server As Process
+    Private ReadOnly Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "ucview" & Guid.NewGuid().ToString("N"))
 
     Public Sub New()
         Dim sDir As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c)
@@ -14,7 +15,7 @@ Public Class ViewerFixture
         Do Until IO.File.Exists(IO.Path.Combine(sRoot, "Directory.Build.props"))
             sRoot = IO.Path.GetDirectoryName(sRoot)
         Loop
-        Dim si As New ProcessStartInfo("mono", "UCServer.exe -debug -Port=" & Port & " -DbInstance=" & IO.Path.Combine(IO.Path.GetTempPath(), "ucview" & Port))
+        Dim si As New ProcessStartInfo("mono", "UCServer.exe -debug -Port=" & Port & " -DbInstance=" & Folder)
         si.WorkingDirectory = IO.Path.Combine(sRoot, "009_UCServer", "src", "bin", IO.Path.GetFileName(IO.Path.GetDirectoryName(sDir)), "net48")
         si.UseShellExecute = False
         si.EnvironmentVariables("MONO_IOMAP") = "all"
@@ -35,8 +36,30 @@ Public Class ViewerFixture
         Return True
     End Function
 
+    ' A base port whose TCP ports +0 to +8 are free, so that no other server answers in its place
+    Private Shared Function FreePort() As Integer
+        Dim oRandom As New Random()
+        Do
+            Dim iPort As Integer = 30000 + oRandom.Next(0, 3000) * 10
+            Try
+                For i As Integer = 0 To 8
+                    Dim oListener As New Net.Sockets.TcpListener(Net.IPAddress.Any, iPort + i)
+                    oListener.Start()
+                    oListener.Stop()
+                Next
+                Return iPort
+            Catch
+            End Try
+        Loop
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If Not Server.HasExited Then Server.Kill()
+        Server.WaitForExit(5000)
+        Try
+            IO.Directory.Delete(Folder, True)
+        Catch
+        End Try
     End Sub
 End Class
 
