@@ -154,10 +154,12 @@ Public Class ServerJobsTests
 			Assert.Equal("SUCCESS", w.Request("<Packet><Entity>Session</Entity><Command>Debug</Command><Filter><SessionId>" & sTraced & "</SessionId></Filter><MonitorId>trace</MonitorId><RequestId>d</RequestId></Packet>").Value("Result"))
 			Assert.Equal("UPDATE", w.NextEvent("trace").Value("Event"))
 			t.Request("<Packet><Command>Ping</Command><RequestId>traced</RequestId></Packet>")
-			Dim xReceived As dbPacket = w.NextEvent("trace")
+			' The two trace events may come in either order.
+			Dim xFirst As dbPacket = w.NextEvent("trace"), xSecond As dbPacket = w.NextEvent("trace")
+			Dim xReceived As dbPacket = IIf(xFirst.Value("Event") = "Received", xFirst, xSecond)
 			Assert.Equal("Received", xReceived.Value("Event"))
 			Assert.Contains("traced", xReceived.Value("Data"))
-			Assert.Equal("Sent", w.NextEvent("trace").Value("Event"))
+			Assert.Equal("Sent", IIf(xReceived Is xFirst, xSecond, xFirst).Value("Event"))
 		End Using
 	End Sub
 End Class
