@@ -720,7 +720,7 @@ ErrorPresent:
             If iType And CTI_APP Then
                 ' Each constructed child becomes its own sub-packet named by its tag in hex, with
                 ' a "P" prefix below &HA0, so nested data keeps its structure.
-                Dim myPacket As New dbPacket(IIf(iType >= &HA0, Hex(iType), "P" & Hex(iType)))
+                Dim myPacket As New dbPacket(CStr(IIf(iType >= &HA0, Hex(iType), "P" & Hex(iType))))
                 ParseCustom(Mid(sData, iHead, lLen), myPacket)
                 Packet.Append(myPacket)
                 sData = Mid(sData, lLen + iHead)

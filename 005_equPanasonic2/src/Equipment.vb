@@ -142,7 +142,7 @@ ErrorHandler:
         ' The stop message is sent while the session is still open.
         S5Stop()
         PostEquipmentInformation("Disconnecting")
-        m_Quit = False
+        m_Quit = True
         m_Session.Close()
 
         Return New UCClient.dbResult("SUCCESS")
@@ -1038,11 +1038,11 @@ ErrorHandler:
             Case "CONNECTIONFAILED"
                 PostEquipmentInformation("Connection failed")
                 Call PostEquipmentState("DISCONNECTED")
-                m_Quit = False
+                m_Quit = True
             Case "DISCONNECTED"
                 PostEquipmentInformation("Disconnected")
                 Call PostEquipmentState("DISCONNECTED")
-                m_Quit = False
+                m_Quit = True
         End Select
 
         Exit Sub
@@ -1289,13 +1289,14 @@ ErrorHandler:
                 End If
                 ' Each login queues another keep-alive worker. Each one sends a status message
                 ' every 30 seconds.
+                m_Quit = False
                 Threading.ThreadPool.QueueUserWorkItem(AddressOf KeepAlive_Worker, Nothing)
                 Exit Sub
             Case "SYSTEMLOGOUT"
                 PostEquipmentInformation("Disconnected")
                 PostEquipmentState("DISCONNECTED")
                 PostEquipmentEvent("Update", Packet1)
-                m_Quit = False
+                m_Quit = True
                 Exit Sub
             Case "SYSTEMSTATUS"
                 SendStatusMessage()
@@ -2302,7 +2303,7 @@ ErrorHandler:
         DealError(Err.Description & " @ Equipment.DebugOutput")
         Resume Next
     End Sub
-    Public Property [DebugMode]() As Integer
+    Public Property [DebugMode]() As Integer Implements UCClient.Interfaces.IEquipment.DebugMode
         Get
             Return m_Debug
         End Get

@@ -258,10 +258,10 @@ Public Class Link
 
         Dim i As Integer = 0
         Do
-            Dim oPart As New Tlv(&H30)
-            oPart.Items.AddRange(oEntries.GetRange(i, Math.Min(4, oEntries.Count - i)))
-            i += oPart.Items.Count
-            Dim oList As Tlv = If(iTag = &HA7, oPart, New Tlv(&HA1, oPart))
+            ' Groups: A7{30{entries}}; extensions and trunks: AF/AE{30{A1{entries}}}.
+            Dim oList As New Tlv(If(iTag = &HA7, &H30, &HA1))
+            oList.Items.AddRange(oEntries.GetRange(i, Math.Min(4, oEntries.Count - i)))
+            i += oList.Items.Count
             If iTag <> &HA7 Then oList = New Tlv(&H30, oList)
             SendEscape(New Tlv(iTag, oList), Tlv.Bool(i >= oEntries.Count))
         Loop While i < oEntries.Count
