@@ -14,6 +14,10 @@ Public Class frmConfig
     Private cmdCancel As New Button
 
     Public Sub New()
+        txtIp.Name = "txtIp"
+        txtPanaPort.Name = "txtPanaPort"
+        chkUseMUX.Name = "chkUseMUX"
+        txtTrunkAccess.Name = "txtTrunkAccess"
         Text = "Panasonic CSTA"
         FormBorderStyle = FormBorderStyle.FixedDialog
         MaximizeBox = False
@@ -21,8 +25,8 @@ Public Class frmConfig
         StartPosition = FormStartPosition.CenterScreen
         ClientSize = New Size(300, 170)
 
-        AddRow("Address (host or host:port)", txtIp, 12)
-        AddRow("Port (blank: 33333, or 33332 with MUX)", txtPanaPort, 42)
+        AddRow("Address (host[:port])", txtIp, 12)
+        AddRow("Port (blank: default)", txtPanaPort, 42)
         chkUseMUX.Text = "Use MUX"
         chkUseMUX.SetBounds(12, 72, 270, 22)
         Controls.Add(chkUseMUX)
@@ -37,7 +41,10 @@ Public Class frmConfig
         Controls.Add(cmdCancel)
         AcceptButton = cmdOK
         CancelButton = cmdCancel
+    End Sub
 
+    ' Configure creates the dialog before it sets ConfigTemp, so the values are read on Load.
+    Private Sub frmConfig_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
         txtIp.Text = ConfigTemp.Value("Ip", "")
         txtPanaPort.Text = ConfigTemp.Value("PanaPort", "")
         chkUseMUX.Checked = IsTrue(ConfigTemp.Value("UseMUX", "0"))
