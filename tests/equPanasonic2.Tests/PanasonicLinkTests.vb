@@ -40,6 +40,12 @@ Public Class PanasonicLinkTests
         Throw New Xunit.Sdk.XunitException("no " & sEntity & " " & sWho & " " & sField & "=" & sValue)
     End Function
 
+    Private Sub Forget()
+        SyncLock Events
+            Events.Clear()
+        End SyncLock
+    End Sub
+
     Private Sub MonitorBoth()
         Equ.Monitor("201", "DE")
         Equ.Monitor("202", "DE")
@@ -111,7 +117,7 @@ Public Class PanasonicLinkTests
         Command("ANSWER", "Connection=202-" & sCall)
         Command("HOLD", "Connection=201-" & sCall)
         WaitFor("CONNECTION", "State", "HELD", "201-" & sCall)
-        Events.Clear()
+        Forget()
         Command("UNHOLD", "Connection=201-" & sCall)
         WaitFor("CONNECTION", "State", "CONNECTED", "201-" & sCall)
     End Sub
@@ -120,7 +126,7 @@ Public Class PanasonicLinkTests
     Public Sub DndOnAndOff()
         Equ.Monitor("201", "DE")
         WaitFor("DEVICE", "DndState", "OFF", "201")
-        Events.Clear()
+        Forget()
         Dim p As New UCClient.dbPacket("Packet", "Feature=DND,Device=201,State=ON")
         Assert.True(Equ.FeatureCommand(p).Pending)
         WaitFor("DEVICE", "DndState", "ON", "201")
