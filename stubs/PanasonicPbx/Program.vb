@@ -10,6 +10,18 @@ Module Program
         For Each oExt As Extension In oSwitch.Extensions
             Console.WriteLine("  extension " & oExt.Number & " " & oExt.Name)
         Next
-        Thread.Sleep(Timeout.Infinite)
+        Console.WriteLine("Phones: call <ext> <ext> | answer <ext> | hangup <ext> | hold <ext> | retrieve <ext>")
+        Do
+            Dim sLine As String = Console.ReadLine()
+            ' Without a console (input closed) the switch just runs.
+            If sLine Is Nothing Then Thread.Sleep(Timeout.Infinite)
+            Dim sWords() As String = Split(Trim(sLine) & "  ", " ")
+            If Len(sWords(0)) = 0 Then Continue Do
+            SyncLock oSwitch.Lock
+                Dim iError As Integer = oSwitch.Phone(sWords(0), sWords(1), sWords(2))
+                oSwitch.FlushEvents()
+                Console.WriteLine(If(iError = 0, "ok", "error " & iError))
+            End SyncLock
+        Loop
     End Sub
 End Module

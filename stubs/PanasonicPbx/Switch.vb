@@ -262,6 +262,27 @@ Public Class Switch
         Return 0
     End Function
 
+    ' A person at a phone: "call 201 202", "answer 202", "hangup 201", "hold 201", "retrieve 201".
+    Public Function Phone(ByVal sVerb As String, ByVal sDevice As String, ByVal sDestination As String) As Integer
+        Dim oNew As PbxCall = Nothing
+        If LCase(sVerb) = "call" Then Return MakeCall(sDevice, sDestination, oNew)
+        For Each oCall As PbxCall In Calls
+            Dim oLeg As Leg = oCall.LegOf(sDevice)
+            If oLeg Is Nothing Then Continue For
+            Select Case LCase(sVerb)
+                Case "answer"
+                    If oLeg.State = stAlerting Then Return Answer(oCall.Id, sDevice)
+                Case "hangup"
+                    Return Clear(oCall.Id, sDevice)
+                Case "hold"
+                    If oLeg.State = stConnected Then Return Hold(oCall.Id, sDevice)
+                Case "retrieve"
+                    If oLeg.State = stHeld Then Return Retrieve(oCall.Id, sDevice)
+            End Select
+        Next
+        Return errInvalidConnection
+    End Function
+
     ' Kinds as the driver sends them: 10/11 DND (internal/external), 7/8 forward (internal/external).
     Public Function SetFeature(ByVal sDevice As String, ByVal iKind As Integer, ByVal bOn As Boolean, ByVal sDestination As String) As Integer
         Dim oExt As Extension = FindExtension(sDevice)
