@@ -106,7 +106,7 @@ Public Class Switch
     Public Sub [Stop]()
         m_Running = False
         m_Listener.Stop()
-        For Each oLink As Link In New List(Of Link)(Links)
+        For Each oLink As Link In LinkList()
             oLink.Close()
         Next
     End Sub
@@ -127,7 +127,7 @@ Public Class Switch
     Private Sub Watchdog()
         Do While m_Running
             Thread.Sleep(5000)
-            For Each oLink As Link In New List(Of Link)(Links)
+            For Each oLink As Link In LinkList()
                 If (Now - oLink.LastHeard).TotalSeconds > SilenceLimit Then
                     Trace("link silent for " & SilenceLimit & " s, dropped")
                     oLink.Close()
@@ -135,6 +135,12 @@ Public Class Switch
             Next
         Loop
     End Sub
+
+    Private Function LinkList() As List(Of Link)
+        SyncLock Lock
+            Return New List(Of Link)(Links)
+        End SyncLock
+    End Function
 
     Public Shared Sub Trace(ByVal sText As String)
         If Log Then Console.WriteLine(Now.ToString("HH:mm:ss.fff") & " " & sText)
