@@ -65,7 +65,8 @@ ProcessGet_error:
 		If xPacket Is Nothing OrElse xPacket.Count = 0 Then Return False
 		For Each xChild As dbPacket In xPacket.SubPackets
 			If Len(xChild.Attribute("Expression", "")) > 0 Then Return True
-			If xChild.HasSubPacket("") Or InStr(xChild.Name, ".") > 0 Then Return True
+			' LocationArea is no table: its fields come from Areas.lib (QuickEntity LOCATIONAREA)
+			If (xChild.HasSubPacket("") And UCase(xChild.Name) <> "LOCATIONAREA") Or InStr(xChild.Name, ".") > 0 Then Return True
 			If UCase(Left(xChild.Name, 9)) = "CONDITION" Then Return True
 		Next
 		Return False
@@ -337,6 +338,42 @@ ProcessCreate_error:
 
 ProcessMonitor_error:
 		DealError(Err.Description & "  @  ProcessMonitor")
+		Resume Next
+	End Function
+
+	' GetSchema: the entity's columns, one <Column> each in <Schema>. A live Call, Connection or
+	' Session has those of the history table Commit writes it to; other live entities the fields
+	' of their cached rows.
+	Public Function ProcessGetSchema(ByRef Msg As QueueMessage) As Response
+		Dim oCols As New Dictionary(Of String, String)
+		Dim xResponse As New dbPacket("Packet")
+		Dim xSchema As dbPacket
+
+		On Error GoTo ProcessGetSchema_error
+		If Storage <> "LIVE" Then
+			oCols = TableColumns(Name)
+		ElseIf InStr(",CALL,CONNECTION,SESSION,ACDSESSION,", "," & Name & ",") > 0 Then
+			oCols = TableColumns(Name & "HISTORY")
+		Else
+			SyncLock Cache.m_Dictionary
+				For Each oEntity As dbEntity In Cache.m_Dictionary.Values
+					For Each xField As dbPacket In oEntity.SubPackets
+						If Left(xField.Name, 1) <> "_" Then oCols(UCase(xField.Name)) = xField.Name
+					Next
+				Next
+			End SyncLock
+		End If
+		If oCols.Count = 0 Then Return New Response("FAILURE", "NOENTITY")
+
+		xSchema = xResponse.SubPacket("Schema", True)
+		For Each sCol As String In oCols.Values
+			xSchema.AppendValues("Column=" & sCol)
+		Next
+		Return New Response("SUCCESS", xResponse)
+		Exit Function
+
+ProcessGetSchema_error:
+		DealError(Err.Description & "  @  ProcessGetSchema")
 		Resume Next
 	End Function
 
