@@ -181,6 +181,17 @@ L0:     DealError(Err.Description & "  @  defLiveConnection.ProcessCustom")
 L1:
 
         Dim entConn As dbEntity = Nothing
+        ' A host's ContactTel (with the EquipmentId sent or already held) gives the connection its
+        ' Contact and the UserId on that number, before the values are applied and distributed.
+        If (sCommand = "PRESET" Or sCommand = "PRECREATE") AndAlso Msg.HasValue("Values\ContactTel") AndAlso Not Msg.HasValue("Values\Contact") Then
+            Dim sTel As String = Msg("Values\ContactTel")
+            Dim sUserId As String = ""
+            Dim sEquipmentId As String = Msg("Values\EquipmentId")
+            Dim entOld As dbEntity = Cache.GetItem(Msg.Packet.Id)
+            If entOld IsNot Nothing AndAlso Len(sEquipmentId) = 0 Then sEquipmentId = entOld.Value("EquipmentId")
+            Msg.SubPacket("Values").Append(ContactEquipment(sTel, gDefEquipment.Cache.GetItem(sEquipmentId), sUserId, False).Clone("Contact"))
+            If Len(sUserId) Then Msg("Values\UserId") = sUserId
+        End If
         If sCommand = "SET" Or sCommand = "CREATE" Then entConn = Cache.GetItem(Msg.Packet.Id)
         If entConn IsNot Nothing AndAlso InStr(",,UNKNOWN,DISCONNECTED,COMPLETED,CLEARED,", "," & UCase(entConn.State) & ",") = 0 Then
             entConn.Value("_Valid") = "1"
