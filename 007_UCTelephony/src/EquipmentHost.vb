@@ -287,6 +287,8 @@ PROC_ERR:
                 xValues.Value(sField) = con.Value(sField)
             Next
             xValues.Value("Start") = Now
+            ' The connection's own number: the server builds its Contact from it
+            xValues.Value("ContactTel") = con.Value("Device")
 
             SyncLock Connections_Lock
                 Connections(sKey) = con
@@ -302,9 +304,6 @@ PROC_ERR:
                 If sField <> "State" Then xCall.Value(Replace(Replace(sField, "Caller", "CallerContact\"), "Called", "CalledContact\")) = Packet.Value(sField)
             End If
         Next
-        If xValues.HasSubPacket("CallerTel") Or xValues.HasSubPacket("CalledTel") Then
-            xValues.Value("ContactTel") = con.Value(IIf(con.Value("Direction") = "I", "CallerTel", "CalledTel"))
-        End If
         If xCall.Count > 0 Then
             xCall.Value("External") = IIf(Len(con.Value("Trunk")) > 0 Or Len(con.Value("CallerTel")) > MaxExtLength Or Len(con.Value("CalledTel")) > MaxExtLength, "1", "0")
             SendEvent(sCallEvent, "CALL", con.Value("CallId"), xCall)

@@ -18,6 +18,8 @@ Public Module Programs
         si.WorkingDirectory = IO.Path.GetDirectoryName(sExe)
         si.RedirectStandardOutput = True
         si.EnvironmentVariables("MONO_IOMAP") = "all"
+        ' The server records the services it provisions in a registry store of the run's own
+        si.EnvironmentVariables("MONO_REGISTRY_PATH") = IO.Path.Combine(IO.Path.GetTempPath(), "ucreg-" & Process.GetCurrentProcess().Id)
         If sDisplay IsNot Nothing Then si.EnvironmentVariables("DISPLAY") = sDisplay
         Dim p As Process = Process.Start(si)
         p.BeginOutputReadLine()

@@ -15,6 +15,8 @@ Public Class TelephonyCallTests
         si.UseShellExecute = False
         si.WorkingDirectory = IO.Path.GetDirectoryName(sExe)
         si.EnvironmentVariables("MONO_IOMAP") = "all"
+        ' The server records the services it provisions in a registry store of the run's own
+        si.EnvironmentVariables("MONO_REGISTRY_PATH") = IO.Path.Combine(IO.Path.GetTempPath(), "ucreg-" & Process.GetCurrentProcess().Id)
         Return Process.Start(si)
     End Function
 
