@@ -198,7 +198,7 @@ HandleErr:
         End If
 
         ' Check to see if SYSTEM user is defined, if so, get the user id
-        gSystemUserId = dbQuickScalar("select Id from [User] where shortname='SYSTEM'") & ""
+        gSystemUserId = Convert.ToString(dbQuickScalar("select Id from [User] where shortname='SYSTEM'"))
         If (Len(gSystemUserId) = 0) Then
             gSystemUserId = Common.GetGuid(False)
             dbQuickScalar("INSERT INTO [User] (Id, ShortName, Name, PolicyId, Password, ClassType, Settings) VALUES('" _

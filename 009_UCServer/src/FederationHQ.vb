@@ -10,6 +10,8 @@ Partial Module modFederation
 				If UCase(Packet.Value("RequestId", "")) = "GETSESSIONID" Or UCase(Packet.Value("RequestId", "")) = "LOGINSERVICE" Then
 					ProcessResponse(Packet.Value("RequestId", ""), Packet)
 				End If
+				' Once the HQ has accepted the login the link is Ready: its answers then keep it alive
+				If UCase(Packet.Value("RequestId", "")) = "LOGINSERVICE" Then Ready = (UCase(Packet("Result")) = "SUCCESS")
 				Exit Sub
 			End If
 			If Not HqSession Is Nothing Then Queue.EnqueuePacket(Packet, HqSession)

@@ -4,8 +4,9 @@ Public Module XmlHelper
 
 	Public ReadOnly gxDoc As New XmlDocument
 
-	'Parse XML text and import its root element into the global document
+	'Parse XML text and import its root element into the global document (Nothing for empty text)
 	Public Function StringToElement(ByVal sXml As String) As XmlElement
+		If Len(sXml) = 0 Then Return Nothing
 		Dim xDoc As New XmlDocument
 		xDoc.LoadXml(sXml)
 		SyncLock gxDoc

@@ -91,6 +91,8 @@ ProcessGet_error:
 		sSort = BuildSqlSort(xSort, sTableName)
 		sCollation = BuildSqlCollation(Msg.SubPacket("Collation"), sSort)
 		If sCols = "*" And Len(sJoins) > 0 Then sCols = "[" & sTableName & "].*"
+		' Every entity carries its Id, as from the cache, whatever Fields names
+		If sCols <> "*" Then sCols = "[" & sTableName & "].Id," & sCols
 		If Len(sSql) = 0 Then
 			sSql = "select top " & dwMaxRows & " " & sCols & sCollation & " from [" & sTableName & "] " & sJoins & sWhere & sSort
 		End If

@@ -9,6 +9,7 @@ Friend Class frmTranslation
 	Friend lblLanguage As New Label
 	Friend lstPhrases As New ListView
 	Friend oTranslation As Translation = Nothing
+	Private mrCreated As New Threading.ManualResetEvent(False)
 
 	Public Sub New()
 		Text = "Translation"
@@ -23,6 +24,29 @@ Friend Class frmTranslation
 		lstPhrases.Columns.Add("Phrase", 220)
 		lstPhrases.Columns.Add("Translation", 220)
 		Controls.AddRange(New Control() {lblApplication, lblLanguage, lstPhrases})
+	End Sub
+
+	'The server's threads run no message loop: the window runs its own, on a thread of its own
+	Public Shadows Sub Show()
+		Dim oThread As New Threading.Thread(AddressOf RunWindow)
+		oThread.SetApartmentState(Threading.ApartmentState.STA)
+		oThread.IsBackground = True
+		oThread.Start()
+		mrCreated.WaitOne()
+	End Sub
+
+	Private Sub RunWindow()
+		On Error GoTo ErrorHandler
+		Application.Run(Me)
+		Exit Sub
+ErrorHandler:
+		DealError(Err.Description & "  @  frmTranslation.RunWindow")
+		mrCreated.Set()
+	End Sub
+
+	Protected Overrides Sub OnHandleCreated(ByVal e As EventArgs)
+		MyBase.OnHandleCreated(e)
+		mrCreated.Set()
 	End Sub
 
 	Public Sub AddPhrase(ByVal sContext As String, ByVal sOld As String, ByVal sNew As String)

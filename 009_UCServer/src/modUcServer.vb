@@ -448,9 +448,9 @@ dskip:
         Select Case sCommand
             Case "SET", "CREATE"
                 ' SET and CREATE replace the licenses with the "Licenses" sub-packet, and
-                ' PREDELETE clears them.
+                ' DELETE clears them.
                 gLicenses = xValues("Licenses", True)
-            Case "PREDELETE"
+            Case "DELETE"
                 gLicenses = New dbPacket
         End Select
     End Sub
