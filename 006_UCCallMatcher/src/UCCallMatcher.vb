@@ -256,6 +256,7 @@ Err_Handler:
 
             Case "QUIT"
                 mrQuit.Set()
+                Quit()
 
         End Select
 
