@@ -18,7 +18,7 @@ EndSub:
             Dim sMonitorId As String
             Dim xMonitor As StatisticMonitor = Nothing
 
-            Response = New dbPacket("Packet")
+            Response = New dbPacket
             sStatId = Msg.Packet.Value("Id")
             If Len(sStatId) = 0 Then
                 Return New Response("FAILURE", "MISSINGPARAMETER")

@@ -128,7 +128,7 @@ ProcessMessage_error:
     Dim oPacket As dbPacket
 
     On Error GoTo ProcessCount_error
-    oPacket = New dbPacket("Packet")
+    oPacket = New dbPacket
     If (Storage = "LIVE") Then
       dwCount = GetEntities(Msg.SubPacket("Filter")).Count
     Else

@@ -1,11 +1,22 @@
 ' frmMain as after Configure of "Microsoft Access": its session connected to the server, and the
 ' plug-in loaded from addinAccess.dll beside it and initialized on a contacts file of n rows
+' The shared server fixture, and a client of it that checks the results
+Public Class ImportFixture
+    Inherits ServerFixture
+
+    Public Client As New Session
+
+    Public Sub New()
+        Client.AutoConnectService("127.0.0.1:" & Port, "Tests", "SVC", "")
+    End Sub
+End Class
+
 Public Class ImportTests
-    Implements IClassFixture(Of ServerFixture)
+    Implements IClassFixture(Of ImportFixture)
 
-    Private F As ServerFixture
+    Private F As ImportFixture
 
-    Public Sub New(ByVal Fixture As ServerFixture)
+    Public Sub New(ByVal Fixture As ImportFixture)
         F = Fixture
     End Sub
 
@@ -33,7 +44,7 @@ Public Class ImportTests
     ' Clicks a button through its handler and waits for the worker's END
     Private Sub Run(ByVal frm As ImportContacts.frmMain, ByVal sHandler As String)
         frm.GetType().GetMethod(sHandler, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(frm, New Object() {Nothing, EventArgs.Empty})
-        Assert.True(ServerFixture.WaitFor(Function() frm.btnConfigure.Enabled), "the worker did not end")
+        Assert.True(ServerFixture.WaitFor(Function() frm.btnConfigure.Enabled, 30, AddressOf Application.DoEvents), "the worker did not end")
     End Sub
 
     Private Function Company(ByVal sDisplayName As String) As dbPacket
@@ -65,7 +76,7 @@ Public Class ImportTests
         Dim Click As MethodInfo = frm.GetType().GetMethod("btnImport_Click", BindingFlags.NonPublic Or BindingFlags.Instance)
         Click.Invoke(frm, New Object() {Nothing, EventArgs.Empty})
         Assert.Equal("Sto&p", frm.btnImport.Text)
-        Assert.True(ServerFixture.WaitFor(Function() frm.grdAdd.Rows.Count > 0))
+        Assert.True(ServerFixture.WaitFor(Function() frm.grdAdd.Rows.Count > 0, 30, AddressOf Application.DoEvents))
         Run(frm, "btnImport_Click")
         Assert.InRange(frm.grdAdd.Rows.Count, 0, 299)
     End Sub

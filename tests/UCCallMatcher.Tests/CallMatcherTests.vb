@@ -3,35 +3,44 @@ Public Class CallMatcherTests
 
     <Fact>
     Public Sub RegistrationEndsAtNoLicence()
-        Dim iPort As Integer
-        Dim Xvfb As Process = Nothing, Matcher As Process = Nothing
-        Dim Server As Process = StartServer(iPort)
-        Try
-            Dim c As Session = Login(iPort)
+        Using F As New ServerFixture
+            Dim c As New Session
+            c.AutoConnectService("127.0.0.1:" & F.Port, "Tests", "SVC", "")
             c.dbCreate("SYSTEMPAGE", New dbValues("Id=MATCHING,Name=Matching"))
-            Matcher = Start(Exe("006_UCCallMatcher", "UCCallMatcher.exe"), "-debug -server=127.0.0.1:" & iPort, Display(Xvfb))
-            Assert.True(WaitFor(Function() c.dbGet("SYSTEMPAGE", New dbFilter("Id", "MATCHING")).FirstEntity.Value("State") = "NOLICENSE"))
-        Finally
-            Kill(Matcher, Server, Xvfb)
-        End Try
+            F.Run(ServerFixture.Exe("006_UCCallMatcher", "UCCallMatcher.exe"), "-debug -server=127.0.0.1:" & F.Port)
+            Assert.True(ServerFixture.WaitFor(Function() c.dbGet("SYSTEMPAGE", New dbFilter("Id", "MATCHING")).FirstEntity.Value("State") = "NOLICENSE"))
+        End Using
+    End Sub
+
+    ' Started with mono-service as the README says, the service ends on TERM
+    <Fact>
+    Public Sub ServiceEndsOnTerm()
+        Using F As New ServerFixture
+            Dim c As New Session
+            c.AutoConnectService("127.0.0.1:" & F.Port, "Tests", "SVC", "")
+            c.dbCreate("SYSTEMPAGE", New dbValues("Id=MATCHING,Name=Matching"))
+            Dim Matcher As Process = F.Run(ServerFixture.Exe("006_UCCallMatcher", "UCCallMatcher.exe"), "-server=127.0.0.1:" & F.Port, IO.Path.Combine(F.Folder, "matcher.lock"))
+            Assert.True(ServerFixture.WaitFor(Function() c.dbGet("SYSTEMPAGE", New dbFilter("Id", "MATCHING")).FirstEntity.Value("State") = "NOLICENSE"))
+            Process.Start("kill", CStr(Matcher.Id)).WaitForExit()
+            Assert.True(Matcher.WaitForExit(10000))
+        End Using
     End Sub
 
     ' Behind the licence: the matcher's session connects without asking for MATCHING, and its
     ' own CONNECTED handling loads the channels and monitors the calls
     <Fact>
     Public Sub CallsOnTwoEquipmentsAreMatchedAndJoined()
-        Dim iPort As Integer
-        Dim Server As Process = StartServer(iPort)
-        Try
-            Dim c As Session = Login(iPort)
+        Using F As New ServerFixture
+            Dim c As New Session
+            c.AutoConnectService("127.0.0.1:" & F.Port, "Tests", "SVC", "")
             c.dbCreate("SYSTEMPAGE", New dbValues("Id=MATCHING,Name=Matching"))
             c.dbCreate("CHANNEL", New dbValues("Name=E1,Trunks=C1-C30,Channels=C101-C130,Exact=1"))
             scSession = New Session
-            scSession.AutoConnectService("127.0.0.1:" & iPort, "UC Call Matcher", "SVC", "")
-            Assert.True(WaitFor(Function() Channels IsNot Nothing AndAlso Channels.Count = 1))
+            scSession.AutoConnectService("127.0.0.1:" & F.Port, "UC Call Matcher", "SVC", "")
+            Assert.True(ServerFixture.WaitFor(Function() Channels IsNot Nothing AndAlso Channels.Count = 1))
 
             ' The channel rule: trunk and channel at the same place in their ranges
-            Assert.True(WaitFor(Function() CompareCallsChannel(MatchingTests.NewCall("a", "I", "", "", "C5", "C105"), MatchingTests.NewCall("b", "I", "", "")) = 100))
+            Assert.True(ServerFixture.WaitFor(Function() CompareCallsChannel(MatchingTests.NewCall("a", "I", "", "", "C5", "C105"), MatchingTests.NewCall("b", "I", "", "")) = 100))
             Assert.Equal(0, CompareCallsChannel(MatchingTests.NewCall("a", "I", "", "", "C5", "C106"), MatchingTests.NewCall("b", "I", "", "")))
             Assert.Equal(10, CompareCallsChannel(MatchingTests.NewCall("a", "I", "", "", "C40", "C105"), MatchingTests.NewCall("b", "I", "", "")))
 
@@ -43,16 +52,14 @@ Public Class CallMatcherTests
                 sCalls.Add(c.dbCreate("CALL", v).Packet.Value("Id"))
                 c.dbCreate("CONNECTION", New dbValues("CallId=" & sCalls.Last()))
             Next
-            Assert.True(WaitFor(Function() Calls.Count(Function(x) x IsNot Nothing) = 2))
+            Assert.True(ServerFixture.WaitFor(Function() Calls.Count(Function(x) x IsNot Nothing) = 2))
 
             Timer1_Timer(Nothing)
             Assert.True(Calls.All(Function(x) x.Matched))
-            Assert.True(WaitFor(Function() c.dbGet("CALL").Rows("Entities").Count = 1))
+            Assert.True(ServerFixture.WaitFor(Function() c.dbGet("CALL").Rows("Entities").Count = 1))
             Dim sLeft As String = c.dbGet("CALL").FirstEntity.Id
             Assert.All(c.dbGet("CONNECTION").Rows("Entities").Cast(Of dbPacket), Sub(p) Assert.Equal(sLeft, p.Value("CallId")))
-        Finally
-            Kill(Server)
-        End Try
+        End Using
     End Sub
 
 End Class

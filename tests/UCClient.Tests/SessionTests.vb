@@ -1,55 +1,9 @@
-''' <summary>
-''' A UCServer started as its users start it (-debug, its own port and database folder).
-''' </summary>
-Public Class UCServerProcess
-	Implements IDisposable
-
-	Public ReadOnly Port As Integer = 30000 + New Random().Next(2500) * 10
-	Private ReadOnly m_Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "ucclient-tests-" & Port)
-	Private m_Process As Process
-
-	Public Sub New()
-		IO.Directory.CreateDirectory(m_Folder)
-		Start()
-	End Sub
-
-	Public Sub Start()
-		Dim sBin As New IO.DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
-		Dim sExe As String = IO.Path.Combine(sBin.Parent.Parent.Parent.Parent.Parent.FullName, "009_UCServer", "src", "bin", sBin.Parent.Name, "net48", "UCServer.exe")
-		Dim psi As New ProcessStartInfo("mono", """" & sExe & """ -debug -Port=" & Port & " -DbInstance=""" & m_Folder & """")
-		psi.UseShellExecute = False
-		psi.EnvironmentVariables("MONO_IOMAP") = "all"
-		psi.EnvironmentVariables("MONO_EVENTLOG_TYPE") = "local:" & m_Folder
-		m_Process = Process.Start(psi)
-		For i As Integer = 1 To 120
-			Try
-				Using tcl As New Net.Sockets.TcpClient("127.0.0.1", Port)
-					Exit Sub
-				End Using
-			Catch ex As Net.Sockets.SocketException
-				Threading.Thread.Sleep(500)
-			End Try
-		Next
-	End Sub
-
-	Public Sub [Stop]()
-		m_Process.Kill()
-		m_Process.WaitForExit()
-	End Sub
-
-	Public Sub Dispose() Implements IDisposable.Dispose
-		[Stop]()
-		IO.Directory.Delete(m_Folder, True)
-	End Sub
-
-End Class
-
 Public Class SessionTests
-	Implements IClassFixture(Of UCServerProcess)
+	Implements IClassFixture(Of ServerFixture)
 
-	Private ReadOnly Server As UCServerProcess
+	Private ReadOnly Server As ServerFixture
 
-	Public Sub New(ByVal oServer As UCServerProcess)
+	Public Sub New(ByVal oServer As ServerFixture)
 		Server = oServer
 	End Sub
 
@@ -71,7 +25,7 @@ Public Class SessionTests
 		Dim sEvents As String = ""
 		AddHandler scSession.AsyncEvent, Sub(sCategory, sName, xPacket) sEvents &= sName & ","
 
-		Dim Result As dbResult = scSession.AutoConnectService("255.255.255.255:" & Server.Port, "UCClient Tests", "SVC", "")
+		Dim Result As dbResult = scSession.AutoConnectService("127.0.0.1:" & Server.Port, "UCClient Tests", "SVC", "")
 
 		Assert.True(Result.Success, Result.ErrorCode)
 		Assert.True(scSession.Connected)
@@ -200,7 +154,7 @@ Public Class SessionTests
 
 	<Fact>
 	Public Sub ASessionReconnectsAfterTheServerRestarts()
-		Using oServer As New UCServerProcess
+		Using oServer As New ServerFixture
 			Dim scSession As New Session
 			Dim mrDisconnected As New Threading.ManualResetEvent(False)
 			Dim mrConnected As New Threading.ManualResetEvent(False)

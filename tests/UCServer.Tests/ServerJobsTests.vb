@@ -23,6 +23,28 @@ Public Class ServerJobsTests
 	End Sub
 
 	<Fact>
+	Public Sub RestartsKeepOneSystemUser()
+		Using oServer As New ServerProcess()
+			oServer.Stop()
+			oServer.Start()
+			Using c = oServer.Connect()
+				Assert.Equal(1, Entities(c.Request("<Packet><Command>Get</Command><Entity>User</Entity><RequestId>1</RequestId><Filter><ShortName>SYSTEM</ShortName></Filter></Packet>")).Count)
+			End Using
+		End Using
+	End Sub
+
+	' Empty Settings (the missing ARCHIVE page, NULL columns) parse to an empty packet: nothing is
+	' logged at the start, and the first ARCHIVE write reaches gArchive
+	<Fact>
+	Public Sub EmptySettingsLogNoErrorAndTheFirstArchiveWriteIsKept()
+		Using c = m_Server.Connect()
+			Assert.Equal("SUCCESS", c.Request("<Packet><Command>Set</Command><Entity>SystemPage</Entity><RequestId>a</RequestId><CanCreate>1</CanCreate><Filter><Id>ARCHIVE</Id></Filter><Values><Name>Archive</Name></Values></Packet>").Value("Result"))
+		End Using
+		Assert.DoesNotContain("Root element is missing", m_Server.EventLog())
+		Assert.DoesNotContain("@  ProcessCustom", m_Server.EventLog())
+	End Sub
+
+	<Fact>
 	Public Sub LoginServiceChecksItsHash()
 		Using c = m_Server.Connect()
 			Assert.Equal("SUCCESS", c.Login("Tester").Value("Result"))
@@ -56,8 +78,10 @@ Public Class ServerJobsTests
 
 			Dim sCompany As String = c.Request("<Packet><Command>Create</Command><Entity>Company</Entity><RequestId>7</RequestId><Values><Company>Zebra Tools</Company><Contact>Ida Quill</Contact></Values></Packet>").Value("Id", "")
 			c.Request("<Packet><Command>Set</Command><Entity>Company</Entity><RequestId>8</RequestId><Id>" & sCompany & "</Id><Values><Company>Zebra Tools</Company><Contact>Max Quill</Contact></Values></Packet>")
-			Dim xFound As dbPacketList = Entities(c.Request("<Packet><Command>Get</Command><Entity>Company</Entity><RequestId>9</RequestId><Filter><CompanyWord><Who>zebr</Who></CompanyWord></Filter></Packet>"))
+			Dim xFound As dbPacketList = Entities(c.Request("<Packet><Command>Get</Command><Entity>Company</Entity><RequestId>9</RequestId><Filter><CompanyWord><Who>zebr</Who></CompanyWord></Filter><Fields><DisplayName/></Fields></Packet>"))
 			Assert.Equal(1, xFound.Count)
+			' Served from SQL, it carries its Id although Fields does not name it
+			Assert.Equal(sCompany, xFound(0).Id)
 			Assert.Equal("Max Quill, Zebra Tools", xFound(0).Value("DisplayName"))
 			c.Request("<Packet><Command>Delete</Command><Entity>Company</Entity><RequestId>10</RequestId><Id>" & sCompany & "</Id></Packet>")
 			Assert.Equal(0, Entities(c.Request("<Packet><Command>Get</Command><Entity>Company</Entity><RequestId>11</RequestId><Filter><CompanyWord><Who>zebr</Who></CompanyWord></Filter></Packet>")).Count)

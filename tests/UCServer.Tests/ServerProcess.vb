@@ -1,53 +1,10 @@
-' Starts UCServer.exe (-debug) as its own process on a free port with its own database folder,
-' and talks to it as a client does: XML packets over TCP.
+' The shared server fixture (tests/ServerFixture.vb), with TCP clients that talk XML packets to it.
 Public Class ServerProcess
-	Implements IDisposable
-
-	Public ReadOnly Port As Integer
-	Public ReadOnly Folder As String = IO.Path.Combine(IO.Path.GetTempPath(), "ucserver" & Guid.NewGuid().ToString("N"))
-	Private ReadOnly m_Process As Process
-
-	Public Sub New()
-		IO.Directory.CreateDirectory(Folder)
-		Dim oRandom As New Random()
-		Do
-			Port = 30000 + oRandom.Next(0, 3000) * 10
-		Loop Until PortsFree(Port)
-		Dim oStart As New ProcessStartInfo("mono", "UCServer.exe -debug -Port=" & Port & " -DbInstance=" & Folder)
-		oStart.WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory
-		oStart.UseShellExecute = False
-		oStart.EnvironmentVariables("MONO_IOMAP") = "all"
-		oStart.EnvironmentVariables("MONO_REGISTRY_PATH") = IO.Path.Combine(Folder, "registry")
-		m_Process = Process.Start(oStart)
-		For i As Integer = 1 To 120
-			Threading.Thread.Sleep(250)
-			If Not PortsFree(Port + 8) Then Exit For
-		Next
-	End Sub
-
-	Private Shared Function PortsFree(iPort As Integer) As Boolean
-		Try
-			Dim oListener As New Net.Sockets.TcpListener(Net.IPAddress.Any, iPort)
-			oListener.Start()
-			oListener.Stop()
-			Return True
-		Catch
-			Return False
-		End Try
-	End Function
+	Inherits ServerFixture
 
 	Public Function Connect(Optional iOffset As Integer = 0) As PacketClient
 		Return New PacketClient(Port + iOffset)
 	End Function
-
-	Public Sub Dispose() Implements IDisposable.Dispose
-		If Not m_Process.HasExited Then m_Process.Kill()
-		m_Process.WaitForExit(5000)
-		Try
-			IO.Directory.Delete(Folder, True)
-		Catch
-		End Try
-	End Sub
 End Class
 
 <CollectionDefinition("Server")>
@@ -63,7 +20,11 @@ Public Class PacketClient
 	Private m_Buffer As String = ""
 
 	Public Sub New(iPort As Integer)
-		Tcp = New Net.Sockets.TcpClient("127.0.0.1", iPort)
+		Me.New(New Net.Sockets.TcpClient("127.0.0.1", iPort))
+	End Sub
+
+	Public Sub New(oTcp As Net.Sockets.TcpClient)
+		Tcp = oTcp
 	End Sub
 
 	Public Sub Send(sXml As String)

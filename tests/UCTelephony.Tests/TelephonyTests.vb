@@ -1,20 +1,18 @@
-' A server and UCTelephony (-debug, its window) hosting an equDemo equipment with extensions 201 and 202
+' The shared server fixture, and UCTelephony (-debug, its window) hosting an equDemo equipment with
+' extensions 201 and 202
 Public Class TelephonyFixture
-    Implements IDisposable
+    Inherits ServerFixture
 
-    Public Port As Integer
-    Public Client As Session
+    Public Client As New Session
     Public EquipmentId As String
-    Private Server, Telephony, Xvfb As Process
 
     Public Sub New()
-        Server = StartServer(Port)
-        Client = Login(Port)
+        Client.AutoConnectService("127.0.0.1:" & Port, "Tests", "SVC", "")
         EquipmentId = Client.dbCreate("EQUIPMENT", New dbValues("Name=Demo,ClassType=EP,PbxType=equDemo,AutoCreate=1")).Packet.Value("Id")
         For Each sExt As String In New String() {"201", "202"}
             Client.dbCreate("DEVICE", New dbValues("ClassType=DE,ShortName=" & sExt & ",Name=Ext " & sExt & ",EquipmentId=" & EquipmentId))
         Next
-        Telephony = Start(Exe("007_UCTelephony", "UCTelephony.exe"), "-debug -server=127.0.0.1:" & Port & " -id=" & EquipmentId, Display(Xvfb))
+        Run(Exe("007_UCTelephony", "UCTelephony.exe"), "-debug -server=127.0.0.1:" & Port & " -id=" & EquipmentId)
     End Sub
 
     Public Function Rows(ByVal sEntity As String, ByVal Filter As dbFilter) As List(Of dbPacket)
@@ -28,10 +26,6 @@ Public Class TelephonyFixture
     Public Function Device(ByVal sShortName As String) As dbPacket
         Return Rows("DEVICE", New dbFilter("ShortName", sShortName)).FirstOrDefault()
     End Function
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Kill(Telephony, Server, Xvfb)
-    End Sub
 
 End Class
 
@@ -51,12 +45,12 @@ Public Class TelephonyTests
 
     <Fact>
     Public Sub DevicesComeOnline()
-        Assert.True(WaitFor(Function() Online("201") And Online("202"), 40))
+        Assert.True(ServerFixture.WaitFor(Function() Online("201") And Online("202"), 40))
     End Sub
 
     <Fact>
     Public Sub MakeCallAndHangup()
-        Assert.True(WaitFor(Function() Online("201") And Online("202"), 40))
+        Assert.True(ServerFixture.WaitFor(Function() Online("201") And Online("202"), 40))
         Dim sDevice As String = F.Device("201").Id
         ' The server answers PENDING, then relays UCTelephony's reply
         Dim sReply As String = ""
@@ -64,11 +58,11 @@ Public Class TelephonyTests
                                               If sId = "mk" Then sReply = sResult
                                           End Sub
         F.Client.dbCommand("DEVICE", "MakeCall", New dbPacket("Packet", "Id=" & sDevice & ",Destination=202"), "mk")
-        Assert.True(WaitFor(Function() sReply = "SUCCESS"))
+        Assert.True(ServerFixture.WaitFor(Function() sReply = "SUCCESS"))
 
         ' The caller and the called extension each get a connection of one call
         Dim Conns As List(Of dbPacket) = Nothing
-        Assert.True(WaitFor(Function()
+        Assert.True(ServerFixture.WaitFor(Function()
                                 Conns = F.Rows("CONNECTION", New dbFilter("EquipmentId", F.EquipmentId))
                                 Return Conns.Count = 2
                             End Function))
@@ -78,19 +72,19 @@ Public Class TelephonyTests
 
         Dim sConn As String = Conns.First(Function(c) c.Value("DeviceId") = sDevice).Id
         F.Client.dbCommand("CONNECTION", "Hangup", New dbPacket("Packet", "Id=" & sConn))
-        Assert.True(WaitFor(Function() F.Rows("CONNECTION", New dbFilter("CallId", sCall)).Count = 0 And F.Rows("CALL", New dbFilter("Id", sCall)).Count = 0))
+        Assert.True(ServerFixture.WaitFor(Function() F.Rows("CONNECTION", New dbFilter("CallId", sCall)).Count = 0 And F.Rows("CALL", New dbFilter("Id", sCall)).Count = 0))
         Assert.Single(F.Rows("CALLHISTORY", New dbFilter("Id", sCall)))
         Assert.Equal(2, F.Rows("CONNECTIONHISTORY", New dbFilter("CallHistoryId", sCall)).Count)
     End Sub
 
     <Fact>
     Public Sub GetDirectoryCreatesTheDemoExtensions()
-        Assert.True(WaitFor(Function() Online("201"), 40))
+        Assert.True(ServerFixture.WaitFor(Function() Online("201"), 40))
         F.Client.dbCommand("EQUIPMENT", "Directory", New dbPacket("Packet", "Id=" & F.EquipmentId))
-        Assert.True(WaitFor(Function() F.Device("204") IsNot Nothing))
+        Assert.True(ServerFixture.WaitFor(Function() F.Device("204") IsNot Nothing))
         Assert.Equal("Nina Kowalski", F.Device("204").Value("Name"))
         ' New devices are monitored
-        Assert.True(WaitFor(Function() Online("203")))
+        Assert.True(ServerFixture.WaitFor(Function() Online("203")))
     End Sub
 
 End Class

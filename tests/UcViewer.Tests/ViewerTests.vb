@@ -1,17 +1,16 @@
-' A server on a free port with a new database folder, and UcViewer's frmMain connected to it as
-' at start; the viewers are opened with their settings given, so their dialogs stay closed.
+' The shared server fixture, and UcViewer's frmMain connected to it as at start (scSession); the
+' viewers are opened with their settings given, so their dialogs stay closed.
 Public Class ViewerFixture
     Inherits ServerFixture
 
     Public Main As New frmMain
 
-    ' Without the server (the base waits for it) the viewers would stop at a message box
     Public Sub New()
         Main.Connect("127.0.0.1:" & Port)
     End Sub
 
     Public Shared Shadows Function WaitFor(ByVal f As Func(Of Boolean), Optional ByVal iSeconds As Integer = 15) As Boolean
-        Return ServerFixture.WaitFor(f, iSeconds)
+        Return ServerFixture.WaitFor(f, iSeconds, AddressOf Application.DoEvents)
     End Function
 End Class
 
@@ -32,12 +31,12 @@ Public Class ViewerTests
     Public Sub TableMonitorAddsThenUpdatesRow()
         Dim frm As New frmTable With {.Table = "Device", .Fields = "Id,ShortName,Name"}
         frm.Show()
-        Dim sId As String = F.Client.dbCreate("DEVICE", New dbValues("ShortName=301,Name=Desk")).Packet.Value("Id")
+        Dim sId As String = scSession.dbCreate("DEVICE", New dbValues("ShortName=301,Name=Desk")).Packet.Value("Id")
         Assert.True(ViewerFixture.WaitFor(Function() RowOf(frm.Grid, sId) IsNot Nothing), "no row for the new device")
         Assert.Equal("Desk", RowOf(frm.Grid, sId).Cells("Name").Value)
         Assert.Equal(Color.FromArgb(255, 0, 255, 0), RowOf(frm.Grid, sId).Cells("Name").Style.BackColor)
 
-        F.Client.dbSet("DEVICE", New dbFilter("Id", sId), New dbValues("Name=Reception"))
+        scSession.dbSet("DEVICE", New dbFilter("Id", sId), New dbValues("Name=Reception"))
         Assert.True(ViewerFixture.WaitFor(Function() RowOf(frm.Grid, sId).Cells("Name").Value = "Reception"))
         Assert.Equal(Color.Yellow, RowOf(frm.Grid, sId).Cells("Name").Style.BackColor)
         frm.Close()
@@ -45,13 +44,13 @@ Public Class ViewerTests
 
     <Fact>
     Public Sub StatisticShowsValueThenItsRemoval()
-        Dim sId As String = F.Client.dbCreate("STATISTIC", New dbValues("Name=Devices,Entity=DEVICE,Calculation=COUNT")).Packet.Value("Id")
+        Dim sId As String = scSession.dbCreate("STATISTIC", New dbValues("Name=Devices,Entity=DEVICE,Calculation=COUNT")).Packet.Value("Id")
         Dim frm As New frmStatistic With {.Table = "Statistic"}
         frm.Show()
         Assert.True(ViewerFixture.WaitFor(Function() RowOf(frm.Grid, sId) IsNot Nothing), "no row for the statistic")
         Assert.Equal("COUNT", RowOf(frm.Grid, sId).Cells("Calculation").Value)
 
-        F.Client.dbCommand("STATISTIC", "Delete", New dbPacket("Packet", "Id=" & sId))
+        scSession.dbCommand("STATISTIC", "Delete", New dbPacket("Packet", "Id=" & sId))
         Assert.True(ViewerFixture.WaitFor(Function() RowOf(frm.Grid, sId).HeaderCell.Value = "Deleted"), "removal missed")
         frm.Close()
     End Sub
