@@ -45,7 +45,7 @@ ErrorHandler:
     Dim listener As TcpListener = ar.AsyncState
 
     On Error Resume Next
-    Dim ss As ServerTcpSession = New ServerTcpSession(listener.EndAcceptSocket(ar), True)
+    Dim ss As ServerTcpSession = New ServerTcpSession(listener.EndAcceptSocket(ar), False)
 
     ss.Encrypted = Me.Encrypted
 
@@ -68,6 +68,8 @@ ErrorHandler:
       Else
         gDefSession.ProcessSet(New QueueMessage("<Packet><Id>" & ss.m_Session.Id & "</Id><NoSendToHost/><Values><Host>" & Left(sHost, InStr(sHost & ":", ":") - 1) & "</Host></Values></Packet>"))
       End If
+      ' Receives only now: the lines a text link sends with its connect queue behind TextInit and its licence check
+      ss.m_Socket.BeginReceive(ss.m_ByteBlock, 0, 8192, SocketFlags.None, New AsyncCallback(AddressOf ss.DoReceive), ss.m_Socket)
     End If
 
     ' Accept the next connection request.

@@ -54,6 +54,18 @@ Public Class TextLinksTests
 	End Sub
 
 	<Fact>
+	Public Sub ApiLinesSentWithTheConnectGetOnlyTheRefusal()
+		' Each try writes its lines a little later after the connect, so that some land while the server sets the link up.
+		For i As Integer = 1 To 300
+			Using a As New Net.Sockets.TcpClient("127.0.0.1", m_Server.Port + 5)
+				Threading.Thread.SpinWait((i Mod 50) * 300)
+				SendLine(a, "1" & vbTab & "DIR" & vbTab & "A" & vbCrLf & "2" & vbTab & "DIR" & vbTab & "A")
+				Assert.Equal("0001" & vbTab & "REJE" & vbTab & "No license" & vbCrLf, ReadTo(a, "(closed)"))
+			End Using
+		Next
+	End Sub
+
+	<Fact>
 	Public Sub OaiLinkWithoutLicenceIsClosed()
 		Using o As New Net.Sockets.TcpClient("127.0.0.1", m_Server.Port + 4)
 			o.ReceiveTimeout = 5000
