@@ -19,6 +19,9 @@ err_:
         Return CstaError("generic")
 se_:
 
+        ' Without a licence no request is carried out on the server.
+        If Not gLicensed Then Return CstaError("generic")
+
         Dim xPacket As dbPacket = UCDatabase.StringToPacket(sBody)
         Dim sDevice As String
         Dim oDevice As Entity

@@ -1,6 +1,7 @@
 ' A server on random ports with its own database, devices 101 and 102 hosted by Admin, and the gateway's
 ' session logged in without a licence (NOPERMISSION), which starts its SIP listener on SipPort. The device
-' list, which Initialize loads only when licensed, is loaded here for the tests behind the licence check.
+' list, which Initialize loads only when licensed, is loaded here for the tests behind the licence check; they
+' set the gateway's gLicensed for their own call.
 Public Class GatewayFixture
     Implements IDisposable
 
@@ -107,16 +108,32 @@ Public Class GatewayTests
     <Fact>
     Public Sub MonitorStartFillsSessionDevices()
         Dim s As New ocsSession(Nothing)
+        gLicensed = True
         Dim r As String = ProcessSipMessage("<MonitorStart xmlns='" & GatewayFixture.Ns & "'><monitorObject><deviceObject>tel:101;ext=101</deviceObject></monitorObject></MonitorStart>", s)
+        Dim r999 As String = ProcessSipMessage("<MonitorStart><monitorObject><deviceObject>tel:999</deviceObject></monitorObject></MonitorStart>", s)
+        gLicensed = False
         Assert.Contains("<monitorCrossRefID>101</monitorCrossRefID>", r)
         Assert.Equal(",101,", s.Devices)
         Assert.Equal("tel:101;ext=101", GetDeviceContext("101"))
-        Assert.Contains("CSTAErrorCode", ProcessSipMessage("<MonitorStart><monitorObject><deviceObject>tel:999</deviceObject></monitorObject></MonitorStart>", s))
+        Assert.Contains("CSTAErrorCode", r999)
     End Sub
 
     <Fact>
     Public Sub UnknownRequestGetsCstaError()
-        Assert.Contains("<CSTAErrorCode", ProcessSipMessage("<SingleStepTransferCall xmlns='" & GatewayFixture.Ns & "'/>", Nothing))
+        gLicensed = True
+        Dim r As String = ProcessSipMessage("<SingleStepTransferCall xmlns='" & GatewayFixture.Ns & "'/>", Nothing)
+        gLicensed = False
+        Assert.Contains("<operation>requestIncompatibleWithObject</operation>", r)
+    End Sub
+
+    <Fact>
+    Public Sub MakeCallWithoutLicenceGetsCstaErrorAndReachesNoHost()
+        Dim ev As New Threading.ManualResetEvent(False)
+        AddHandler F.Admin.AsyncEvent, Sub(c As String, n As String, p As dbPacket)
+                                           If p("Command") = "MakeCall" Then ev.Set()
+                                       End Sub
+        Assert.Contains("<CSTAErrorCode", ProcessSipMessage("<MakeCall xmlns='" & GatewayFixture.Ns & "'><callingDevice>tel:101</callingDevice><calledDirectoryNumber>tel:102</calledDirectoryNumber></MakeCall>", Nothing))
+        Assert.False(ev.WaitOne(3000))
     End Sub
 
     <Fact>
@@ -126,7 +143,9 @@ Public Class GatewayTests
         AddHandler F.Admin.AsyncEvent, Sub(c As String, n As String, p As dbPacket)
                                            If p("Command") = "MakeCall" Then got = p : ev.Set()
                                        End Sub
+        gLicensed = True
         Dim r As String = ProcessSipMessage("<MakeCall xmlns='" & GatewayFixture.Ns & "'><callingDevice>tel:101</callingDevice><calledDirectoryNumber>tel:102</calledDirectoryNumber></MakeCall>", Nothing)
+        gLicensed = False
         Assert.Contains("<MakeCallResponse", r)
         Assert.True(ev.WaitOne(10000))
         Assert.Equal("102", CStr(got("Destination")))
@@ -139,8 +158,13 @@ Public Class GatewayTests
             GatewayFixture.SendSip(c, "c2", "INVITE", "<RequestSystemStatus xmlns='" & GatewayFixture.Ns & "'/>", 1)
             Dim sTag As String = Text.RegularExpressions.Regex.Match(GatewayFixture.ReadSip(c, "</RequestSystemStatusResponse>"), "To: <sip:rcc@localhost>(;tag=\w+)").Groups(1).Value
             GatewayFixture.SendSip(c, "c2", "ACK", "", 1, sTag)
-            GatewayFixture.SendSip(c, "c2", "INFO", "<MonitorStart xmlns='" & GatewayFixture.Ns & "'><monitorObject><deviceObject>tel:102</deviceObject></monitorObject></MonitorStart>", 2, sTag)
-            Assert.Contains("<monitorCrossRefID>102</monitorCrossRefID>", GatewayFixture.ReadSip(c, "</MonitorStartResponse>"))
+            gLicensed = True
+            Try
+                GatewayFixture.SendSip(c, "c2", "INFO", "<MonitorStart xmlns='" & GatewayFixture.Ns & "'><monitorObject><deviceObject>tel:102</deviceObject></monitorObject></MonitorStart>", 2, sTag)
+                Assert.Contains("<monitorCrossRefID>102</monitorCrossRefID>", GatewayFixture.ReadSip(c, "</MonitorStartResponse>"))
+            Finally
+                gLicensed = False
+            End Try
 
             ' The host reports a ringing connection on 102: the session gets a DeliveredEvent as INFO.
             F.Admin.Send("<Packet><Event>UPDATE</Event><Entity>CONNECTION</Entity><HostId>N102</HostId><Values><DeviceId>" & F.Device102 & "</DeviceId><State>RINGING</State></Values></Packet>")
