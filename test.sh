@@ -9,6 +9,9 @@ if [ -n "$need" ]; then
   apt-get update -qq && DEBIAN_FRONTEND=noninteractive apt-get install -y -qq $need || exit 1
 fi
 export MONO_IOMAP=all
+# A registry store of the run's own: what the tests run in their own process leaves the machine's store alone
+export MONO_REGISTRY_PATH=$(mktemp -d)
+trap 'rm -rf "$MONO_REGISTRY_PATH"' EXIT
 dotnet build BackEnd.sln -clp:ErrorsOnly || exit 1
 xvfb-run -a dotnet test BackEnd.sln --no-build 2>&1 | tee /tmp/backend-test.log
 awk '/(Passed|Failed)! +- +Failed:/ { gsub(",", ""); f += $4; p += $6 }

@@ -89,7 +89,7 @@ Public Class ServerFixture
         Return True
     End Function
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overridable Sub Dispose() Implements IDisposable.Dispose
         For Each p As Process In Started
             If Not p.HasExited Then p.Kill()
             p.WaitForExit(5000)

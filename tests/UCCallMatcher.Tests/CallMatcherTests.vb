@@ -62,4 +62,23 @@ Public Class CallMatcherTests
         End Using
     End Sub
 
+    ' The debug window, created as the program creates it, lists a call that the server holds
+    <Fact>
+    Public Sub DebugWindowListsACallOfTheServer()
+        Using F As New ServerFixture
+            Dim c As New Session
+            c.AutoConnectService("127.0.0.1:" & F.Port, "Tests", "SVC", "")
+            c.dbCreate("SYSTEMPAGE", New dbValues("Id=MATCHING,Name=Matching"))
+            scSession = New Session
+            scSession.AutoConnectService("127.0.0.1:" & F.Port, "UC Call Matcher", "SVC", "")
+            Dim sCall As String = c.dbCreate("CALL", New dbValues("Direction=I,EquipmentId=PBX")).Packet.Value("Id")
+            Dim frm As New frmDebug
+            frm.Show()
+            Assert.True(ServerFixture.WaitFor(Function() frm.grdCalls.Rows.Cast(Of DataGridViewRow).Any(Function(r) r.Tag = sCall), 30, AddressOf Application.DoEvents))
+            ' Hidden, not closed: closing the window ends the program. The matcher's calls go back as they were.
+            frm.Hide()
+            ReDim Calls(0)
+        End Using
+    End Sub
+
 End Class

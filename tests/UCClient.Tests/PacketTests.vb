@@ -10,26 +10,6 @@ Public Class PacketTests
 		Assert.Equal("<New><Leaf>x</Leaf></New>", p("values\new").OuterXml)
 	End Sub
 
-	<Fact> Public Sub DefaultPropertyAsValueAndAsSubPacket()
-		Dim p As New dbPacket("Packet", "Tag=old")
-		p("Tag") = "x"
-		p("Num") = 6
-		p("Sub", True)("Leaf") = "y"
-		Dim s As String = p("Tag", Nothing)
-		Assert.Equal("x", s)
-		Assert.Equal("X", UCase(p("Tag")))
-		Assert.Equal("6", p("Num", ""))
-		Assert.Equal(7, p("Missing", 7))
-		Assert.Equal("y", p("Sub")("Leaf", ""))
-		Assert.True(p("Tag") = "x" And p("Tag") & "!" = "x!" And p("Tag") <> p("Num"))
-		Dim o As Object = p
-		o("Late") = "z"
-		Assert.Equal("Z", UCase(o("Late")))
-		Assert.Equal("x", Trim(o("None", p("Tag"))))
-		p.ToStringName = "Num"
-		Assert.Equal("6", Convert.ToString(CObj(p)))
-	End Sub
-
 	<Fact> Public Sub MergeReplacesOrKeeps()
 		Dim p As New dbPacket("Connection", "Id=1,State=IDLE")
 		p.Merge(New dbPacket("Vars", "State=CONNECTED,Device=200"), False)

@@ -1,38 +1,21 @@
-' A server on random ports with its own database, devices 101 and 102 hosted by Admin, and the gateway's
-' session logged in without a licence (NOPERMISSION), which starts its SIP listener on SipPort. The device
-' list, which Initialize loads only when licensed, is loaded here for the tests behind the licence check; they
-' set the gateway's gLicensed for their own call.
+' The shared server fixture, devices 101 and 102 hosted by Admin, and the gateway's session logged in
+' without a licence (NOPERMISSION), which starts its SIP listener on SipPort. The device list, which
+' Initialize loads only when licensed, is loaded here for the tests behind the licence check; they set
+' the gateway's gLicensed for their own call.
 Public Class GatewayFixture
-    Implements IDisposable
+    Inherits ServerFixture
 
     Public Const Ns As String = "http://www.ecma-international.org/standards/ecma-323/csta/ed3"
-    Public Port As Integer
     Public SipPort As Integer
     Public Admin As New Session
     Public Device101 As String
     Public Device102 As String
     Public LoginResult As dbResult
-    Private m_Server As Process
-    Private Folder As String = IO.Path.Combine(IO.Path.GetTempPath, "ucgw" & Guid.NewGuid.ToString("N"))
 
     Public Sub New()
         ' frmDebug is built when the gateway's module loads, so this runs under xvfb-run (as test.sh does).
-        Dim rnd As New Random
-        Port = 30000 + rnd.Next(0, 2500) * 10
         SipPort = Port + 6
-
-        Dim sDir As String = AppDomain.CurrentDomain.BaseDirectory.Replace("tests/UCGateway.Tests", "009_UCServer/src")
-        Dim psi As New ProcessStartInfo("mono", "UCServer.exe -debug -Port=" & Port & " -DbInstance=" & Folder)
-        psi.WorkingDirectory = sDir
-        psi.UseShellExecute = False
-        psi.RedirectStandardInput = True
-        psi.EnvironmentVariables("MONO_IOMAP") = "all"
-        m_Server = Process.Start(psi)
-
-        For i As Integer = 1 To 60
-            If Admin.AutoConnectService("127.0.0.1:" & Port, "Test", "SVC", "").Success Then Exit For
-            Threading.Thread.Sleep(1000)
-        Next
+        Admin.AutoConnectService("127.0.0.1:" & Port, "Test", "SVC", "")
         Device101 = Admin.dbCreate("DEVICE", New dbValues("ShortName=101,Name=Ext 101,ClassType=DE")).Packet("Id")
         Device102 = Admin.dbCreate("DEVICE", New dbValues("ShortName=102,Name=Ext 102,ClassType=DE")).Packet("Id")
         Admin.dbHost("DEVICE", "", New dbHosts(Device101 & "=H101," & Device102 & "=H102"))
@@ -55,11 +38,9 @@ Public Class GatewayFixture
         Next
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overrides Sub Dispose()
         Signalling.UninitializeGateway()
-        m_Server.Kill()
-        m_Server.WaitForExit(5000)
-        IO.Directory.Delete(Folder, True)
+        MyBase.Dispose()
     End Sub
 
     ' Writes a SIP request of dialog sCallId (from tag "t1") with a CSTA body.
@@ -103,6 +84,25 @@ Public Class GatewayTests
             Assert.Contains("<systemStatus>disabled</systemStatus>", r)
             Assert.Equal("Rejected: 101", CStr(F.Admin.dbGet("SYSTEMPAGE", New dbFilter("Id", "OCS")).FirstEntity("Text")))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub StartedWithoutLicenceMarksOcsNoLicense()
+        Dim Gateway As Process = F.Run(ServerFixture.Exe("002_UCGateway", "UCGateway.exe"), "-debug -Server=127.0.0.1:" & F.Port)
+        Assert.True(ServerFixture.WaitFor(Function() F.Admin.dbGet("SYSTEMPAGE", New dbFilter("Id", "OCS")).FirstEntity.Value("State") = "NOLICENSE"))
+        Gateway.Kill()
+    End Sub
+
+    ' The debug window, shown as -debug shows it, lists a device that a MonitorStart put in xDeviceContext
+    <Fact>
+    Public Sub DebugWindowListsAMonitoredDevice()
+        gLicensed = True
+        ProcessSipMessage("<MonitorStart xmlns='" & GatewayFixture.Ns & "'><monitorObject><deviceObject>tel:101</deviceObject></monitorObject></MonitorStart>", New ocsSession(Nothing))
+        gLicensed = False
+        ShowDebug()
+        Assert.True(ServerFixture.WaitFor(Function() gfrmDebug.IsHandleCreated AndAlso gfrmDebug.Invoke(New Func(Of Boolean)(Function() gfrmDebug.lstSessions.Items.Contains("101=tel:101"))), 10))
+        gfrmDebug.Invoke(New Action(AddressOf gfrmDebug.Close))
+        bDebug = False
     End Sub
 
     <Fact>
