@@ -1,12 +1,18 @@
 ' UCCallMatcher against a started server, which has no licence
 Public Class CallMatcherTests
 
+    ' A client of the started server, which has created the MATCHING page
+    Private Function Matching(ByVal F As ServerFixture) As Session
+        Dim c As New Session
+        c.AutoConnectService("127.0.0.1:" & F.Port, "Tests", "SVC", "")
+        c.dbCreate("SYSTEMPAGE", New dbValues("Id=MATCHING,Name=Matching"))
+        Return c
+    End Function
+
     <Fact>
     Public Sub RegistrationEndsAtNoLicence()
         Using F As New ServerFixture
-            Dim c As New Session
-            c.AutoConnectService("127.0.0.1:" & F.Port, "Tests", "SVC", "")
-            c.dbCreate("SYSTEMPAGE", New dbValues("Id=MATCHING,Name=Matching"))
+            Dim c As Session = Matching(F)
             F.Run(ServerFixture.Exe("006_UCCallMatcher", "UCCallMatcher.exe"), "-debug -server=127.0.0.1:" & F.Port)
             Assert.True(ServerFixture.WaitFor(Function() c.dbGet("SYSTEMPAGE", New dbFilter("Id", "MATCHING")).FirstEntity.Value("State") = "NOLICENSE"))
         End Using
@@ -16,9 +22,7 @@ Public Class CallMatcherTests
     <Fact>
     Public Sub ServiceEndsOnTerm()
         Using F As New ServerFixture
-            Dim c As New Session
-            c.AutoConnectService("127.0.0.1:" & F.Port, "Tests", "SVC", "")
-            c.dbCreate("SYSTEMPAGE", New dbValues("Id=MATCHING,Name=Matching"))
+            Dim c As Session = Matching(F)
             Dim Matcher As Process = F.Run(ServerFixture.Exe("006_UCCallMatcher", "UCCallMatcher.exe"), "-server=127.0.0.1:" & F.Port, IO.Path.Combine(F.Folder, "matcher.lock"))
             Assert.True(ServerFixture.WaitFor(Function() c.dbGet("SYSTEMPAGE", New dbFilter("Id", "MATCHING")).FirstEntity.Value("State") = "NOLICENSE"))
             Process.Start("kill", CStr(Matcher.Id)).WaitForExit()
@@ -31,9 +35,7 @@ Public Class CallMatcherTests
     <Fact>
     Public Sub CallsOnTwoEquipmentsAreMatchedAndJoined()
         Using F As New ServerFixture
-            Dim c As New Session
-            c.AutoConnectService("127.0.0.1:" & F.Port, "Tests", "SVC", "")
-            c.dbCreate("SYSTEMPAGE", New dbValues("Id=MATCHING,Name=Matching"))
+            Dim c As Session = Matching(F)
             c.dbCreate("CHANNEL", New dbValues("Name=E1,Trunks=C1-C30,Channels=C101-C130,Exact=1"))
             scSession = New Session
             scSession.AutoConnectService("127.0.0.1:" & F.Port, "UC Call Matcher", "SVC", "")
@@ -66,9 +68,7 @@ Public Class CallMatcherTests
     <Fact>
     Public Sub DebugWindowListsACallOfTheServer()
         Using F As New ServerFixture
-            Dim c As New Session
-            c.AutoConnectService("127.0.0.1:" & F.Port, "Tests", "SVC", "")
-            c.dbCreate("SYSTEMPAGE", New dbValues("Id=MATCHING,Name=Matching"))
+            Dim c As Session = Matching(F)
             scSession = New Session
             scSession.AutoConnectService("127.0.0.1:" & F.Port, "UC Call Matcher", "SVC", "")
             Dim sCall As String = c.dbCreate("CALL", New dbValues("Direction=I,EquipmentId=PBX")).Packet.Value("Id")
