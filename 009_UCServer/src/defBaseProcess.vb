@@ -142,10 +142,11 @@ ProcessGet_error:
 				Dim sField As String = Mid(sCol, InStr(sCol, "_") + 1)
 				Dim sKey As String = "xx_" & sEnt & "_Id"
 				Dim oLive As dbEntity = QuickEntity(sEnt, CStr(xEntity.Value(sKey, "")))
-				If Not oLive Is Nothing Then xEntity.Value(sField, Nothing) = oLive(sField, Nothing)
+				' A joined entity's live field goes under that entity, as its other columns do
+				If Not oLive Is Nothing Then xEntity.Value(IIf(sEnt = sTableName, "", sEnt & "\") & sField, Nothing) = oLive(sField, Nothing)
 			Next
-			For Each xKey As dbPacket In xEntity.SubPackets
-				If LCase(Left(xKey.Name, 3)) = "xx_" Then xEntity.Remove(xKey)
+			For Each sCol In aSpecial
+				xEntity.Remove("xx_" & Left(sCol, InStr(sCol, "_") - 1) & "_Id")
 			Next
 			xEntities.Append(xEntity)
 		Loop

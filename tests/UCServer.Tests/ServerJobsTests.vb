@@ -128,7 +128,13 @@ Public Class ServerJobsTests
 			Dim xUser As dbPacket = Entities(c.Request("<Packet><Command>Get</Command><Entity>User</Entity><RequestId>4</RequestId><Id>" & sUser & "</Id></Packet>"))(0)
 			Assert.Equal("900", xUser.Value("CurrentTel"))
 			Assert.Equal(sDevice, xUser.Value("DeviceId"))
+			' From SQL: live fields are filled from the cache, a joined entity's under that entity, and no xx_ key is left
+			Dim xJoined As dbPacket = Entities(c.Request("<Packet><Command>Get</Command><Entity>User</Entity><RequestId>5</RequestId><Id>" & sUser & "</Id><Fields><CurrentTel/><Device><State/></Device></Fields></Packet>"))(0)
+			Assert.Equal("900", xJoined.Value("CurrentTel"))
+			Assert.Equal("UNKNOWN", xJoined.Value("Device\State"))
+			Assert.DoesNotContain("xx_", xJoined.OuterXml)
 		End Using
+		Assert.DoesNotContain("dbPacketEnumerator", m_Server.EventLog())
 	End Sub
 
 	<Fact>
