@@ -13,6 +13,7 @@ export MONO_IOMAP=all
 export MONO_REGISTRY_PATH=$(mktemp -d)
 trap 'rm -rf "$MONO_REGISTRY_PATH"' EXIT
 dotnet build BackEnd.sln -clp:ErrorsOnly || exit 1
-xvfb-run -a dotnet test BackEnd.sln --no-build 2>&1 | tee /tmp/backend-test.log
+# One X server for the run, which does not reset when its last client leaves: a window opened during a reset fails
+xvfb-run -a -s "-noreset -screen 0 1280x1024x24" dotnet test BackEnd.sln --no-build 2>&1 | tee /tmp/backend-test.log
 awk '/(Passed|Failed)! +- +Failed:/ { gsub(",", ""); f += $4; p += $6 }
   END { printf "%d passed, %d failed\n", p, f; exit (f > 0 || p == 0) }' /tmp/backend-test.log
