@@ -1,5 +1,3 @@
-' frmMain as after Configure of "Microsoft Access": its session connected to the server, and the
-' plug-in loaded from addinAccess.dll beside it and initialized on a contacts file of n rows
 ' The shared server fixture, and a client of it that checks the results
 Public Class ImportFixture
     Inherits ServerFixture
@@ -11,6 +9,8 @@ Public Class ImportFixture
     End Sub
 End Class
 
+' frmMain as after Configure of "Microsoft Access": its session connected to the server, and the
+' plug-in loaded from addinAccess.dll beside it and initialized on a contacts file of n rows
 Public Class ImportTests
     Implements IClassFixture(Of ImportFixture)
 
