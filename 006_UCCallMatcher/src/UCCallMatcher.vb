@@ -76,8 +76,9 @@ Err_Handler:
                     DiagOutput(2, "FuzzyChannel: " & iPerc & " = " & Me.DebugOutput() & "; " & cCall.DebugOutput())
                 End If
             End If
-            ' The score must be strictly greater than the threshold.
-            If iPerc > gMinimumMatch Then
+            ' The score must be strictly greater than the threshold and than this call's best
+            ' candidate so far. A call already matched to another is no candidate.
+            If iPerc > gMinimumMatch And iPerc > Val(CStr(Me.Comparisons.Value("MatchPerc"))) And Not cCall.Matched Then
 
                 ' Both calls get the same colour, stepping through a cycle of ten so consecutive
                 ' pairs differ.
@@ -94,14 +95,17 @@ Err_Handler:
                     Case Else : gLastColor = Color.Red
                 End Select
 
+                ' The earlier candidate, now beaten, goes back to unmatched.
+                For Each cPrev As clsCall In Calls
+                    If cPrev IsNot Nothing AndAlso cPrev.Id = CStr(Me.Comparisons.Value("MatchId")) Then cPrev.Matched = False : cPrev.BackColor = Color.White
+                Next
                 cCall.Matched = True
                 cCall.BackColor = gLastColor
 
                 Me.Matched = True
                 Me.BackColor = gLastColor
 
-                ' These are overwritten on every match above the threshold. With several
-                ' candidates, the last one scanned wins, not the highest score.
+                ' The best candidate so far; the timer joins the one left after the scan.
                 Me.Comparisons.Value("MatchPerc") = iPerc
                 Me.Comparisons.Value("MatchId") = cCall.Id
 
@@ -159,6 +163,8 @@ Err_Handler:
     Public WithEvents qMaster As New EventQueue(False)
 
     Public Calls(0) As clsCall
+    ' The lock over Calls, which ReDim replaces when the table grows.
+    Public CallsLock As New Object
 
     Public WithEvents Channels As Entities = Nothing
     Public WithEvents xService As New Entity(New dbPacket, Nothing)
@@ -332,7 +338,7 @@ Err_Handler:
 
         Dim iC1 As Integer, iC2 As Integer
         Dim sMatchId As String
-        SyncLock Calls
+        SyncLock CallsLock
             For iC1 = 0 To UBound(Calls)
                 If Not Calls(iC1) Is Nothing Then
                     ' A call is purged gKeepCompletedCalls (10) seconds after its REMOVE, or
@@ -416,7 +422,7 @@ Err_Handler:
         Select Case sMonitorId
             Case "MonCalls"
                 If pPacket Is Nothing Then Exit Sub
-                SyncLock Calls
+                SyncLock CallsLock
                     ' Remembers the first empty slot for reuse. A matching Id takes precedence
                     ' over it.
                     iIndex = -1
@@ -534,7 +540,7 @@ Err_Handler:
             iMAXPERC += 9
             If Call1.CallerTel = Call2.CallerTel Then
                 iCC = 9
-            ElseIf Len(Call1.CallerTel) > 9 And Right(Call1.CallerTel, Len(Call1.CallerTel)) = Call2.CallerTel Then
+            ElseIf Len(Call1.CallerTel) > 9 And Len(Call2.CallerTel) > 0 And Right(Call1.CallerTel, Len(Call2.CallerTel)) = Call2.CallerTel Then
                 iCC = 6
             ElseIf Len(Call1.CallerTel) > 9 And Right(Call1.CallerTel, 6) = Right(Call2.CallerTel, 6) Then
                 iCC = 4
@@ -546,7 +552,7 @@ Err_Handler:
             iMAXPERC += 9
             If Call1.CalledTel = Call2.CalledTel Or Call1.CalledTel = Call2.OriginalCalledTel Then
                 iCT = 9
-            ElseIf Call1.OriginalCalledTel = Call2.CalledTel Or Call1.OriginalCalledTel = Call2.OriginalCalledTel Then
+            ElseIf Len(Call1.OriginalCalledTel) > 0 And (Call1.OriginalCalledTel = Call2.CalledTel Or Call1.OriginalCalledTel = Call2.OriginalCalledTel) Then
                 iCT = 9
             ElseIf Len(Call1.CalledTel) = 0 Or Len(Call2.CalledTel) = 0 Then
                 iCT = 3
@@ -652,11 +658,12 @@ Err_Handler:
 
         Dim sChannel1 As String
         Dim sTrunk1 As String = Call1("Trunk")
-        sChannel1 = Call1("Channel")
-        ' When Call1 has neither trunk nor channel, Call2's values are used instead.
-        If Len(sTrunk1) = 0 And Len(sChannel1) = 0 Then
+        sChannel1 = Call2("Channel")
+        ' The trunk of one call is held against the channel of the other: Call1's trunk and
+        ' Call2's channel, or else Call2's trunk and Call1's channel.
+        If Len(sTrunk1) = 0 Or Len(sChannel1) = 0 Then
             sTrunk1 = Call2("Trunk")
-            sChannel1 = Call2("Channel")
+            sChannel1 = Call1("Channel")
         End If
 
         If InStr("0123456789", Left(sTrunk1, 1)) = 0 Then sTrunk1 = Mid(sTrunk1, 2)     ' remove port identifier; like "C"

@@ -33,7 +33,7 @@ Public Class frmDebug
         Next
 
         'Update Calls list
-        SyncLock Calls
+        SyncLock CallsLock
             For Each Call_ In Calls
 
                 If Call_ IsNot Nothing Then
@@ -52,8 +52,8 @@ Public Class frmDebug
                     End If
 
                     ARow_.DefaultCellStyle.BackColor = Call_.BackColor
-                    ' White rows keep the grid's default selection highlight.
-                    If Call_.BackColor <> Color.White Then ARow_.DefaultCellStyle.SelectionBackColor = Call_.BackColor
+                    ' White rows keep the grid's default selection highlight (Color.Empty).
+                    If Call_.BackColor <> Color.White Then ARow_.DefaultCellStyle.SelectionBackColor = Call_.BackColor Else ARow_.DefaultCellStyle.SelectionBackColor = Color.Empty
                     ' Clearing the mark keeps this row. A row is matched only while it is still
                     ' marked, so each row is claimed by at most one call.
                     ARow_.Tag = Call_.Id

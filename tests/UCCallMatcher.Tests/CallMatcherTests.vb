@@ -41,10 +41,13 @@ Public Class CallMatcherTests
             scSession.AutoConnectService("127.0.0.1:" & F.Port, "UC Call Matcher", "SVC", "")
             Assert.True(ServerFixture.WaitFor(Function() Channels IsNot Nothing AndAlso Channels.Count = 1))
 
-            ' The channel rule: trunk and channel at the same place in their ranges
-            Assert.True(ServerFixture.WaitFor(Function() CompareCallsChannel(MatchingTests.NewCall("a", "I", "", "", "C5", "C105"), MatchingTests.NewCall("b", "I", "", "")) = 100))
-            Assert.Equal(0, CompareCallsChannel(MatchingTests.NewCall("a", "I", "", "", "C5", "C106"), MatchingTests.NewCall("b", "I", "", "")))
-            Assert.Equal(10, CompareCallsChannel(MatchingTests.NewCall("a", "I", "", "", "C40", "C105"), MatchingTests.NewCall("b", "I", "", "")))
+            ' The channel rule: one call's trunk and the other's channel at the same place in their ranges
+            Assert.True(ServerFixture.WaitFor(Function() CompareCallsChannel(MatchingTests.NewCall("a", "I", "", "", "C5"), MatchingTests.NewCall("b", "I", "", "", "", "C105")) = 100))
+            Assert.Equal(100, CompareCallsChannel(MatchingTests.NewCall("a", "I", "", "", "", "C105"), MatchingTests.NewCall("b", "I", "", "", "C5")))
+            Assert.Equal(0, CompareCallsChannel(MatchingTests.NewCall("a", "I", "", "", "C5"), MatchingTests.NewCall("b", "I", "", "", "", "C106")))
+            Assert.Equal(10, CompareCallsChannel(MatchingTests.NewCall("a", "I", "", "", "C40"), MatchingTests.NewCall("b", "I", "", "", "", "C105")))
+            ' A call whose own trunk and channel agree is no match for a call without either
+            Assert.Equal(10, CompareCallsChannel(MatchingTests.NewCall("a", "I", "", "", "C5", "C105"), MatchingTests.NewCall("b", "I", "", "")))
 
             ' One inbound call seen by two equipments, each with its connection
             Dim sCalls As New List(Of String)
@@ -61,6 +64,32 @@ Public Class CallMatcherTests
             Assert.True(ServerFixture.WaitFor(Function() c.dbGet("CALL").Rows("Entities").Count = 1))
             Dim sLeft As String = c.dbGet("CALL").FirstEntity.Id
             Assert.All(c.dbGet("CONNECTION").Rows("Entities").Cast(Of dbPacket), Sub(p) Assert.Equal(sLeft, p.Value("CallId")))
+        End Using
+    End Sub
+
+    ' Of several candidates above the threshold, only the best is marked matched, and it is the one joined
+    <Fact>
+    Public Sub OnlyTheBestCandidateIsMatchedAndJoined()
+        Using F As New ServerFixture
+            Dim c As Session = Matching(F)
+            ReDim Calls(0)
+            scSession = New Session
+            scSession.AutoConnectService("127.0.0.1:" & F.Port, "UC Call Matcher", "SVC", "")
+            ' The scanned call, a weaker candidate (a caller with the same last six digits) and the best
+            Dim sCalls As New List(Of String)
+            For Each sCaller As String In New String() {"01234556677", "09994556677", "01234556677"}
+                Dim v As New dbValues("Direction=I,EquipmentId=PBX")
+                v.Value("CallerContact\Tel") = sCaller
+                v.Value("CalledContact\Tel") = "201"
+                sCalls.Add(c.dbCreate("CALL", v).Packet.Value("Id"))
+            Next
+            Assert.True(ServerFixture.WaitFor(Function() Calls.Count(Function(x) x IsNot Nothing) = 3))
+
+            Timer1_Timer(Nothing)
+            Assert.Equal({True, False, True}, sCalls.Select(Function(s) Calls.First(Function(x) x IsNot Nothing AndAlso x.Id = s).Matched))
+            Assert.True(ServerFixture.WaitFor(Function() c.dbGet("CALL").Rows("Entities").Count = 2))
+            Assert.Equal(sCalls(1), c.dbGet("CALL", New dbFilter("Id", sCalls(1))).FirstEntity.Id)
+            ReDim Calls(0)
         End Using
     End Sub
 

@@ -14,6 +14,8 @@ Public Class MatchingTests
     Public Sub FuzzyScores()
         ' Inbound on both equipments from the same caller to the same extension: a full score
         Assert.Equal(100, CompareCallsFuzzy(NewCall("a", "I", "01234556677", "201"), NewCall("b", "I", "01234556677", "201")))
+        ' Another extension, with no original numbers on either call, gets the low called weight
+        Assert.Equal(72, CompareCallsFuzzy(NewCall("a", "I", "01234556677", "201"), NewCall("b", "I", "01234556677", "202")))
         ' The other side reported outbound gets the lowest direction weight
         Assert.Equal(86, CompareCallsFuzzy(NewCall("a", "I", "01234556677", "201"), NewCall("b", "O", "01234556677", "201")))
         ' Outbound: same extension, same number dialled
