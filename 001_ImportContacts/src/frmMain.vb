@@ -171,6 +171,7 @@ HandleError:
         btnSample.Text = "&Stop"
         ' m_Import selects sample or import mode for both the worker and UpdateDisplay.
         m_Import = False
+        m_Rows = 0
 
         BackgroundWorker1.RunWorkerAsync()
 
@@ -187,6 +188,7 @@ HandleError:
 
         If dbRes.Success = False Then
             MsgBox("Could not import contacts: " & dbRes.ErrorText)
+            UpdateDisplay(New dbValues("Command=END,Status=Could not import contacts"))
             Exit Sub
         End If
 
@@ -253,6 +255,12 @@ HandleError:
                 ' Only import mode writes. In sample mode dbRes still holds the lookup result, so
                 ' bContact takes the lookup's success.
                 If m_Import Then dbRes = gSession.dbCreate("COMPANY", xVals.XmlElement(""))
+                bContact = dbRes.Success
+            Else
+                ' An existing company is updated by its Id with the record's values (Set leaves the
+                ' Id itself alone). In sample mode bContact again takes the lookup's success.
+                Dim xSet As New dbValues : xSet.Merge(xVals, False)
+                If m_Import Then dbRes = gSession.dbSet("COMPANY", New dbFilter("Id", dbRes.FirstEntity.Value("Id", Nothing)), xSet)
                 bContact = dbRes.Success
             End If
 

@@ -126,6 +126,13 @@ Public Class frmOld
 
     End Sub
 
+    Private Sub BackgroundWorker1_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BackgroundWorker1.RunWorkerCompleted
+        ' Runs after the last record or a failure: the file is released, and a failure is shown
+        If Not rdr Is Nothing Then rdr.Close()
+        dbConn.Close()
+        If Not e.Error Is Nothing Then MsgBox("Could not import contacts: " & e.Error.Message)
+    End Sub
+
     Public Function NewName(ByVal sName As String, ByRef sValue As String) As String
 
         Dim bIsPhone As Boolean = False
@@ -153,11 +160,11 @@ Public Class frmOld
 
         ElseIf s = "MOBILE" Then
             bIsPhone = True
-            sInSection = "Telephone\Phone2"
+            sInSection = "Telephone\MobileTel"
 
         ElseIf s = "BUSINESS" Then
             bIsPhone = True
-            sInSection = "Telephone\Phone2"
+            sInSection = "Telephone\WorkTel"
 
         ElseIf s = "BUSINESS2" Then
             bIsPhone = True
@@ -166,7 +173,7 @@ Public Class frmOld
 
         ElseIf s = "HOME" Then
             bIsPhone = True
-            sInSection = "Telephone\Phone2"
+            sInSection = "Telephone\HomeTel"
 
         ElseIf s = "PHONE1" Then
             bIsPhone = True

@@ -20,11 +20,11 @@ Public Class ImportTests
         F = Fixture
     End Sub
 
-    Private Function Configured(ByVal sCompany As String, ByVal n As Integer) As ImportContacts.frmMain
+    Private Function Configured(ByVal sCompany As String, ByVal n As Integer, Optional ByVal sCity As String = "Leeds") As ImportContacts.frmMain
         Dim sFile As String = IO.Path.GetTempFileName()
         Dim sScript As String = "CREATE TABLE Contacts (Id INTEGER PRIMARY KEY, CompanyName TEXT(50), Contact TEXT(50), City TEXT(50));"
         For i As Integer = 1 To n
-            sScript &= vbLf & "INSERT INTO Contacts VALUES (" & i & ", '" & sCompany & "', 'Lee " & i & "', 'Leeds');"
+            sScript &= vbLf & "INSERT INTO Contacts VALUES (" & i & ", '" & sCompany & "', 'Lee " & i & "', '" & sCity & "');"
         Next
         IO.File.WriteAllText(sFile, sScript)
 
@@ -51,6 +51,27 @@ Public Class ImportTests
         Return F.Client.dbGet("COMPANY", New dbFilter("DisplayName", sDisplayName)).FirstEntity
     End Function
 
+    ' Closes the next message box that opens (on any thread) while this thread pumps its events
+    Private Boxed As Boolean
+    Private Sub CloseMessageBoxes()
+        Dim t As New Windows.Forms.Timer With {.Interval = 200, .Enabled = True}
+        AddHandler t.Tick, Sub()
+                               For Each f As Form In Application.OpenForms
+                                   If f.GetType().Name = "MessageBoxForm" Then f.BeginInvoke(New MethodInvoker(AddressOf f.Close)) : Boxed = True : t.Stop()
+                               Next
+                           End Sub
+    End Sub
+
+    ' frmOld, its session connected, reading the Contacts file sScript makes (none: a missing file)
+    Private Function OldForm(ByVal sScript As String) As ImportContacts.frmOld
+        Dim sFile As String = IO.Path.GetTempFileName()
+        If sScript IsNot Nothing Then IO.File.WriteAllText(sFile, sScript) Else IO.File.Delete(sFile)
+        Dim frm As New ImportContacts.frmOld
+        Field(frm, "dbConn").GetValue(frm).ConnectionString = "Data Source=" & sFile
+        CType(Field(frm, "sess").GetValue(frm), Session).Connect("127.0.0.1:" & F.Port)
+        Return frm
+    End Function
+
     <Fact>
     Public Sub ImportCreatesEachCompany()
         Dim frm As ImportContacts.frmMain = Configured("Acme", 3)
@@ -62,12 +83,40 @@ Public Class ImportTests
     End Sub
 
     <Fact>
-    Public Sub SecondImportRejectsThem()
+    Public Sub SecondImportUpdatesThem()
         Run(Configured("Globex", 2), "btnImport_Click")
-        Dim frm As ImportContacts.frmMain = Configured("Globex", 2)
+        Dim frm As ImportContacts.frmMain = Configured("Globex", 2, "York")
         Run(frm, "btnImport_Click")
         Assert.Equal(0, frm.grdAdd.Rows.Count)
-        Assert.Equal(2, frm.grdReject.Rows.Count)
+        Assert.Equal(2, frm.grdUpdate.Rows.Count)
+        Assert.Equal("York", Company("Lee 2, Globex").Value("Town"))
+    End Sub
+
+    <Fact>
+    Public Sub FailedStartEndsTheRun()
+        Dim frm As ImportContacts.frmMain = Configured("Hooli", 1)
+        CType(Field(frm, "m_Plugin").GetValue(frm), Interfaces.IDeviceContacts).Initialize(New dbPacket("Config", "Database=/nonexistent"))
+        CloseMessageBoxes()
+        Run(frm, "btnImport_Click")
+        Assert.True(Boxed)
+        Assert.Equal("Im&port", frm.btnImport.Text)
+        Assert.Equal("Could not import contacts", frm.StatusLabel.Text)
+    End Sub
+
+    <Fact>
+    Public Sub OldFormKeepsEachPhone()
+        Dim frm As ImportContacts.frmOld = OldForm("CREATE TABLE Contacts (Options TEXT(255));" & vbLf & "INSERT INTO Contacts VALUES ('{NAME=Kim}{COMPANY=Hooli}{MOBILE=07700 1}{HOME=0113 1}{PHONE2=0113 2}');")
+        frm.GetType().GetMethod("BackgroundWorker1_DoWork", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(frm, New Object() {Nothing, Nothing})
+        Dim xTel As dbPacket = Company("Kim, Hooli")("Telephone")
+        Assert.Equal(New String() {"07700 1", "0113 1", "0113 2"}, New String() {xTel.Value("MobileTel"), xTel.Value("HomeTel"), xTel.Value("Phone2")})
+    End Sub
+
+    <Fact>
+    Public Sub OldFormReportsAFailedRead()
+        Dim frm As ImportContacts.frmOld = OldForm(Nothing)
+        CloseMessageBoxes()
+        frm.BackgroundWorker1.RunWorkerAsync()
+        Assert.True(ServerFixture.WaitFor(Function() Boxed, 30, AddressOf Application.DoEvents))
     End Sub
 
     <Fact>
