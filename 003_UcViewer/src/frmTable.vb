@@ -247,6 +247,10 @@ PROC_ERR:
                     ChgClr = Color.FromArgb(255, 0, 255, 0)
                 End If
 
+            ElseIf Grid.Rows(iRow).HeaderCell.Value = "Deleted" Then
+                ' A row back before its countdown ends loses its mark and is redrawn as new.
+                Grid.Rows(iRow).HeaderCell.Value = ""
+                ChgClr = Color.FromArgb(255, 0, 255, 0)
             End If
             ' The indexes are kept comma-delimited, as ",0,3,", so a search for ",1," cannot match
             ' row 11.
@@ -334,7 +338,8 @@ PROC_ERR:
         Dim sValue As String
         Dim xPacket2 As dbPacket
 
-        Dim sList As String = ","
+        ' The fields Init left out or split into sub-columns are listed too, so none comes back.
+        Dim sList As String = ",Settings,CallerContactId,CalledContactId,ContactId,"
 
         'update columns defined
         For iColumn = 0 To Grid.ColumnCount - 1
@@ -358,8 +363,8 @@ PROC_ERR:
             Dim xItem As dbPacket
             For Each xItem In xPacket.SubPackets
                 ' The match ignores case, so a field differing only in case from an existing
-                ' header does not add a second column.
-                If InStr(sList, "," & xItem.Name & ",", CompareMethod.Text) = 0 Then
+                ' header does not add a second column; nor does one shown as sub-columns.
+                If InStr(sList, "," & xItem.Name & ",", CompareMethod.Text) = 0 And InStr(sList, "," & xItem.Name & "\", CompareMethod.Text) = 0 Then
                     Grid.Columns.Add(xItem.Name, xItem.Name)
                     Grid.Rows(iRow).Cells(xItem.Name).Value = IIf(xItem.Count > 0, xItem.DebugOutput(""), xItem.ToString)
                     Grid.Rows(iRow).Cells(xItem.Name).Style.BackColor = ChgClr
