@@ -205,7 +205,7 @@ HandleErr:
                 & gSystemUserId _
                 & "','SYSTEM','" & QT("System", False, "", "") _
                 & "','10000000-1000-1000-1000-100000000c04','" _
-                & Common.EncodeHash("system:UnifiedCommunications:SYSTEM_PASSWORD") _
+                & Common.EncodeHash("system:UnifiedCommunications:" & GetSetting("Machine\SystemPassword", "SYSTEM_PASSWORD")) _
                 & "','UU','<Settings><Hide>1</Hide></Settings>')")
         Else
             dbQuickScalar("update [User] set Deleted = 0 where Id = '" & gSystemUserId & "'")
@@ -319,7 +319,7 @@ HandleErr:
         On Error GoTo HandleErr
         Static dLast As Date = Now()
 
-        If (dbConn.State = System.Data.ConnectionState.Open) Then
+        If (Not dbConn Is Nothing) AndAlso (dbConn.State = System.Data.ConnectionState.Open) Then
             Exit Sub
         End If
         If (DateDiff(DateInterval.Second, dLast, Now()) <= 15) Then

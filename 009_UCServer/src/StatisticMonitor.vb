@@ -34,9 +34,11 @@ EndSub:
                     Response.Value("Value") = xMonitor.Value
                 Case "MONITORVALUE"
                     sMonitorId = Msg.Packet.Value("MonitorId", sStatId)
-                    If StatisticMonitors.TryGetValue(sStatId, xMonitor) = False Then
-                        xMonitor = CreateMonitor(Statistic)
-                    End If
+                    SyncLock StatisticMonitors
+                        If StatisticMonitors.TryGetValue(sStatId, xMonitor) = False Then
+                            xMonitor = CreateMonitor(Statistic)
+                        End If
+                    End SyncLock
                     Response.Value("Value") = xMonitor.Value
                     xMonitor.SessionMonitors.Value("Mon" & Msg.SessionId) = sMonitorId
                 Case "UNMONITORVALUE"
@@ -488,6 +490,8 @@ ErrorHandler:
 EndSub:
         Dim NewEntity As New dbEntity(m_Type, Me)
         NewEntity.HostSession = HostSession
+        NewEntity.HostId = HostId
+        NewEntity.State = State
         Return NewEntity
     End Function
 

@@ -163,7 +163,7 @@ ProcessMessage_error:
 
 ProcessCount_error:
     DealError(Err.Description & "  @  ProcessCount")
-    Resume Next
+    Return New Response("FAILURE", "DATAERROR")
   End Function
 
   Public Overridable Sub PreProcessGet(Msg As QueueMessage)
@@ -473,9 +473,8 @@ PreProcessFilter_error:
       End If
 
     Else
-      sSql = BuildSqlFilter(xFilter, sTableName, "")
-      sSql = Msg.Item("Sql", "select top " & dwNumRows & " * from [" & sTableName & "] " & sSql, False)
-      sSql = Replace(Replace(sSql, "[[", "["), "]]", "]")
+      sSql = BuildSqlFilter(xFilter, Replace(sTableName, "]", "]]"), "")
+      sSql = "select top " & dwNumRows & " * from [" & Replace(sTableName, "]", "]]") & "] " & sSql
 
       ServerDiagnostics("SQL", sSql)
       sDbName = msg.item("Database","",FALSE)
@@ -578,6 +577,7 @@ ProcessDelete_fillerror:
     If (Len(sOldId) = 0) Then Return New Response("FAILURE", "MISSINGPARAMETER")
 
     xEntity = GetEntity((sOldId))
+    If (xEntity Is Nothing) Then Return New Response("FAILURE", "NOENTITY")
     oXEntity = CType(xEntity, dbPacket).Clone("Values")
 
     oXEntity.value("Id", Nothing) = ""
@@ -769,6 +769,7 @@ EventRemove_error:
               End If
               Entity = oDevice
               oHostSession = Entity.HostSession
+              If (oHostSession Is Nothing) Then Return New Response("FAILURE", "NOTHOSTED")
             Else
               If Len(oDevice("DDI")) > 0 Then
                 sDestination = oDevice("DDI")

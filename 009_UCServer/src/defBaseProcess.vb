@@ -25,7 +25,7 @@ Partial Friend Class defBase
 		dwMaxRows = Val(Msg.Item("MaxRows", Defaults.MaxRows))
 		If dwMaxRows <= 0 Then dwMaxRows = Defaults.MaxRows
 		sExists = Trim(Msg.Item("Exists", "") & "")
-		sSql = Msg.Item("Sql", "") & ""
+		sSql = ""
 
 		If (Not Cache Is Nothing) AndAlso (Storage = "LIVE" Or (Len(sExists) = 0 And Len(sSql) = 0 And Not Msg.HasValue("Collation") And Not HasExpression(xFilter) And Not HasExpression(xFields))) Then
 			sSort = ""
@@ -45,7 +45,7 @@ Partial Friend Class defBase
 				xEntities = xOut
 			End If
 		Else
-			xEntities = SqlGetEntities(Msg, sTableName, xFilter, xFields, xSort, dwMaxRows, sExists, sSql)
+			xEntities = SqlGetEntities(Msg, Replace(sTableName, "]", "]]"), xFilter, xFields, xSort, dwMaxRows, sExists, sSql)
 			If xEntities Is Nothing Then Return New Response("FAILURE", "DATAERROR")
 		End If
 
@@ -72,7 +72,7 @@ ProcessGet_error:
 		Return False
 	End Function
 
-	' Runs the select built from Fields, Filter, Exists, Sort and Collation (or the caller's Sql).
+	' Runs the select built from Fields, Filter, Exists, Sort and Collation.
 	Private Function SqlGetEntities(ByVal Msg As QueueMessage, ByVal sTableName As String, ByVal xFilter As dbPacket, ByVal xFields As dbPacket, ByVal xSort As dbPacket, ByVal dwMaxRows As Integer, ByVal sExists As String, ByVal sSql As String) As dbPacket
 		Dim sJoins, sCols, sWhere, sSort, sCollation, sDbName, sCol, sValue As String
 		Dim xEntities, xEntity As dbPacket

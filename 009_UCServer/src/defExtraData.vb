@@ -157,7 +157,7 @@ L1:
         ' Only rules and federations have in-memory copies; any other type reloads nothing.
         Select Case UCase(sType)
 
-            Case "RU", "RULE"
+            Case "RU", "RULE", "RULES"
                 Dim myResponse As Response = gDefGeneral.ProcessGet(New QueueMessage("<Packet><Entity>ExtraData</Entity><Filter><EntityType>RU</EntityType></Filter></Packet>"))
                 Dim xents As dbPacket = myResponse.Packet.Item("Entities")
                 ' With no rules, gNumberRules becomes Nothing, not an empty list.
@@ -167,7 +167,7 @@ L1:
                     gNumberRules = Nothing
                 End If
 
-            Case "FD", "FEDERATION"
+            Case "FD", "FEDERATION", "FEDERATIONS"
                 ReloadFederations()
 
         End Select

@@ -93,6 +93,7 @@ Partial Class defLive
                 oCondition.Append(oClone)
                 oFilter.Append(oCondition)
                 oFilter.Remove(oElement)
+                i -= 1
 
             ElseIf UCase(oElement.Name) = "CONDITION.OR" Then
                 j = 1
@@ -109,8 +110,9 @@ Partial Class defLive
                             sDeviceIds = sDeviceIds & "'" & SqlText(oCondition.InnerText) & "', "
                         End If
                         oElement.Remove(oCondition)
+                    Else
+                        j += 1
                     End If
-                    j += 1
                 End While
 
             ElseIf UCase(oElement.Name) = "CONNECTION" Then
@@ -138,11 +140,13 @@ Partial Class defLive
                         Case "CONTACTTEL"
                             sContactTel = "'" & Replace(SqlText(oCondition.InnerText), ",", "','") & "', "
                             oElement.Remove(oCondition)
-                    End Select
 
-                    j += 1
+                        Case Else
+                            j += 1
+                    End Select
                 End While
                 oFilter.Remove(oElement)
+                i -= 1
             End If
 
             i += 1
@@ -163,6 +167,7 @@ Partial Class defLive
         If Len(sUserIds & sDeviceIds & sContactTel) > 0 Then
             If Len(sExists) = 0 Then
                 sExists = " AND " & IIf(Name = "CALL", " EXISTS (SELECT * FROM CONNECTION WHERE CALL.ID = CONNECTION.CALLID ", "(") & sUserIds & sDeviceIds & sContactTel
+                If UCase(Left(sExists, 10)) = " AND ( AND" Then sExists = " AND (" & Mid(sExists, 11)
             Else
                 sExists = sExists & sUserIds & sDeviceIds & sContactTel
             End If

@@ -85,7 +85,7 @@ L1:
 
         Dim sDeviceId As String = entConn.Value("DeviceId")
         Dim entDevice As dbEntity = gDefDevice.Cache.GetItem(sDeviceId)
-        Dim sMappedId As String = entDevice.Value("_MappedId")
+        Dim sMappedId As String = If(entDevice Is Nothing, "", entDevice.Value("_MappedId"))
         ' Captured before CallId is cleared below. All later call lookups in this method use this
         ' copy.
         Dim sCallId As String = entConn.Value("CallId")
@@ -114,55 +114,58 @@ L1:
         ProcessDelete(Message)
 
         Dim entCall As dbEntity = gDefCall.Cache.GetItem(sCallId)
-        Dim dtStart As Date = entCall.Value("Start", Now)
-        Dim dtFinish As Date = entCall.Value("Finish", Now)
-        ' Uses Finish when set, otherwise now. E.g. Start 10:00:00 with no Finish, taken at
-        ' 10:03:20, gives 200.
-        entCall.Value("DurationTotal", True) = DateDiff("s", dtStart, dtFinish)
+        ' A connection without a call leaves no call to update.
+        If entCall IsNot Nothing Then
+            Dim dtStart As Date = entCall.Value("Start", Now)
+            Dim dtFinish As Date = entCall.Value("Finish", Now)
+            ' Uses Finish when set, otherwise now. E.g. Start 10:00:00 with no Finish, taken at
+            ' 10:03:20, gives 200.
+            entCall.Value("DurationTotal", True) = DateDiff("s", dtStart, dtFinish)
 
-        ' Checked after this connection's delete request. If any cached connection still carries
-        ' this CallId, the call is kept and only flagged in the Else branch.
-        If Cache.GetItem(New dbFilter("CallId", sCallId)) Is Nothing Then
-            'This is the last (only) connection attatched to this call
-            Dim sLastState As String = entCall.State
-            ' Falls back to the call start when no state time was recorded.
-            dtStart = entCall.Value("_StateTime", dtStart)
-            If Len(sLastState) Then
-                'Keep a track of how long it spends in which state...
-                If InStr(",RINGING,CONNECTED,OTHER,HELD", sLastState, CompareMethod.Text) > 0 Then
-                    entCall.Value("Duration" & sLastState, True) = DateDiff("s", dtStart, Now) + entCall.Value("Duration" & sLastState, 0)
+            ' Checked after this connection's delete request. If any cached connection still carries
+            ' this CallId, the call is kept and only flagged in the Else branch.
+            If Cache.GetItem(New dbFilter("CallId", sCallId)) Is Nothing Then
+                'This is the last (only) connection attatched to this call
+                Dim sLastState As String = entCall.State
+                ' Falls back to the call start when no state time was recorded.
+                dtStart = entCall.Value("_StateTime", dtStart)
+                If Len(sLastState) Then
+                    'Keep a track of how long it spends in which state...
+                    If InStr(",RINGING,CONNECTED,OTHER,HELD", sLastState, CompareMethod.Text) > 0 Then
+                        entCall.Value("Duration" & sLastState, True) = DateDiff("s", dtStart, Now) + entCall.Value("Duration" & sLastState, 0)
+                    End If
                 End If
+
+                If entCall.HasValue("_Valid") = False Then '... stops a weird state when call is added AFTER disconnected
+                    ' No need to set State=IDLE as its being deleted...
+                    entCall.Value("Deleted") = "1"
+                End If
+                entCall.Remove("AcdGroup")
+                entCall.Value("HostRecordingId") = ""
+
+                'The record remains in the DB until history is cleared
+                gDefCall.Commit(entCall)
+
+                Message = New QueueMessage
+                Message.m_TcpSession = Msg.m_TcpSession ' themed - ensure this gets distributed
+                Message.Packet = New dbPacket("Packet", "NoChildren=1")
+                Message.SubPacket("Filter") = New dbFilter("Id", entCall.Id)
+                gDefCall.ProcessDelete(Message)
+
+            Else
+                'this connection realeased within the same second as this one
+                entCall.Value("_UsedConn") = "1"
+
+                ' Ensure Trunk Ended isn't written twice
+                If entDevice IsNot Nothing AndAlso entDevice.ClassType = "DT" Then
+                    entCall.Value("Trunk") = ""
+                End If
+
             End If
-
-            If entCall.HasValue("_Valid") = False Then '... stops a weird state when call is added AFTER disconnected
-                ' No need to set State=IDLE as its being deleted...
-                entCall.Value("Deleted") = "1"
-            End If
-            entCall.Remove("AcdGroup")
-            entCall.Value("HostRecordingId") = ""
-
-            'The record remains in the DB until history is cleared
-            gDefCall.Commit(entCall)
-
-            Message = New QueueMessage
-            Message.m_TcpSession = Msg.m_TcpSession ' themed - ensure this gets distributed
-            Message.Packet = New dbPacket("Packet", "NoChildren=1")
-            Message.SubPacket("Filter") = New dbFilter("Id", entCall.Id)
-            gDefCall.ProcessDelete(Message)
-
-        Else
-            'this connection realeased within the same second as this one
-            entCall.Value("_UsedConn") = "1"
-
-            ' Ensure Trunk Ended isn't written twice
-            If entDevice.ClassType = "DT" Then
-                entCall.Value("Trunk") = ""
-            End If
-
         End If
 
         ' Device state is refreshed only when the connection had a device.
-        If Len(sDeviceId) Then
+        If entDevice IsNot Nothing Then
             DeviceStateChanged(entDevice.Id)
         End If
 
@@ -251,9 +254,8 @@ L1:
             End If
         End If
 
-        ' With more than one equipment, the search is repeated across all of them. It replaces
-        ' entDevice, even a match found above, and uses sTel as already rewritten.
-        If gDefEquipment.Cache.Count > 1 Then
+        ' With more than one equipment and no match above, the search is repeated across all of them.
+        If entDevice Is Nothing AndAlso gDefEquipment.Cache.Count > 1 Then
             ' Try just number only - across all equipment
             entDevice = gDefDevice.Cache.GetItem(New dbFilter("DDI=" & sTel))
             If entDevice IsNot Nothing Then

@@ -45,7 +45,7 @@ Partial Class defMessage
                     ProcessOther = oResponse
                     Exit Function
                 End If
-                oNewMsg = New QueueMessage("<Packet><Command>Send</Command><Id>" & sMessageId & "</Id></Packet>")
+                oNewMsg = New QueueMessage("<Packet><Command>Send</Command><Id>" & System.Security.SecurityElement.Escape(sMessageId) & "</Id></Packet>")
                 oNewMsg.m_TcpSession = Msg.m_TcpSession
                 ProcessOther = ProcessOther(oNewMsg)
                 Exit Function
@@ -56,7 +56,7 @@ Partial Class defMessage
                 sFolderId = GetFolderId(sUserId, "FS")
 
                 '2]Move to sent folder
-                oNewMsg = New QueueMessage("<Packet><Id>" & sMessageId & "</Id><Values><FolderId>" & sFolderId & "</FolderId></Values></Packet>")
+                oNewMsg = New QueueMessage("<Packet><Id>" & System.Security.SecurityElement.Escape(sMessageId) & "</Id><Values><FolderId>" & sFolderId & "</FolderId></Values></Packet>")
 
                 oNewMsg.Packet.Value("Values\Sent") = Now
                 ProcessSet(oNewMsg)

@@ -1,6 +1,6 @@
 ' The rules the server rests on, called in this process: the SQL where-clause built from a Filter,
-' the cache's filtered, sorted and paged snapshot, the LICENSE page's delete, the HQ link's login and
-' the translator's window.
+' the cache's filtered, sorted and paged snapshot, an entity's clone, the LICENSE page's delete,
+' the HQ link's login and the translator's window.
 Public Class RulesTests
 
 	<Fact>
@@ -22,6 +22,13 @@ Public Class RulesTests
 		Assert.Equal("b", xPage.SubPacket(0).Value("Name"))
 		Assert.Equal("a", xPage.SubPacket(1).Value("Name"))
 		Assert.False(xPage.SubPacket(0).HasValue("ClassType"))
+	End Sub
+
+	<Fact>
+	Public Sub EntityCloneKeepsStateAndHost()
+		Dim oClone As dbEntity = New dbEntity("Device") With {.State = "ONLINE", .HostId = "201"}.Clone()
+		Assert.Equal("ONLINE", oClone.State)
+		Assert.Equal("201", oClone.HostId)
 	End Sub
 
 	<Fact>

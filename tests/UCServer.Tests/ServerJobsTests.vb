@@ -44,6 +44,19 @@ Public Class ServerJobsTests
 		Assert.DoesNotContain("@  ProcessCustom", m_Server.EventLog())
 	End Sub
 
+	' The SYSTEM account's password comes from the SystemPassword setting at the first start
+	<Fact>
+	Public Sub SystemPasswordIsASetting()
+		Using oServer As New ServerProcess()
+			oServer.Stop()
+			oServer.Run(ServerFixture.Exe("009_UCServer", "UCServer.exe"), "-debug -Port=" & oServer.Port & " -DbInstance=" & IO.Path.Combine(oServer.Folder, "db2") & " -SystemPassword=Gr4nite")
+			ServerFixture.WaitFor(Function() Array.Exists(Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpListeners(), Function(e) e.Port = oServer.Port + 8), 60)
+			Using c = oServer.Connect()
+				Assert.Equal(Common.EncodeHash("system:UnifiedCommunications:Gr4nite"), Entities(c.Request("<Packet><Command>Get</Command><Entity>User</Entity><RequestId>1</RequestId><Filter><ShortName>SYSTEM</ShortName></Filter><Fields><Password/></Fields></Packet>"))(0).Value("Password"))
+			End Using
+		End Using
+	End Sub
+
 	<Fact>
 	Public Sub LoginServiceChecksItsHash()
 		Using c = m_Server.Connect()
@@ -88,6 +101,19 @@ Public Class ServerJobsTests
 		End Using
 	End Sub
 
+	' A Delete or Get runs the select built from its Filter, not a client's own Sql
+	<Fact>
+	Public Sub DeleteAndGetKeepToTheirFilter()
+		Using c = m_Server.Connect()
+			For Each sName As String In {"Kestrel", "Osprey"}
+				c.Request("<Packet><Command>Create</Command><Entity>Company</Entity><RequestId>1</RequestId><Values><Company>" & sName & "</Company></Values></Packet>")
+			Next
+			Assert.Equal(1, Entities(c.Request("<Packet><Command>Get</Command><Entity>Company</Entity><RequestId>2</RequestId><Filter><Company>Kestrel</Company></Filter><Sql>select * from [Company]</Sql></Packet>")).Count)
+			Assert.Equal(1.0, c.Request("<Packet><Command>Delete</Command><Entity>Company</Entity><RequestId>3</RequestId><Filter><Company>Kestrel</Company></Filter><Sql>select * from [Company]</Sql></Packet>").Value("RowsAffected"))
+			Assert.Equal(1, Entities(c.Request("<Packet><Command>Get</Command><Entity>Company</Entity><RequestId>4</RequestId><Filter><Company>Osprey</Company></Filter></Packet>")).Count)
+		End Using
+	End Sub
+
 	<Fact>
 	Public Sub MonitorGetsAddUpdateRemove()
 		Using m = m_Server.Connect(), c = m_Server.Connect()
@@ -117,6 +143,28 @@ Public Class ServerJobsTests
 			Assert.Equal("mk", xReply.Value("RequestId"))
 			Assert.Equal("SUCCESS", xReply.Value("Result"))
 		End Using
+	End Sub
+
+	' Requests on a missing entity, or on a device that is not hosted, fail; a number that is a device's
+	' DDI on the connection's equipment gives that device's user; a removed connection without call or device logs no error
+	<Fact>
+	Public Sub MissingOrUnhostedTargetsFailAndConnectionsFindTheirDevice()
+		Using h = m_Server.Connect(), c = m_Server.Connect()
+			Assert.Equal("NOENTITY", c.Request("<Packet><Command>Duplicate</Command><Entity>Media</Entity><RequestId>1</RequestId><Id>" & Guid.NewGuid().ToString() & "</Id></Packet>").Value("ErrorCode"))
+			Dim sE1 As String = c.Request("<Packet><Command>Create</Command><Entity>Equipment</Entity><RequestId>2</RequestId><Values><Name>E1</Name></Values></Packet>").Value("Id", "")
+			Dim sE2 As String = c.Request("<Packet><Command>Create</Command><Entity>Equipment</Entity><RequestId>3</RequestId><Values><Name>E2</Name></Values></Packet>").Value("Id", "")
+			c.Request("<Packet><Command>Create</Command><Entity>Device</Entity><RequestId>4</RequestId><Values><ShortName>7777</ShortName><DDI>4201</DDI><ClassType>DE</ClassType><EquipmentId>" & sE2 & "</EquipmentId></Values></Packet>")
+			Dim sD1 As String = c.Request("<Packet><Command>Create</Command><Entity>Device</Entity><RequestId>5</RequestId><Values><ShortName>4201</ShortName><DDI>5554201</DDI><ClassType>DE</ClassType><EquipmentId>" & sE1 & "</EquipmentId></Values></Packet>").Value("Id", "")
+			Dim sUser As String = c.Request("<Packet><Command>Create</Command><Entity>User</Entity><RequestId>6</RequestId><Values><ShortName>u4201</ShortName></Values></Packet>").Value("Id", "")
+			c.Request("<Packet><Command>DeviceLogin</Command><Entity>User</Entity><Id>" & sUser & "</Id><DeviceId>" & sD1 & "</DeviceId><RequestId>7</RequestId></Packet>")
+			Dim sConn As String = c.Request("<Packet><Command>Create</Command><Entity>Connection</Entity><RequestId>8</RequestId><Values><ContactTel>5554201</ContactTel><EquipmentId>" & sE1 & "</EquipmentId></Values></Packet>").Value("Id", "")
+			Assert.Equal(sUser, Entities(c.Request("<Packet><Command>Get</Command><Entity>Connection</Entity><RequestId>9</RequestId><Id>" & sConn & "</Id></Packet>"))(0).Value("UserId"))
+			h.Request("<Packet><Command>Host</Command><Entity>Device</Entity><RequestId>10</RequestId><Hosts><Host><Id>" & sD1 & "</Id><HostId>4201</HostId></Host></Hosts></Packet>")
+			Assert.Equal("NOTHOSTED", c.Request("<Packet><Command>Pickup</Command><Entity>Device</Entity><Id>" & sD1 & "</Id><Destination>7777</Destination><RequestId>11</RequestId></Packet>").Value("ErrorCode"))
+			c.Send("<Packet><Command>Remove</Command><Entity>Connection</Entity><Id>" & sConn & "</Id></Packet>")
+			c.Request("<Packet><Command>Ping</Command><RequestId>13</RequestId></Packet>")
+		End Using
+		Assert.DoesNotContain("@  EventRemove", m_Server.EventLog())
 	End Sub
 
 	<Fact>
