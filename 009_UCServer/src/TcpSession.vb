@@ -67,7 +67,7 @@ Public Class TcpSession
                             ReDim m_EnBuffer(0)
                             GoTo ReceiveNext
                         Else
-                            iStartIndex = 0
+                            iStartIndex = iEndIndex + 4
                             iEndIndex = 0
                         End If
                     End If
@@ -181,12 +181,12 @@ PROC_ERR:
         Dim octets() As Byte
         Dim u As New System.Text.UnicodeEncoding
         Dim len As Integer
-        Dim compressedStream As New IO.MemoryStream(bSource, iStartIndex + 4, iLength - 8)
+        Dim compressedStream As New IO.MemoryStream(bSource, iStartIndex + 4, iLength - 5)
         Dim decompressedPacket As String
         Dim zipStream As New IO.Compression.GZipStream(compressedStream, IO.Compression.CompressionMode.Decompress, False)
-        ReDim octets(1000000)
-        len = zipStream.Read(octets, 0, octets.Length)
-        ReDim Preserve octets(len - 1)
+        Dim decompressedStream As New IO.MemoryStream
+        zipStream.CopyTo(decompressedStream)
+        octets = decompressedStream.ToArray()
         zipStream.Close()
         compressedStream.Close()
         decompressedPacket = u.GetString(octets)

@@ -69,7 +69,14 @@ PROC_ERR:
             On Error GoTo PROC_ERR
             If m_xNode Is Nothing Then Return Nothing
             SyncLock m_xNode
-                Return New dbPacket(CType(m_xNode.ChildNodes(iIndex), XmlElement))
+                ' iIndex counts the packets that Count and the enumerator count: elements, of the
+                ' list's name when it has one.
+                Dim n As Integer
+                For n = 0 To m_xNode.ChildNodes.Count - 1
+                    If m_xNode.ChildNodes(n).NodeType = XmlNodeType.Element AndAlso (Len(m_Name) = 0 OrElse UCase(m_xNode.ChildNodes(n).Name) = m_Name) Then iIndex -= 1
+                    If iIndex < 0 Then Exit For
+                Next
+                Return New dbPacket(CType(m_xNode.ChildNodes(n), XmlElement))
             End SyncLock
 PROC_EXIT:
             Exit Property
@@ -97,7 +104,7 @@ PROC_ERR:
         SyncLock m_xNode
             For Each xR As XmlElement In m_xNode.ChildNodes
                 Dim xE As XmlElement = XmlHelper.GetElement(xR, "Id", False)
-                If UCase(xE.InnerText) = sId Then
+                If xE IsNot Nothing AndAlso UCase(xE.InnerText) = sId Then
                     m_xNode.RemoveChild(xR)
                     Return True
                 End If

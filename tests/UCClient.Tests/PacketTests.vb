@@ -41,4 +41,14 @@ Public Class PacketTests
 		Assert.Equal("", f.FirstEntity.Id)
 	End Sub
 
+	<Fact> Public Sub ListIndexAndRemoveKeepToTheirPackets()
+		Dim p As dbPacket = StringToPacket("<Packet><!-- note --><Name>x</Name><Call><Id>c1</Id></Call><Call><Id>c2</Id></Call></Packet>")
+		Dim xCalls As dbPacketList = p.SubPackets("Call")
+		Assert.Equal("c1c2", xCalls(0).Id & xCalls(xCalls.Count - 1).Id)
+		p = StringToPacket("<Packet><Name>x</Name><Call><Id>c1</Id></Call></Packet>")
+		Assert.False(p.SubPackets.Remove("c2"))
+		Assert.True(p.SubPackets.Remove("c1"))
+		Assert.Equal("<Packet><Name>x</Name></Packet>", p.OuterXml)
+	End Sub
+
 End Class
