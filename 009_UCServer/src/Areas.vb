@@ -199,6 +199,7 @@ NonGeoGraphLookup:
 
                 sResult = Replace(sResult, "A", LocArea.Value("Code"))			'Replace Area
             End If
+            lRes.Close()
         End If
 
 
@@ -224,7 +225,7 @@ NonGeoGraphLookup:
             Tz = GetTimeZone("TimeZone", lAreaId)
 
             If lAreaId2 > 0 Then
-                Tz2 = GetTimeZone("TimeZone", lAreaId) : Tz = Nothing
+                Tz2 = GetTimeZone("TimeZone2", lAreaId2) : ResLoc.Append(Tz2)
             ElseIf lAreaId <> Loc.Value("TimeZone\Id", 0) Then                           'Get my differences - Only when we have changed timeZone
                 Tz.Value("DisplayName") = QT("TimeZone:" & Tz.Value("Name"))
                 iGmtOffset = Tz.Value("GmtOffset", 0) - Loc.Value("TimeZone\GmtOffset", 0)
@@ -260,6 +261,7 @@ DealError:
                 ' The reader is returned open and positioned on its row. The caller closes it.
                 Return lRes
             Else
+                lRes.Close()
                 sSource = Left(sSource, Len(sSource) - 1)
             End If
         Loop
@@ -275,6 +277,7 @@ DealError:
                 sTel = Mid(sTel, Len(sSource) + 1)
                 Return lRes
             End If
+            lRes.Close()
             sSource = Left(sSource, Len(sSource) - 1)
         Loop
 
@@ -300,6 +303,7 @@ DealError:
                 sTel = Mid(sTel, Len(sSource) + 1)
                 Return lRes
             End If
+            lRes.Close()
             sSource = Left(sSource, Len(sSource) - 1)
         Loop
 

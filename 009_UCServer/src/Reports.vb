@@ -6,6 +6,8 @@ Module Reports
         ' Errors are only passed to DealError and are not raised, so callers check gRepConn.State
         ' to learn whether the open worked.
         On Error GoTo PROC_ERR
+        ' The connection opened by an earlier request is kept and used again.
+        If gRepConn IsNot Nothing AndAlso gRepConn.State = System.Data.ConnectionState.Open Then Exit Sub
         gRepConn = New OleDbConnection
         If gRepConn Is Nothing Then Exit Sub
         ' gCurrPath is joined straight to the file name, so it must end with a path separator.

@@ -42,5 +42,21 @@ Public Class CatalogueTests
 		' A London number in the home time zone
 		sTel = "020 7946 0000"
 		Assert.Equal("(020) 7946 0000", Areas.GetLocation(sTel, 1, True).Value("DisplayTel"))
+		' A country with a second time zone gives both, for a number of none of its areas
+		Dim oUpdate As Object = Activator.CreateInstance(GetType(Areas).Assembly.GetType("System.Data.OleDb.OleDbCommand"), "UPDATE Country SET TimeZoneId2=3 WHERE Id=2", Areas.gLocConn)
+		oUpdate.ExecuteNonQuery()
+		sTel = "+1 999 555 0100"
+		xLocation = Areas.GetLocation(sTel, 1, True)
+		Assert.Equal("Eastern Standard Time", xLocation.Value("TimeZone\Name"))
+		Assert.Equal("Central Standard Time", xLocation.Value("TimeZone2\Name"))
+	End Sub
+
+	<Fact>
+	Public Sub ReportRequestsShareOneConnection()
+		gCurrPath = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c) & IO.Path.DirectorySeparatorChar
+		Assert.Equal("SUCCESS", Reports.GetReportDefinitions(New QueueMessage).Result)
+		Dim oFirst As Object = Reports.gRepConn
+		Reports.GetReportDefinitions(New QueueMessage)
+		Assert.Same(oFirst, Reports.gRepConn)
 	End Sub
 End Class
