@@ -453,9 +453,9 @@ L1:
                 End If
                 If oValue.Date = System.DateTime.Today Then
                     oValue = "{{Today}}"
-                ElseIf oValue = DateAdd(DateInterval.Day, -1, System.DateTime.Today) Then
+                ElseIf oValue.Date = DateAdd(DateInterval.Day, -1, System.DateTime.Today) Then
                     oValue = "{{Yesterday}}"
-                ElseIf oValue >= DateAdd(DateInterval.Day, -7, System.DateTime.Today) And oValue <= DateAdd(DateInterval.Day, -2, System.DateTime.Today) Then
+                ElseIf oValue.Date >= DateAdd(DateInterval.Day, -7, System.DateTime.Today) And oValue.Date <= DateAdd(DateInterval.Day, -2, System.DateTime.Today) Then
                     oValue = Choose(Weekday(oValue, FirstDayOfWeek.Sunday), "{{Sunday}}", "{{Monday}}", "{{Tuesday}}", "{{Wednesday}}", "{{Thursday}}", "{{Friday}}", "{{Saturday}}")
                 Else
                     oValue = DateAndTime.Day(oValue) & " {{" & Choose(Month(oValue), "Jan", "Feb", "Mar", "Apr", "May", "Jun", "Jul", "Aug", "Sep", "Oct", "Nov", "Dec") & "}} " & Year(oValue)
@@ -1035,6 +1035,7 @@ L1:
             xData.Value("Notes", Nothing) = xRead("Notes")
         End If
 
+        xRead.Close()
         xCmd.Dispose()
         Return xData
     End Function

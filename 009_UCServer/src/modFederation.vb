@@ -9,6 +9,8 @@ Friend Module modFederation
     Public gFederationActive As Boolean = False
     Public HqSession As ServerTcpSession = Nothing
     Public Federations(0) As Federation
+    ' Federations is locked through this object, as ReDim Preserve replaces the array itself.
+    Private FederationsLock As New Object
     Private bThreadActive As Boolean = False
     Private LastCheck As Date = Now
 
@@ -71,7 +73,7 @@ Friend Module modFederation
             End If
 
             ' Add the server
-            SyncLock Federations
+            SyncLock FederationsLock
                 ' Get the hq
                 If gOnlineActive Then
                     If Federations(0) Is Nothing Then
@@ -103,7 +105,8 @@ Friend Module modFederation
                         ' Is it deleted?
                         entPacket = conns("!" & Federations(nBase).Id, False)
                         If entPacket Is Nothing OrElse Not entPacket.Valid Then
-                            Federations(nBase).m_Socket.Close()    ' Let it leave on its own
+                            Federations(nBase).m_Socket.Close()
+                            Federations(nBase) = Nothing
                         Else
                             ' Has it changed?
                             If Federations(nBase).Packet.OuterXml <> entPacket.OuterXml Then
@@ -200,7 +203,7 @@ ErrorHandler:
 
             ' If more than 15 seconds has passed since the last check, try the connections
             If DateDiff(DateInterval.Second, LastCheck, Now) > 15 Then
-                SyncLock Federations
+                SyncLock FederationsLock
                     For cnt = 0 To UBound(Federations)
                         If Federations(cnt) Is Nothing Then Continue For
 
@@ -344,7 +347,7 @@ ErrorHandler:
         For nBase = 1 To UBound(Federations)
             If Federations(nBase) Is Nothing Then Continue For
             If Federations(nBase).Packet Is Nothing Then Continue For
-            If Federations(nBase).Packet("Domain") = sDomain Then
+            If Federations(nBase).Domain = sDomain Then
                 Federations(nBase).MonitorPeer(sId, sShortName)
                 Exit Sub
             End If

@@ -120,6 +120,8 @@ Module modUCServer
     ''' Slot 0 is a placeholder, and queued devices start at index 1.
     ''' </summary>
     Public DeviceStateChanges(0) As DeviceStateChange
+    ' DeviceStateChanges is locked through this object, as ReDim replaces the array itself.
+    Public DeviceStateLock As New Object
     Public Branding As Object = Nothing
     ''' <summary>
     ''' Field order matches the Win32 SERVICE_STATUS structure filled in by ControlService.
@@ -549,7 +551,7 @@ dskip:
         If NoDeviceState Then Exit Sub
 
         Dim idx As Integer
-        SyncLock DeviceStateChanges.SyncRoot
+        SyncLock DeviceStateLock
             ' Slot 0 is never used, so entries start at 1. A device already queued is not added
             ' twice. When the loop finishes, idx is UBound + 1, so the ReDim grows the array by
             ' exactly one.
@@ -579,6 +581,9 @@ dskip:
         Dim xUser As dbEntity
         Dim idx As Integer
         SyncLock gDefConnection.Cache.m_Dictionary
+            ' The queue stays locked until it is reported and reset, so a device queued meanwhile
+            ' waits for the next pass.
+            Threading.Monitor.Enter(DeviceStateLock)
             For Each xEnt In gDefConnection.Cache.m_Dictionary.Values
                 xDev = xEnt("DeviceId", Nothing)
                 ' A device may have several connections. HELD, RINGING and other states overwrite
@@ -634,7 +639,7 @@ dskip:
         End SyncLock
 
         Dim AllDev As New DeviceStateChange
-        SyncLock DeviceStateChanges.SyncRoot
+        SyncLock DeviceStateLock
             For idx = 1 To UBound(DeviceStateChanges)
                 xDir = ""
                 ' A queued device with no matching connection is reported as ONHOOK.
@@ -700,6 +705,7 @@ dskip:
             ' DeviceStateChanged uses.
             ReDim DeviceStateChanges(0)
         End SyncLock
+        Threading.Monitor.Exit(DeviceStateLock)
     End Sub
     Public Sub ServiceCheck(ByVal state As Object)
         On Error GoTo derror
@@ -761,7 +767,7 @@ dskip:
                 ' belonging to this instance.
                 If Len(dbName) > 0 Then
                     If InStr(sPath, "-instance=", CompareMethod.Text) > 0 Then
-                        If InStr(sPath, "-instance=" & dbName, CompareMethod.Text) = 0 Then
+                        If InStr(sPath & " ", "-instance=" & dbName & " ", CompareMethod.Text) = 0 Then
                             Continue For
                         End If
                     End If
@@ -908,7 +914,7 @@ dskip:
             Else
                 iRet = StartService(iService, 0, Nothing)
                 CloseServiceHandle(iService)
-                gDefSystemPage.ProcessSet(New QueueMessage("<Packet><Id>OCS</Id><Values><Service>" & sTitle & "</Service></Values></Packet>"))
+                gDefSystemPage.ProcessSet(New QueueMessage("<Packet><Id>MATCHING</Id><Values><Service>" & sTitle & "</Service></Values></Packet>"))
             End If
         End If
 

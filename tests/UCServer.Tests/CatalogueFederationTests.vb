@@ -38,6 +38,10 @@ Public Class CatalogueFederationTests
 	<Fact>
 	Public Sub EquipmentCreateProvisionsItsTelephonyService()
 		Using oServer As New ServerProcess(), c = oServer.Connect()
+			' A service of another instance (database UCserver2), which this one leaves alone
+			Dim sServices As String = IO.Path.Combine(oServer.Folder, "registry/LocalMachine/system/currentcontrolset/services")
+			IO.Directory.CreateDirectory(IO.Path.Combine(sServices, "uctelephony9"))
+			IO.File.WriteAllText(IO.Path.Combine(sServices, "uctelephony9/values.xml"), "<values><value name=""ImagePath"" type=""string"">&quot;UCTelephony.exe&quot; -id=x -instance=UCserver2</value></values>")
 			Dim sId As String = c.Request("<Packet><Command>Create</Command><Entity>Equipment</Entity><RequestId>1</RequestId><Values><Name>PBX</Name><ClassType>EP</ClassType><LocationAreaId>1</LocationAreaId></Values></Packet>").Value("Id", "")
 			' Its location area (Areas.lib) joins its fields, as UCTelephony monitors them
 			c.Request("<Packet><Command>Monitor</Command><Entity>Equipment</Entity><MonitorId>eq</MonitorId><RequestId>m</RequestId><Fields><All/><LocationArea><All/></LocationArea></Fields></Packet>")
@@ -54,6 +58,11 @@ Public Class CatalogueFederationTests
 				Threading.Thread.Sleep(250)
 			Next
 			Assert.False(IO.Directory.Exists(sKey))
+			Assert.True(IO.Directory.Exists(IO.Path.Combine(sServices, "uctelephony9")))
+
+			' The matcher's service is written on the MATCHING page
+			c.Request("<Packet><Command>Create</Command><Entity>SystemPage</Entity><RequestId>4</RequestId><Values><Id>MATCHING</Id><Active>1</Active></Values></Packet>")
+			Assert.Equal(1, WaitFor(c, "<Packet><Command>Get</Command><Entity>SystemPage</Entity><RequestId>5</RequestId><Filter><Id>MATCHING</Id><Service>UCCallMatcher1</Service></Filter></Packet>", 20).Count)
 		End Using
 	End Sub
 End Class
