@@ -380,9 +380,13 @@ L1:
       sName = Mid(sName, InStr(sName & "\", "\") + 1)
       xUserSettings.Remove(sName)
       My.Computer.FileSystem.WriteAllText(gUserFile, xUserSettings.OuterXml, False)
-    Else
+    ElseIf UCase(Left(sName, InStr(sName & "\", "\") - 1)) = "MACHINE" Then
+      sName = Mid(sName, InStr(sName & "\", "\") + 1)
       xMachineSettings.Remove(sName)
       My.Computer.FileSystem.WriteAllText(gMachineFile, xMachineSettings.OuterXml, False)
+    Else
+      xUserSettings.Remove(sName)
+      My.Computer.FileSystem.WriteAllText(gUserFile, xUserSettings.OuterXml, False)
     End If
 
   End Sub
@@ -447,9 +451,9 @@ L1:
     Dim i As Integer
     Dim h As String = ""
 
-    If iLength = 0 Then iLength = UBound(Bytes) + iStart
+    If iLength = 0 Then iLength = UBound(Bytes) + 1 - iStart
 
-    For i = iStart To iStart + iLength
+    For i = iStart To iStart + iLength - 1
       h = h & Right("0" & Hex(Bytes(i)), 2) & " "
     Next
 
@@ -465,7 +469,7 @@ L1:
     Dim i As Integer
     Dim h As String = ""
 
-    If iLength = 0 Then iLength = UBound(ints) + iStart
+    If iLength = 0 Then iLength = UBound(ints) + 1 - iStart
 
     For i = iStart To iStart + iLength - 1
       h = h & Right("00000000" & Hex(ints(i)), 8) & " "

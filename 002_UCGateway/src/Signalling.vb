@@ -15,6 +15,7 @@ Module Signalling
     Private WithEvents epTcp As SipPeerToPeerEndpoint
     Private WithEvents epTls As SipPeerToPeerEndpoint
     Private m_Quit As Boolean = False
+    Private m_KeepAlive As Integer = 0
 
     Private mrSync As Object = New Object
 
@@ -31,6 +32,7 @@ Module Signalling
 100:    UninitializeGateway()
 
 110:    m_Quit = False
+115:    m_KeepAlive += 1
 
 120:    lTcpPort = 0
 125:    If Not gConfig Is Nothing Then lTcpPort = gConfig("TcpPort", 0)
@@ -50,7 +52,7 @@ Module Signalling
 240:    epTls = New SipPeerToPeerEndpoint("sip:rcc@localhost", cmTls, SipTransportType.Tls)
 250:    cmTls.StartListening(New IPEndPoint(IPAddress.Any, lTlsPort))
 
-260:    System.Threading.ThreadPool.QueueUserWorkItem(New Threading.WaitCallback(AddressOf KeepAlive_Worker))
+260:    System.Threading.ThreadPool.QueueUserWorkItem(New Threading.WaitCallback(AddressOf KeepAlive_Worker), m_KeepAlive)
 
 999:    Exit Sub
 eh:
@@ -72,7 +74,7 @@ eh:
         ' xmlns="http://www.ecma-international.org/standards/ecma-323/csta/ed3"><cause>keepalive</cause></PrivateEvent>
 
 007:    ListAdd("KeepAlive start", Nothing)
-008:    While Not m_Quit
+008:    While Not m_Quit And state = m_KeepAlive
 009:        System.Threading.Thread.Sleep(60000)
 010:        ListAdd("KeepAlive", Nothing)
 018:        RaiseConnEvent(xPacket)
@@ -89,12 +91,14 @@ eh:
 
         On Error GoTo eh
 
-100:    For ff = 1 To UBound(ocsSessions)
-110:        If ocsSessions(ff) IsNot Nothing Then
-120:            ocsSessions(ff).Terminate()
-130:            ocsSessions(ff) = Nothing
-140:        End If
-150:    Next
+        SyncLock mrSync
+100:        For ff = 1 To UBound(ocsSessions)
+110:            If ocsSessions(ff) IsNot Nothing Then
+120:                ocsSessions(ff).Terminate()
+130:                ocsSessions(ff) = Nothing
+140:            End If
+150:        Next
+        End SyncLock
 
 160:    If Not cmTcp Is Nothing Then
 170:        SendText("Resetting gateway")

@@ -106,9 +106,9 @@ err_:
 err2_:
         'handle local errors
         sErrorDesc = Err.Description
+        iErr = Err.Number
         DebugOutput(sErrorDesc, 2)
         DebugOutput(sErrorDesc, 1)
-        iErr = Err.Number
 
         Resume Next
 over_:

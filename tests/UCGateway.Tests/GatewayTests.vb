@@ -152,6 +152,31 @@ Public Class GatewayTests
         Assert.Contains("<callID>" & CStr(got("NewConnectionId")) & "</callID>", r)
     End Sub
 
+    ' A send that fails (the dialog has no ACK yet, so it is not active) ends the session, as the
+    ' TLS error 5 does
+    <Fact>
+    Public Sub FailedInfoSendTerminatesTheSession()
+        Using c As New Net.Sockets.TcpClient("127.0.0.1", F.SipPort)
+            GatewayFixture.SendSip(c, "c3", "INVITE", "<RequestSystemStatus xmlns='" & GatewayFixture.Ns & "'/>", 1)
+            GatewayFixture.ReadSip(c, "</RequestSystemStatusResponse>")
+            Dim s As ocsSession = Array.Find(ocsSessions, Function(o) o IsNot Nothing AndAlso o.Signaling IsNot Nothing AndAlso o.Signaling.CallId = "c3")
+            s.SendInfoMessage("<PrivateEvent/>")
+            Assert.True(s.Disconnected)
+        End Using
+    End Sub
+
+    ' RemoveSetting reads a name as GetSetting and SaveSetting do: Machine\ names the machine's, no prefix the user's
+    <Fact>
+    Public Sub RemoveSettingRemovesWhatGetSettingReads()
+        gUserFile = IO.Path.GetTempFileName() : gMachineFile = IO.Path.GetTempFileName()
+        SaveSetting("User\Colour", "red") : SaveSetting("Machine\Port", "5070")
+        RemoveSetting("Colour") : RemoveSetting("Machine\Port")
+        Assert.Equal("", CStr(GetSetting("Colour")))
+        Assert.Equal("", CStr(GetSetting("Machine\Port")))
+        Assert.DoesNotContain("5070", IO.File.ReadAllText(gMachineFile))
+        IO.File.Delete(gUserFile) : IO.File.Delete(gMachineFile)
+    End Sub
+
     <Fact>
     Public Sub ConnectionStateChangeAndForwardingReachTheWire()
         Using c As New Net.Sockets.TcpClient("127.0.0.1", F.SipPort)
