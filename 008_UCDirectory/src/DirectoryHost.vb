@@ -58,6 +58,8 @@ errorHandler:
         End If
 
         Dim xResult As dbResult = oDevice.Load()
+        ' A Load that throws leaves xResult Nothing: that is a failed load
+        If xResult Is Nothing Then xResult = New dbResult("FAILURE", "UNKNOWN")
         If xResult.Success = True Then
             oDevice.State = "LOADED"
             SendText("Loaded")
@@ -168,7 +170,7 @@ errorHandler:
 
 errorHandler:
         DealError(Err.Description & "  @  DirectoryHost.Search")
-        Resume Next
+        Return New dbResult("FAILURE", "UNKNOWN")
     End Function
 
 

@@ -35,7 +35,7 @@ errout:
       Exit Sub
     End If
     ' Inserting at row 0 keeps the history newest first.
-    grdHistory.Rows.Insert(0, Format(Now(), "hh:mm:ss"), xSearch.DebugOutput, res.Packet.DebugOutput)
+    grdHistory.Rows.Insert(0, Format(Now(), "HH:mm:ss"), xSearch.DebugOutput, res.Packet.DebugOutput)
   End Sub
 
   Private Sub btnQuit_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnQuit.Click

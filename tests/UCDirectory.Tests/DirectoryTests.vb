@@ -56,10 +56,35 @@ Public Class DirectoryTests
     End Sub
 
     <Fact>
-    Public Sub MissingPluginFileGivesFailed()
+    Public Sub MissingPluginFileOrThrowingLoadGivesFailed()
         ' Added while UCDirectory runs, so it arrives through the monitor
         Dim sId As String = F.Create("Missing", ServerFixture.Exe("008_UCDirectory", "missing.dll"))
         Assert.True(ServerFixture.WaitFor(Function() F.State(sId) = "FAILED"), "State " & F.State(sId))
+        sId = F.Client.dbCreate("ADDRESSBOOK", New dbValues("Name=Throwing,ShortName=UCDirectory.Tests.ThrowingContacts,Filename=" & GetType(ThrowingContacts).Assembly.Location)).Packet.Value("Id")
+        Assert.True(ServerFixture.WaitFor(Function() F.State(sId) = "FAILED"), "State " & F.State(sId))
     End Sub
 
+End Class
+
+' A contacts source whose Load throws
+Public Class ThrowingContacts
+    Implements Interfaces.IDeviceContacts
+    Public Event DeviceEvent(ByVal xPacket As dbPacket) Implements Interfaces.IDeviceContacts.DeviceEvent
+    Public Event PendingEvent(ByVal Result As dbResult) Implements Interfaces.IDeviceContacts.PendingEvent
+    Public Property State As String = "" Implements Interfaces.IDeviceContacts.State
+    Public Function Load() As dbResult Implements Interfaces.IDeviceContacts.Load
+        Throw New IO.FileNotFoundException("No contacts file")
+    End Function
+    Public Function Unused(ByVal Config As dbPacket) As dbResult Implements Interfaces.IDeviceContacts.Configure, Interfaces.IDeviceContacts.Initialize
+        Return Nothing
+    End Function
+    Public Function Unused() As dbResult Implements Interfaces.IDeviceContacts.Unload, Interfaces.IDeviceContacts.CacheRecord, Interfaces.IDeviceContacts.CacheStop
+        Return Nothing
+    End Function
+    Public Function Unused(ByVal sEntity As String) As dbResult Implements Interfaces.IDeviceContacts.CacheStart
+        Return Nothing
+    End Function
+    Public Function Search(ByVal sEntity As String, ByVal Filter As dbPacket) As dbResult Implements Interfaces.IDeviceContacts.Search
+        Return Nothing
+    End Function
 End Class
