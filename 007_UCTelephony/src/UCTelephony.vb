@@ -208,7 +208,11 @@ PROC_ERR:
         On Error GoTo PROC_ERR
 
         Dim Equipment As EquipmentHost
+        Dim bDirDone As Boolean = False
 
+        ' A callback that finds the list busy (an earlier one still running, or the master routine
+        ' changing it) skips this tick.
+        If Not Threading.Monitor.TryEnter(Equipments) Then Exit Sub
         For Each Equipment In Equipments.Values
             If Equipment Is Nothing Then Continue For
 
@@ -225,13 +229,16 @@ PROC_ERR:
 
                 ' Get Equipment Directory
                 If IsTrue(CStr(Equipment.Config.Value("AutoCreate"))) Then
-                    ' One timestamp covers all switches, and it is reset before the fetch.
-                    LastDirTime = Now()
+                    ' One timestamp covers all switches; it is reset once every switch due has
+                    ' fetched.
+                    bDirDone = True
                     Equipment.GetDirectory()
                 End If
 
             End If
         Next
+        If bDirDone Then LastDirTime = Now()
+        Threading.Monitor.Exit(Equipments)
 
         ' End of Sub
         '
@@ -334,9 +341,14 @@ PROC_ERR:
                 End If
 
             Case "DISCONNECTED"
-                ' On disconnect all switch and connection tracking is dropped; the next CONNECTED
-                ' rebuilds the switch list from the monitor result.
-                Equipments = New Dictionary(Of String, EquipmentHost)
+                ' On disconnect every switch is disconnected and all switch and connection tracking
+                ' is dropped; the next CONNECTED rebuilds the switch list from the monitor result.
+                SyncLock Equipments
+                    For Each eq As EquipmentHost In Equipments.Values
+                        eq.Disconnect()
+                    Next
+                    Equipments.Clear()
+                End SyncLock
                 Connections = New Dictionary(Of String, Connection)
 
         End Select
@@ -550,7 +562,7 @@ PROC_ERR:
                 If Len(sConsultId) = 38 Then sConsultId = LCase(Mid(sConsultId, 2, 36))
 
                 ' Find Channel
-                SyncLock Connections
+                SyncLock Connections_Lock
                     For Each row2 As Connection In Connections.Values
                         If row2.Id = sDeviceId Then con1 = row2
                         If Len(sConsultId) > 0 And row2.Id = sConsultId Then con2 = row2
@@ -581,8 +593,8 @@ PROC_ERR:
 
                 If Len(xPacket.Value("NewConnectionId")) > 0 Then
                     Row = Nothing
-                    For Each Equipment In Equipments.Values
-                        Row = Equipment.Devices.Item(con1.Value("DeviceId"))
+                    For Each eq As EquipmentHost In Equipments.Values
+                        Row = eq.Devices.Item(con1.Value("DeviceId"))
                         If Row IsNot Nothing Then
                             Row.Value("_NextConnectionId") = xPacket.Value("NewConnectionId")
                             Row.Value("_NextCallId") = xPacket.Value("NewCallId")
@@ -783,7 +795,9 @@ PROC_ERR:
             End If
 
             ' Remove the Driver
-            Equipments.Remove(sId)
+            SyncLock Equipments
+                Equipments.Remove(sId)
+            End SyncLock
         End If
 
         ' End of Sub

@@ -39,4 +39,30 @@ Public Class TelephonyCallTests
         End Using
         Pbx.Stop()
     End Sub
+
+    <Fact>
+    Public Sub ServerRestartLeavesOneLinkToThePbx()
+        Dim Pbx As New PanasonicPbx.Switch(0)
+        Pbx.AddDefaults()
+        Pbx.Start()
+        Dim Links = Function()
+                        SyncLock Pbx.Lock
+                            Return New List(Of PanasonicPbx.Link)(Pbx.Links)
+                        End SyncLock
+                    End Function
+        Using F As New ServerFixture
+            Dim Client As New UCClient.Session
+            Client.AutoConnectService("127.0.0.1:" & F.Port, "Tests", "SVC", "")
+            Dim sEquipment As String = Client.dbCreate("EQUIPMENT", New UCClient.dbValues("Name=Pana,ClassType=EP,PbxType=equPanasonic2,Ip=127.0.0.1:" & Pbx.Port)).Packet.Value("Id")
+            F.Run(ServerFixture.Exe("007_UCTelephony", "UCTelephony.exe"), "-debug -server=127.0.0.1:" & F.Port & " -id=" & sEquipment)
+            Assert.True(ServerFixture.WaitFor(Function() Links().Count = 1, 40))
+            Dim oFirst As PanasonicPbx.Link = Links()(0)
+            ' UCTelephony loses the server and logs in again: its old driver's link is closed and
+            ' the new driver's link is the only one.
+            F.Stop()
+            F.Start()
+            Assert.True(ServerFixture.WaitFor(Function() Links().Count = 1 AndAlso Links()(0) IsNot oFirst, 60))
+        End Using
+        Pbx.Stop()
+    End Sub
 End Class
