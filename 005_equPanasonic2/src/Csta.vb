@@ -634,14 +634,13 @@ ErrorPresent:
                         Case Else
                             If sName = "Time" And Len(sData2) > 0 Then
                                 ' The content is read as twelve digits YYMMDDhhmmss and rearranged
-                                ' to DD/MM/YY hh:mm:ss for CDate, which parses under the current
-                                ' culture.
-                                vData = CDate(Mid(sData2, 5, 2) & "/" _
+                                ' to DD/MM/YY hh:mm:ss, parsed in that form whatever the culture.
+                                vData = Date.ParseExact(Mid(sData2, 5, 2) & "/" _
                                             & Mid(sData2, 3, 2) & "/" _
                                             & Left(sData2, 2) _
                                             & " " & Mid(sData2, 7, 2) _
                                             & ":" & Mid(sData2, 9, 2) _
-                                            & ":" & Mid(sData2, 11, 2))
+                                            & ":" & Mid(sData2, 11, 2), "dd/MM/yy HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
                             ElseIf sName = "Id" Then
                                 lLen = 0
                                 ' Ids longer than four bytes are kept as hex text; shorter ones

@@ -26,6 +26,7 @@ Public Class Equipment
     Private m_Dir As New UCClient.dbPacket
     Private m_Port As Integer
     Private m_Quit As Boolean = False
+    Private m_KeepAlive As Integer = 0
 
     ''' <summary>
     ''' Holds received bytes that do not yet make a complete frame. m_BufferLen counts the valid
@@ -123,7 +124,8 @@ ErrorHandler:
         Dim sText As String = Space(100)
 
 
-        While Not m_Quit
+        ' A worker ends once the session is down, or once a later login has started its own.
+        While Not m_Quit And CInt(state) = m_KeepAlive
             SendStatusMessage()
 
             System.Threading.Thread.Sleep(30000)
@@ -1089,6 +1091,7 @@ ErrorHandler:
             ' discarded.
             If m_Buffer(0) <> 0 Then
                 ReDim m_Buffer(0)
+                m_BufferLen = 0
                 Exit Sub
             End If
 
@@ -1287,10 +1290,11 @@ ErrorHandler:
                     PostEquipmentInformation("Connected")
                     PostEquipmentState("CONNECTED")
                 End If
-                ' Each login queues another keep-alive worker. Each one sends a status message
-                ' every 30 seconds.
+                ' Each login queues a keep-alive worker, which sends a status message every 30
+                ' seconds; the worker of an earlier login ends.
                 m_Quit = False
-                Threading.ThreadPool.QueueUserWorkItem(AddressOf KeepAlive_Worker, Nothing)
+                m_KeepAlive += 1
+                Threading.ThreadPool.QueueUserWorkItem(AddressOf KeepAlive_Worker, m_KeepAlive)
                 Exit Sub
             Case "SYSTEMLOGOUT"
                 PostEquipmentInformation("Disconnected")
@@ -1560,7 +1564,6 @@ ErrorHandler:
                 sXref = "L" & Right("0000" & Val(sXref) Mod 65536, 4)
             Else
                 sXref = (Packet.Value("Device" & IIf(iLine = 1, "", iLine)))
-                iLine = iLine + 1
             End If
 
 

@@ -138,6 +138,22 @@ Public Class PanasonicLinkTests
     End Sub
 
     <Fact>
+    Public Sub ReconnectLeavesOneKeepAlive()
+        ' The first login's keep-alive would next send 30 s after it; after a reconnect at 10 s only
+        ' the new login's one stays, so the switch hears nothing until 40 s.
+        Thread.Sleep(10000)
+        Equ.Disconnect()
+        Forget()
+        Assert.True(Equ.Connect().Pending)
+        WaitFor("EQUIPMENT", "Values\State", "CONNECTED")
+        Thread.Sleep(2000)
+        Dim oLink As PanasonicPbx.Link = Pbx.Links(Pbx.Links.Count - 1)
+        Dim dHeard As Date = oLink.LastHeard
+        Thread.Sleep(23000)
+        Assert.Equal(dHeard, oLink.LastHeard)
+    End Sub
+
+    <Fact>
     Public Sub DirectoryListsExtensionsTrunksAndGroups()
         Assert.True(Equ.GetDirectory().Pending)
         ' A monitor asked for meanwhile waits until the directory is complete.
