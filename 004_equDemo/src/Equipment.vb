@@ -11,6 +11,7 @@ Public Class Equipment
     ''' </summary>
     Public Connections(0) As Connection
     Private EventNo As Integer = 0
+    Private EventLock As New Object
 
     Protected m_Id As String = ""
     Public m_Debug As Integer = 0
@@ -71,8 +72,10 @@ ErrorHandler:
         If Vars Is Nothing Then Vars = New dbPacket
         ' The counter runs 1 to 100000 and then restarts at 1. Events are raised on pool
         ' threads, where work items can run in parallel, so EventNo carries the posting order.
-        EventNo = IIf(EventNo = 100000, 1, EventNo + 1)
-        Vars.Value("EventNo") = EventNo
+        SyncLock EventLock
+            EventNo = IIf(EventNo = 100000, 1, EventNo + 1)
+            Vars.Value("EventNo") = EventNo
+        End SyncLock
         Vars.Value("Event") = sEvent
         Vars.Value("Entity") = "EQUIPMENT"
         DebugOutput("Event", sEvent & ": " & Vars.OuterXml)
@@ -89,8 +92,10 @@ ErrorHandler:
         If Vars Is Nothing Then Vars = New dbPacket
         If Len(sDevice) = 0 Then Exit Sub
 
-        EventNo = IIf(EventNo = 100000, 1, EventNo + 1)
-        Vars.Value("EventNo") = EventNo
+        SyncLock EventLock
+            EventNo = IIf(EventNo = 100000, 1, EventNo + 1)
+            Vars.Value("EventNo") = EventNo
+        End SyncLock
         Vars.Value("Event") = sEvent
         Vars.Value("Entity") = "DEVICE"
         Vars.Value("Device") = sDevice
@@ -131,109 +136,113 @@ ErrorHandler:
             End If
         End If
 
-        If Len(ConnId) > 0 Then
+        ' The connection table and the event counter are shared by the timer, command and digit
+        ' threads, so the search, the slot's update and the numbering run under one lock.
+        SyncLock EventLock
+            If Len(ConnId) > 0 Then
 
-            Dim iEmpty As Integer = 0
+                Dim iEmpty As Integer = 0
 
-            ' Finds the slot whose Id equals ConnId and remembers the first empty slot for
-            ' reuse. With CLEARED and ConnId "*", each connection of sDevice, or of every
-            ' device when sDevice is "*", is cleared through a recursive call instead.
-            For i = 1 To UBound(Connections)
-                If Connections(i).Id = ConnId Then Exit For
-                If UCase(sState) = "CLEARED" Then
-                    If ConnId = "*" And Len(Connections(i).Id) > 0 Then
-                        If sDevice = "*" Or (Connections(i).Value("Device") = sDevice) Then
-                            PostConnectionEvent(Connections(i).Value("Device"), Connections(i).Id, "CLEARED")
-                            iEmpty = -1
+                ' Finds the slot whose Id equals ConnId and remembers the first empty slot for
+                ' reuse. With CLEARED and ConnId "*", each connection of sDevice, or of every
+                ' device when sDevice is "*", is cleared through a recursive call instead.
+                For i = 1 To UBound(Connections)
+                    If Connections(i).Id = ConnId Then Exit For
+                    If UCase(sState) = "CLEARED" Then
+                        If ConnId = "*" And Len(Connections(i).Id) > 0 Then
+                            If sDevice = "*" Or (Connections(i).Value("Device") = sDevice) Then
+                                PostConnectionEvent(Connections(i).Value("Device"), Connections(i).Id, "CLEARED")
+                                iEmpty = -1
+                            End If
                         End If
                     End If
+                    If iEmpty = 0 AndAlso Len(Connections(i).Id) = 0 Then iEmpty = i
+                Next
+
+                ' A wildcard clear has already posted one event per connection, so nothing more is
+                ' done for "*".
+                If iEmpty = -1 Then Exit Sub
+                'New Connection 
+                If i > UBound(Connections) Then
+
+                    ' An UPDATE never creates a connection. It only refreshes one that exists.
+                    If (UCase(sState) = "UPDATE") Then Exit Sub
+
+                    If iEmpty > 0 Then
+                        i = iEmpty
+                    Else
+                        ' No free slot, so the array grows by one. ReDim Preserve keeps the
+                        ' existing entries.
+                        ReDim Preserve Connections(i)
+                        Connections(i) = New Connection
+                    End If
+
+                    Connections(i).Value("Id") = ConnId
+                    Connections(i).Value("Start") = Now
+                    Connections(i).Value("Device") = sDevice
+                    Connections(i).Created = Now
+
                 End If
-                If iEmpty = 0 AndAlso Len(Connections(i).Id) = 0 Then iEmpty = i
-            Next
-
-            ' A wildcard clear has already posted one event per connection, so nothing more is
-            ' done for "*".
-            If iEmpty = -1 Then Exit Sub
-            'New Connection 
-            If i > UBound(Connections) Then
-
-                ' An UPDATE never creates a connection. It only refreshes one that exists.
-                If (UCase(sState) = "UPDATE") Then Exit Sub
-
-                If iEmpty > 0 Then
-                    i = iEmpty
-                Else
-                    ' No free slot, so the array grows by one. ReDim Preserve keeps the
-                    ' existing entries.
-                    ReDim Preserve Connections(i)
-                    Connections(i) = New Connection
-                End If
-
-                Connections(i).Value("Id") = ConnId
-                Connections(i).Value("Start") = Now
-                Connections(i).Value("Device") = sDevice
-                Connections(i).Created = Now
 
             End If
 
-        End If
 
-
-        ' Digits are only collected before the call connects. The digit itself is never
-        ' posted: SendDialedDigit reports the collected number once dialling pauses.
-        If UCase(sState) = "DIALEDDIGIT" Then
-            If UCase(Connections(i).Value("State")) <> "CONNECTED" Then
-                Connections(i).Value("DialedDigits") = Connections(i).Value("DialedDigits") & Vars.Value("Digit")
-                Connections(i).Value("_DigitXfer") = "1"
-            End If
-            ' The Connection object is passed, not a copy of its digits, so the worker sees
-            ' digits that arrive later.
-            ThreadPool.QueueUserWorkItem(AddressOf SendDialedDigit, Connections(i))
-            Exit Sub
-        ElseIf UCase(sState) = "ACTIVE" Then
-            ' Changes ACTIVE to UPDATE to avoid other devices following the resync
-            ' instead of receiving update event.
-            sState = "UPDATE"
-            Vars.Value("State") = sState
-
-            For Each oConn As Connection In Connections
-                If oConn Is Nothing Then
-
-                ElseIf oConn.Value("Device") = sDevice And oConn.Value("State") = "CONNECTED" And Not (oConn.Id = ConnId) Then
-                    ' Simulate Loop Transfer
-                    PostConnectionEvent(sDevice, oConn.Id, "HELDXFER")
+            ' Digits are only collected before the call connects. The digit itself is never
+            ' posted: SendDialedDigit reports the collected number once dialling pauses.
+            If UCase(sState) = "DIALEDDIGIT" Then
+                If UCase(Connections(i).Value("State")) <> "CONNECTED" Then
+                    Connections(i).Value("DialedDigits") = Connections(i).Value("DialedDigits") & Vars.Value("Digit")
+                    Connections(i).Value("_DigitXfer") = "1"
                 End If
-            Next
-        ElseIf UCase(sState) = "CONNECTED" Then
-            ' Collected digits are reported once as CalledTel and then reset.
-            Dim sDigits As String = Connections(i).Value("DialedDigits")
-            If Len(sDigits) > 0 Then
-                Vars.Value("CalledTel") = sDigits
-                Connections(i).Value("DialedDigits") = ""
+                ' The Connection object is passed, not a copy of its digits, so the worker sees
+                ' digits that arrive later.
+                ThreadPool.QueueUserWorkItem(AddressOf SendDialedDigit, Connections(i))
+                Exit Sub
+            ElseIf UCase(sState) = "ACTIVE" Then
+                ' Changes ACTIVE to UPDATE to avoid other devices following the resync
+                ' instead of receiving update event.
+                sState = "UPDATE"
+                Vars.Value("State") = sState
+
+                For Each oConn As Connection In Connections
+                    If oConn Is Nothing Then
+
+                    ElseIf oConn.Value("Device") = sDevice And oConn.Value("State") = "CONNECTED" And Not (oConn.Id = ConnId) Then
+                        ' Simulate Loop Transfer
+                        PostConnectionEvent(sDevice, oConn.Id, "HELDXFER")
+                    End If
+                Next
+            ElseIf UCase(sState) = "CONNECTED" Then
+                ' Collected digits are reported once as CalledTel and then reset.
+                Dim sDigits As String = Connections(i).Value("DialedDigits")
+                If Len(sDigits) > 0 Then
+                    Vars.Value("CalledTel") = sDigits
+                    Connections(i).Value("DialedDigits") = ""
+                End If
             End If
-        End If
 
-        '  update connection variables
-        Vars.Value("Id") = ""
-        Vars.Value("Device") = sDevice
-        Connections(i).Merge(Vars, False)
+            '  update connection variables
+            Vars.Value("Id") = ""
+            Vars.Value("Device") = sDevice
+            Connections(i).Merge(Vars, False)
 
-        '  clear, set and save the state
-        If Len(sState) > 0 And Not (UCase(sState) = "UPDATE") Then
-            Connections(i).Value("State") = sState
-        Else
-            Vars.Value("State") = Connections(i).Value("State")
-        End If
+            '  clear, set and save the state
+            If Len(sState) > 0 And Not (UCase(sState) = "UPDATE") Then
+                Connections(i).Value("State") = sState
+            Else
+                Vars.Value("State") = Connections(i).Value("State")
+            End If
 
 
-        ' The slot is replaced after the merge, so this event still carries the cleared
-        ' connection's data. The fresh Connection's empty Id marks the slot as free for the
-        ' search above.
-        If UCase(sState) = "CLEARED" Then Connections(i) = New Connection
+            ' The slot is replaced after the merge, so this event still carries the cleared
+            ' connection's data. The fresh Connection's empty Id marks the slot as free for the
+            ' search above.
+            If UCase(sState) = "CLEARED" Then Connections(i) = New Connection
 
-        '  generate connection update event
-        EventNo = IIf(EventNo = 100000, 1, EventNo + 1)
-        Vars.Value("EventNo") = EventNo
+            '  generate connection update event
+            EventNo = IIf(EventNo = 100000, 1, EventNo + 1)
+            Vars.Value("EventNo") = EventNo
+        End SyncLock
         Vars.Value("Entity") = "CONNECTION"
         Vars.Value("Connection") = ConnId
 
@@ -1076,8 +1085,9 @@ ErrorHandler:
                                 ' comma-delimited entries.
                                 If Rnd() < (0.01 * m_Step) Then
                                     If InStr("," & m_AutoExts & ",", "," & Connections(i).Value("Device") & ",") > 0 Then
-                                        ConnectionEvent(Connections(i).Value("Device"), Connections(i).Id, "CLEARED", Nothing)
+                                        ' The other legs are cleared first, while the slot still holds this call.
                                         LinkedConnectionEvent(Connections(i), "CLEARED")
+                                        ConnectionEvent(Connections(i).Value("Device"), Connections(i).Id, "CLEARED", Nothing)
                                     End If
                                 End If
                             End If

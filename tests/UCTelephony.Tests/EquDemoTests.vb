@@ -15,12 +15,12 @@ Public Class EquDemoTests
         Return eq
     End Function
 
-    ' The first event of this entity on this device with this field set, waiting up to 10 s
-    Private Function WaitEvent(ByVal sEntity As String, ByVal sDevice As String, ByVal sField As String) As dbPacket
-        For i As Integer = 1 To 100
+    ' The first event of this entity on this device with this field set (to sValue, if given), waiting up to 20 s
+    Private Function WaitEvent(ByVal sEntity As String, ByVal sDevice As String, ByVal sField As String, Optional ByVal sValue As String = "") As dbPacket
+        For i As Integer = 1 To 200
             SyncLock Events
                 For Each p As dbPacket In Events
-                    If p.Value("Entity") = sEntity AndAlso p.Value("Device") = sDevice AndAlso Len(p.Value(sField)) > 0 Then Return p
+                    If p.Value("Entity") = sEntity AndAlso p.Value("Device") = sDevice AndAlso Len(p.Value(sField)) > 0 AndAlso (sValue = "" OrElse p.Value(sField) = sValue) Then Return p
                 Next
             End SyncLock
             Thread.Sleep(100)
@@ -71,6 +71,19 @@ Public Class EquDemoTests
         Dim p = WaitEvent("CONNECTION", "299", "Call")
         Assert.NotNull(p)
         Assert.Matches("^C\d{6}$", p.Value("Call"))
+    End Sub
+
+    <Fact>
+    Public Sub GeneratorClearsBothLegsOfACall()
+        ' Step 100 clears a connected call on a DemoExts device at the first tick after 10 s
+        Dim eq = Demo(New dbPacket("Config", "UseGenerator=1,Step=100,DemoExts=201"))
+        eq.Monitor("201", "DE")
+        eq.Monitor("202", "DE")
+        eq.ConnectionCommand(New dbPacket("Packet", "Command=MakeCall,Device=201,Destination=202"))
+        Dim sConn As String = WaitEvent("CONNECTION", "202", "State", "RINGING").Value("Connection")
+        eq.ConnectionCommand(New dbPacket("Packet", "Command=Answer,Device=202,Connection=" & sConn))
+        Assert.NotNull(WaitEvent("CONNECTION", "201", "Event", "Remove"))
+        Assert.NotNull(WaitEvent("CONNECTION", "202", "Event", "Remove"))
     End Sub
 
 End Class
