@@ -71,12 +71,15 @@ PROC_EXIT:
                     pReports.Attribute("Title") = rs("Title") & ""
                     pSections.Append(pReports)
                 Loop
+                rs.Close()
 
                 pTabs.Append(pSections)
             Loop
+            rs1.Close()
 
             packetTabs.Append(pTabs)
         Loop
+        rs2.Close()
 
         packet.Append(packetTabs)
         GetReportDefinitions = New Response("SUCCESS", packet)
@@ -121,8 +124,10 @@ PROC_ERR:
             pReportDefinition.Value("SectionTitle") = rs("SectionTitle") & ""
             packet.Append(pReportDefinition)
             GetReportDefinition = New Response("SUCCESS", packet)
+            rs.Close()
             Exit Function
         End If
+        rs.Close()
 
 PROC_BROKEN:
         GetReportDefinition = New Response("FAILURE", "NOTAVAILABLE")

@@ -136,7 +136,7 @@ ProcessMessage_error:
       Dim oConn As sqlClient.sqlConnection
       Dim sDbName, sTableName, sSql As String
       sTableName = UCase((IIf(Name = "GENERAL", Msg.Item("Entity", "Session", False), Name)))
-      sSql = BuildSqlFilter(Msg.SubPacket("Filter", True), sTableName, "")
+      sSql = BuildSqlFilter(Msg.SubPacket("Filter", True), Replace(sTableName, "]", "]]"), "")
       oConn = Nothing
 
       sSql = Trim("Select count(*) from [" & Replace(sTableName, "]", "]]") & "] " & sSql)
@@ -769,7 +769,7 @@ EventRemove_error:
               End If
               Entity = oDevice
               oHostSession = Entity.HostSession
-              If (oHostSession Is Nothing) Then Return New Response("FAILURE", "NOTHOSTED")
+              If (oHostSession Is Nothing) OrElse Not (oHostSession.Valid) Then Return New Response("FAILURE", "NOTHOSTED")
             Else
               If Len(oDevice("DDI")) > 0 Then
                 sDestination = oDevice("DDI")

@@ -423,7 +423,7 @@ Commit_error:
 			If m_Columns.TryGetValue(UCase(sTableName), oCols) Then Return oCols
 		End SyncLock
 		oCols = New Dictionary(Of String, String)
-		oCommand = New SqlClient.SqlCommand("select * from [" & sTableName & "] where 1=0", dbConn)
+		oCommand = New SqlClient.SqlCommand("select * from [" & Replace(sTableName, "]", "]]") & "] where 1=0", dbConn)
 		oReader = oCommand.ExecuteReader()
 		For dwThis As Integer = 0 To oReader.FieldCount - 1
 			oCols(UCase(oReader.GetName(dwThis))) = oReader.GetName(dwThis)
@@ -495,9 +495,9 @@ TableColumns_error:
 		End If
 
 		If bInsert Then
-			oCommand.CommandText = "insert into [" & sTableName & "] (" & Mid(sNames, 2) & ") values (" & Mid(sParams, 2) & ")"
+			oCommand.CommandText = "insert into [" & Replace(sTableName, "]", "]]") & "] (" & Mid(sNames, 2) & ") values (" & Mid(sParams, 2) & ")"
 		Else
-			oCommand.CommandText = "update [" & sTableName & "] set " & Mid(sSets, 2) & " where Id = @Id"
+			oCommand.CommandText = "update [" & Replace(sTableName, "]", "]]") & "] set " & Mid(sSets, 2) & " where Id = @Id"
 		End If
 		oCommand.Parameters.AddWithValue("@Id", oEntity.Id)
 		ServerDiagnostics("SQL", oCommand.CommandText)

@@ -168,6 +168,7 @@ Public Class GatewayTests
     ' RemoveSetting reads a name as GetSetting and SaveSetting do: Machine\ names the machine's, no prefix the user's
     <Fact>
     Public Sub RemoveSettingRemovesWhatGetSettingReads()
+        Dim sUserFile As String = gUserFile, sMachineFile As String = gMachineFile
         gUserFile = IO.Path.GetTempFileName() : gMachineFile = IO.Path.GetTempFileName()
         SaveSetting("User\Colour", "red") : SaveSetting("Machine\Port", "5070")
         RemoveSetting("Colour") : RemoveSetting("Machine\Port")
@@ -175,6 +176,7 @@ Public Class GatewayTests
         Assert.Equal("", CStr(GetSetting("Machine\Port")))
         Assert.DoesNotContain("5070", IO.File.ReadAllText(gMachineFile))
         IO.File.Delete(gUserFile) : IO.File.Delete(gMachineFile)
+        gUserFile = sUserFile : gMachineFile = sMachineFile
     End Sub
 
     <Fact>
