@@ -32,7 +32,7 @@ Public Class ServerFixture
 
     ' Starts the server (again, on the same port and database), and waits until its last listener (+8) is open
     Public Sub Start()
-        Server = Run(Exe("009_UCServer", "UCServer.exe"), "-debug -Port=" & Port & " -DbInstance=" & IO.Path.Combine(Folder, "db"))
+        Server = Run(Exe("UCServer", "UCServer.exe"), "-debug -Port=" & Port & " -DbInstance=" & IO.Path.Combine(Folder, "db"))
         WaitFor(Function() Not Free(Port + 8, Port + 8), 60)
     End Sub
 
@@ -41,14 +41,14 @@ Public Class ServerFixture
         Server.WaitForExit()
     End Sub
 
-    ' <root>/<part>/src/bin/<configuration of this run>/net48/<name>
+    ' <root>/<part>/bin/<configuration of this run>/net48/<name>
     Public Shared Function Exe(ByVal sPart As String, ByVal sName As String) As String
         Dim sHere As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c)
         Dim sRoot As String = sHere
         Do Until IO.File.Exists(IO.Path.Combine(sRoot, "Directory.Build.props"))
             sRoot = IO.Path.GetDirectoryName(sRoot)
         Loop
-        Return IO.Path.Combine(sRoot, sPart, "src", "bin", IO.Path.GetFileName(IO.Path.GetDirectoryName(sHere)), "net48", sName)
+        Return IO.Path.Combine(sRoot, sPart, "bin", IO.Path.GetFileName(IO.Path.GetDirectoryName(sHere)), "net48", sName)
     End Function
 
     ' A program as its users start it: mono, or with a lock file mono-service (in the foreground), with

@@ -1,5 +1,5 @@
 ' Stands in for the Panasonic PBX: the one-byte-tag BER (tag, length, content) that its CSTA link
-' speaks, as 005_equPanasonic2 writes it (Csta.vb csPack) and reads it (Csta.vb ParseAsn).
+' speaks, as equPanasonic2 writes it (Csta.vb csPack) and reads it (Csta.vb ParseAsn).
 ' Lengths are short, 81 xx or 82 xx xx; bit &H20 of the tag marks a constructed element.
 Public Class Tlv
     Public Tag As Integer

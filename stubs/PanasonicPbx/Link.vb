@@ -1,4 +1,4 @@
-' Stands in for the Panasonic PBX: one CSTA link (one TCP client), as 005_equPanasonic2 uses it.
+' Stands in for the Panasonic PBX: one CSTA link (one TCP client), as equPanasonic2 uses it.
 ' Frames carry a 2-byte big-endian length; bodies stay at 255 bytes or less. The client logs in
 ' with an AARQ (60) and gets an AARE (61); 20 or 62 ends the link. Requests are ROSE invokes (A1)
 ' answered with a ReturnResult (A2) or ReturnError (A3); monitors live as long as the link.

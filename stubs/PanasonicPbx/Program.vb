@@ -1,4 +1,4 @@
-' Stands in for the Panasonic PBX that 005_equPanasonic2 drives: a console program that listens
+' Stands in for the Panasonic PBX that equPanasonic2 drives: a console program that listens
 ' on TCP (port 33333, or the port given as the first argument) and speaks its CSTA link.
 Module Program
     Sub Main(ByVal args() As String)

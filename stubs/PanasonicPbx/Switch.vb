@@ -1,5 +1,5 @@
 ' Stands in for the Panasonic PBX: its extensions, trunk lines, groups and calls, the call
-' control that 005_equPanasonic2 asks of it, and the events that follow, sent to the monitors of
+' control that equPanasonic2 asks of it, and the events that follow, sent to the monitors of
 ' the devices involved. One lock (Lock) guards the whole model.
 
 Public Class Extension

@@ -1,7 +1,7 @@
 ' Stand-in for the contacts-source plug-in addinAccess.dll (class addinAccess.Access), which reads
 ' the Contacts table of a Microsoft Access file. It reads the file through the Jet stand-in
-' (stubs/Jet). ImportContacts (001 frmMain) configures it and reads every contact through the
-' cache calls; UCDirectory (008 DirectoryHost) loads it for an ADDRESSBOOK row and searches it by
+' (stubs/Jet). ImportContacts (frmMain) configures it and reads every contact through the
+' cache calls; UCDirectory (DirectoryHost) loads it for an ADDRESSBOOK row and searches it by
 ' number. The configuration names the Access file in its Database value.
 Public Class Access
     Implements Interfaces.IDeviceContacts

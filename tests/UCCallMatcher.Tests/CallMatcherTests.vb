@@ -13,7 +13,7 @@ Public Class CallMatcherTests
     Public Sub RegistrationEndsAtNoLicence()
         Using F As New ServerFixture
             Dim c As Session = Matching(F)
-            F.Run(ServerFixture.Exe("006_UCCallMatcher", "UCCallMatcher.exe"), "-debug -server=127.0.0.1:" & F.Port)
+            F.Run(ServerFixture.Exe("UCCallMatcher", "UCCallMatcher.exe"), "-debug -server=127.0.0.1:" & F.Port)
             Assert.True(ServerFixture.WaitFor(Function() c.dbGet("SYSTEMPAGE", New dbFilter("Id", "MATCHING")).FirstEntity.Value("State") = "NOLICENSE"))
         End Using
     End Sub
@@ -23,7 +23,7 @@ Public Class CallMatcherTests
     Public Sub ServiceEndsOnTerm()
         Using F As New ServerFixture
             Dim c As Session = Matching(F)
-            Dim Matcher As Process = F.Run(ServerFixture.Exe("006_UCCallMatcher", "UCCallMatcher.exe"), "-server=127.0.0.1:" & F.Port, IO.Path.Combine(F.Folder, "matcher.lock"))
+            Dim Matcher As Process = F.Run(ServerFixture.Exe("UCCallMatcher", "UCCallMatcher.exe"), "-server=127.0.0.1:" & F.Port, IO.Path.Combine(F.Folder, "matcher.lock"))
             Assert.True(ServerFixture.WaitFor(Function() c.dbGet("SYSTEMPAGE", New dbFilter("Id", "MATCHING")).FirstEntity.Value("State") = "NOLICENSE"))
             Process.Start("kill", CStr(Matcher.Id)).WaitForExit()
             Assert.True(Matcher.WaitForExit(10000))

@@ -8,13 +8,13 @@ Public Class DirectoryFixture
 
     Public Sub New()
         Client.AutoConnectService("127.0.0.1:" & Port, "Tests", "SVC", "")
-        AddressBookId = Create("Contacts", Exe("008_UCDirectory", "addinAccess.dll"))
-        Run(Exe("008_UCDirectory", "UCDirectory.exe"), "-debug -Server=127.0.0.1 -Port=" & Port)
+        AddressBookId = Create("Contacts", Exe("UCDirectory", "addinAccess.dll"))
+        Run(Exe("UCDirectory", "UCDirectory.exe"), "-debug -Server=127.0.0.1 -Port=" & Port)
     End Sub
 
     ' An ADDRESSBOOK row for addinAccess.Access in the plug-in file given, on Contacts.mdb
     Public Function Create(ByVal sName As String, ByVal sPlugin As String) As String
-        Return Client.dbCreate("ADDRESSBOOK", New dbValues("Name=" & sName & ",ShortName=addinAccess.Access,Filename=" & sPlugin & ",Database=" & Exe("008_UCDirectory", "Contacts.mdb"))).Packet.Value("Id")
+        Return Client.dbCreate("ADDRESSBOOK", New dbValues("Name=" & sName & ",ShortName=addinAccess.Access,Filename=" & sPlugin & ",Database=" & Exe("UCDirectory", "Contacts.mdb"))).Packet.Value("Id")
     End Function
 
     Public Function State(ByVal sId As String) As String
@@ -58,7 +58,7 @@ Public Class DirectoryTests
     <Fact>
     Public Sub MissingPluginFileOrThrowingLoadGivesFailed()
         ' Added while UCDirectory runs, so it arrives through the monitor
-        Dim sId As String = F.Create("Missing", ServerFixture.Exe("008_UCDirectory", "missing.dll"))
+        Dim sId As String = F.Create("Missing", ServerFixture.Exe("UCDirectory", "missing.dll"))
         Assert.True(ServerFixture.WaitFor(Function() F.State(sId) = "FAILED"), "State " & F.State(sId))
         sId = F.Client.dbCreate("ADDRESSBOOK", New dbValues("Name=Throwing,ShortName=UCDirectory.Tests.ThrowingContacts,Filename=" & GetType(ThrowingContacts).Assembly.Location)).Packet.Value("Id")
         Assert.True(ServerFixture.WaitFor(Function() F.State(sId) = "FAILED"), "State " & F.State(sId))

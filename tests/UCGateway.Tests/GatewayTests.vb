@@ -88,7 +88,7 @@ Public Class GatewayTests
 
     <Fact>
     Public Sub StartedWithoutLicenceMarksOcsNoLicense()
-        Dim Gateway As Process = F.Run(ServerFixture.Exe("002_UCGateway", "UCGateway.exe"), "-debug -Server=127.0.0.1:" & F.Port)
+        Dim Gateway As Process = F.Run(ServerFixture.Exe("UCGateway", "UCGateway.exe"), "-debug -Server=127.0.0.1:" & F.Port)
         Assert.True(ServerFixture.WaitFor(Function() F.Admin.dbGet("SYSTEMPAGE", New dbFilter("Id", "OCS")).FirstEntity.Value("State") = "NOLICENSE"))
         Gateway.Kill()
     End Sub

@@ -49,7 +49,7 @@ Public Class ServerJobsTests
 	Public Sub SystemPasswordIsASetting()
 		Using oServer As New ServerProcess()
 			oServer.Stop()
-			oServer.Run(ServerFixture.Exe("009_UCServer", "UCServer.exe"), "-debug -Port=" & oServer.Port & " -DbInstance=" & IO.Path.Combine(oServer.Folder, "db2") & " -SystemPassword=Gr4nite")
+			oServer.Run(ServerFixture.Exe("UCServer", "UCServer.exe"), "-debug -Port=" & oServer.Port & " -DbInstance=" & IO.Path.Combine(oServer.Folder, "db2") & " -SystemPassword=Gr4nite")
 			ServerFixture.WaitFor(Function() Array.Exists(Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties().GetActiveTcpListeners(), Function(e) e.Port = oServer.Port + 8), 60)
 			Using c = oServer.Connect()
 				Assert.Equal(Common.EncodeHash("system:UnifiedCommunications:Gr4nite"), Entities(c.Request("<Packet><Command>Get</Command><Entity>User</Entity><RequestId>1</RequestId><Filter><ShortName>SYSTEM</ShortName></Filter><Fields><Password/></Fields></Packet>"))(0).Value("Password"))

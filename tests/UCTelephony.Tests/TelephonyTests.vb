@@ -12,7 +12,7 @@ Public Class TelephonyFixture
         For Each sExt As String In New String() {"201", "202"}
             Client.dbCreate("DEVICE", New dbValues("ClassType=DE,ShortName=" & sExt & ",Name=Ext " & sExt & ",EquipmentId=" & EquipmentId))
         Next
-        Run(Exe("007_UCTelephony", "UCTelephony.exe"), "-debug -server=127.0.0.1:" & Port & " -id=" & EquipmentId)
+        Run(Exe("UCTelephony", "UCTelephony.exe"), "-debug -server=127.0.0.1:" & Port & " -id=" & EquipmentId)
     End Sub
 
     Public Function Rows(ByVal sEntity As String, ByVal Filter As dbFilter) As List(Of dbPacket)

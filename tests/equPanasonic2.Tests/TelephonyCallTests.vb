@@ -14,7 +14,7 @@ Public Class TelephonyCallTests
             Dim sEquipment As String = Client.dbCreate("EQUIPMENT", New UCClient.dbValues("Name=Pana,ClassType=EP,PbxType=equPanasonic2,Ip=127.0.0.1:" & Pbx.Port)).Packet.Value("Id")
             Dim sCaller As String = Client.dbCreate("DEVICE", New UCClient.dbValues("ClassType=DE,ShortName=201,EquipmentId=" & sEquipment)).Packet.Value("Id")
             Client.dbCreate("DEVICE", New UCClient.dbValues("ClassType=DE,ShortName=202,EquipmentId=" & sEquipment))
-            F.Run(ServerFixture.Exe("007_UCTelephony", "UCTelephony.exe"), "-debug -server=127.0.0.1:" & F.Port & " -id=" & sEquipment)
+            F.Run(ServerFixture.Exe("UCTelephony", "UCTelephony.exe"), "-debug -server=127.0.0.1:" & F.Port & " -id=" & sEquipment)
 
             Dim Rows = Function(sEntity As String, sField As String, sValue As String)
                            Dim l As New List(Of UCClient.dbPacket)
@@ -54,7 +54,7 @@ Public Class TelephonyCallTests
             Dim Client As New UCClient.Session
             Client.AutoConnectService("127.0.0.1:" & F.Port, "Tests", "SVC", "")
             Dim sEquipment As String = Client.dbCreate("EQUIPMENT", New UCClient.dbValues("Name=Pana,ClassType=EP,PbxType=equPanasonic2,Ip=127.0.0.1:" & Pbx.Port)).Packet.Value("Id")
-            F.Run(ServerFixture.Exe("007_UCTelephony", "UCTelephony.exe"), "-debug -server=127.0.0.1:" & F.Port & " -id=" & sEquipment)
+            F.Run(ServerFixture.Exe("UCTelephony", "UCTelephony.exe"), "-debug -server=127.0.0.1:" & F.Port & " -id=" & sEquipment)
             Assert.True(ServerFixture.WaitFor(Function() Links().Count = 1, 40))
             Dim oFirst As PanasonicPbx.Link = Links()(0)
             ' UCTelephony loses the server and logs in again: its old driver's link is closed and
