@@ -235,9 +235,7 @@ Public Class frmOld
     Function GetVar(ByVal rd As String, ByVal Var As Object, Optional ByRef DefOrName As String = "") As String
 
 
-        Dim s As String
         Dim StrVal As String
-        Dim pend As Integer
         Dim holder As String = ""
         Dim pos As Long
         Dim length As Long
