@@ -325,13 +325,13 @@ Public Class frmOld
 
             cseq = Mid(rd, pos + Len(StrVal) + 2, 10)
 
-            length = CDbl(Val(cseq))
+            length = Val(cseq)
 
             If length <> 0 Then
                 value = "S"
             Else
                 value = Mid(cseq, 1, 1)
-                length = CDbl(Val(Mid(cseq, 2)))
+                length = Val(Mid(cseq, 2))
 
             End If
 
