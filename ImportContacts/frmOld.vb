@@ -2,7 +2,6 @@ Option Strict Off
 Option Explicit On
 Public Class frmOld
     Public Delegate Sub Delegate_UpdateDisplay(ByVal state As Object) 'Delegate used for UpdateDisplay
-    Const vbError As VariantType = VariantType.Error 'the VB6 constant GetVar tests against
 
 	Dim dlg As New OpenFileDialog
     Dim dbConn As New System.Data.OleDb.OleDbConnection
@@ -358,7 +357,7 @@ Public Class frmOld
                 cseq = Mid(rd, pos + Len(StrVal) + 2)
                 holder = Mid(cseq, 1, InStr(cseq & "}", "}") - 1)
             ElseIf VarType(Var) <> vbInteger Then
-                If VarType(DefOrName) <> vbError Then holder = DefOrName
+                If VarType(DefOrName) <> VariantType.Error Then holder = DefOrName
 
             End If
 
