@@ -61,14 +61,14 @@ Public Class frmOld
 
             i = 1
             Do
-                sValue = ""
-                sName = GetVar(sOptions, i, sValue)
+                sName = ""
+                sValue = GetVar(sOptions, i, sName)
 
-                If Len(sValue) = 0 Then Exit Do
+                If Len(sName) = 0 Then Exit Do
 
-                sValue = NewName(sValue, sName)
+                sName = NewName(sName, sValue)
 
-                If Len(sName) > 0 Then Entity.Value(sValue) = sName
+                If Len(sValue) > 0 Then Entity.Value(sName) = sValue
 
                 i = i + 1
             Loop While i <= 50
