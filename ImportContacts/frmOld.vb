@@ -90,10 +90,7 @@ Public Class frmOld
 
             End If
 
-            If Len(Entity("DisplayName")) = 0 Then
-                sName = sName
-
-            Else
+            If Len(Entity("DisplayName")) > 0 Then
                 Entity.Value("CompanyName") = ""
                 Entity.Value("ContactName") = ""
                 Entity.Value("Company") = sName
