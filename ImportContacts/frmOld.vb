@@ -45,6 +45,7 @@ Public Class frmOld
         Dim bExists As Boolean
         Dim Result As UCClient.dbResult
 
+        Dim sContact As String
         Dim sCompany As String = ""
 
         dbConn.Open()
@@ -73,28 +74,28 @@ Public Class frmOld
                 i = i + 1
             Loop While i <= 50
 
-            sOptions = Trim(Entity("ContactName", Entity("Contact")))
-            sName = Trim(Entity("CompanyName", Entity("Company")))
+            sContact = Trim(Entity("ContactName", Entity("Contact")))
+            sCompany = Trim(Entity("CompanyName", Entity("Company")))
 
-            If UCase(sOptions) = "(UNKNOWN)" Then sOptions = ""
-            If UCase(sName) = "(UNKNOWN)" Then sName = ""
+            If UCase(sContact) = "(UNKNOWN)" Then sContact = ""
+            If UCase(sCompany) = "(UNKNOWN)" Then sCompany = ""
 
-            If Len(sOptions) > 0 And Len(sName) > 0 Then
-                Entity.Value("DisplayName") = sOptions & ", " & sName
+            If Len(sContact) > 0 And Len(sCompany) > 0 Then
+                Entity.Value("DisplayName") = sContact & ", " & sCompany
 
-            ElseIf Len(sOptions) > 0 Then
-                Entity.Value("DisplayName") = sOptions
+            ElseIf Len(sContact) > 0 Then
+                Entity.Value("DisplayName") = sContact
 
-            ElseIf Len(sName) > 0 Then
-                Entity.Value("DisplayName") = sName
+            ElseIf Len(sCompany) > 0 Then
+                Entity.Value("DisplayName") = sCompany
 
             End If
 
             If Len(Entity("DisplayName")) > 0 Then
                 Entity.Value("CompanyName") = ""
                 Entity.Value("ContactName") = ""
-                Entity.Value("Company") = sName
-                Entity.Value("Contact") = sOptions
+                Entity.Value("Company") = sCompany
+                Entity.Value("Contact") = sContact
 
                 bSuccess = False
 
