@@ -62,9 +62,9 @@ HandleError:
     Private Sub btnConfigure_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnConfigure.Click
         On Error GoTo HandleError
 
-        Dim cem As dbPacket = cmbPlugin.SelectedItem()
+        Dim xPlugin As dbPacket = cmbPlugin.SelectedItem()
 
-        m_Plugin = CreateNetObjectFrom(cem.Value("Filename", Nothing), cem.Value("Name", Nothing))
+        m_Plugin = CreateNetObjectFrom(xPlugin.Value("Filename", Nothing), xPlugin.Value("Name", Nothing))
 
         If m_Plugin Is Nothing Then
             SetStatus("Could not load: " & cmbPlugin.Text)
