@@ -308,7 +308,6 @@ HandleError:
             Me.Invoke(New Delegate_UpdateDisplay(AddressOf UpdateDisplay), state)
         Else
             Dim res As dbPacket = state
-            Dim Success As Boolean = res.Value("RESULT", Nothing) = "SUCCESS"
             Dim grdRows As DataGridView = Nothing
 
             If res.Value("command", Nothing) = "END" Then
