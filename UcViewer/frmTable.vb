@@ -108,13 +108,13 @@ PROC_ERR:
         Const PROC_NAME As String = "frmTable.MonitorEvent"
         On Error GoTo PROC_ERR
 
-        Dim xPacket2 As dbPacket
+        Dim xValues As dbPacket
 
         Dim sId As String = xPacket.Value("Id")
         Dim iRow As Integer
         Dim iCol As Integer
 
-        xPacket2 = xPacket.SubPacket("Values")
+        xValues = xPacket.SubPacket("Values")
 
         ' Monitor events can arrive off the UI thread; the call is posted back to the UI thread
         ' and this pass returns without waiting.
@@ -127,7 +127,7 @@ PROC_ERR:
             Case "INITIAL", "ADD"
                 iRow = Grid.Rows.Add
                 Grid.Rows(iRow).Tag = sId
-                GridUpdateRow(iRow, xPacket2, IIf(sEvent = "ADD", Color.FromArgb(255, 0, 255, 0), Color.White))
+                GridUpdateRow(iRow, xValues, IIf(sEvent = "ADD", Color.FromArgb(255, 0, 255, 0), Color.White))
                 Grid.Rows(iRow).HeaderCell.Tag = DelayColor
             Case "UPDATE", "REMOVE"
 
@@ -144,7 +144,7 @@ PROC_ERR:
                             ' every matching row.
                             Exit For
                         Else
-                            GridUpdateRow(iRow, xPacket2, Color.Yellow)
+                            GridUpdateRow(iRow, xValues, Color.Yellow)
                         End If
                     End If
                 Next
@@ -336,7 +336,7 @@ PROC_ERR:
 
         Dim iColumn As Integer
         Dim sValue As String
-        Dim xPacket2 As dbPacket
+        Dim xField As dbPacket
 
         ' The fields Init left out or split into sub-columns are listed too, so none comes back.
         Dim sList As String = ",Settings,CallerContactId,CalledContactId,ContactId,"
@@ -345,10 +345,10 @@ PROC_ERR:
         For iColumn = 0 To Grid.ColumnCount - 1
             sList = sList & Grid.Columns(iColumn).HeaderText & ","
 
-            xPacket2 = xPacket.SubPacket(Grid.Columns(iColumn).HeaderText)
+            xField = xPacket.SubPacket(Grid.Columns(iColumn).HeaderText)
             ' A value with sub-values is shown as its DebugOutput text rather than a single
             ' string.
-            sValue = IIf(xPacket2.Count > 0, xPacket2.DebugOutput(""), xPacket2.ToString)
+            sValue = IIf(xField.Count > 0, xField.DebugOutput(""), xField.ToString)
             ' Yellow marks changes only, so unchanged cells keep their colour; any other colour
             ' rewrites every cell, as for new rows.
             If (Grid.Rows(iRow).Cells(iColumn).Value <> sValue) Or (ChgClr <> Color.Yellow) Then
