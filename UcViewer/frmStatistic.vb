@@ -39,7 +39,7 @@ Public Class frmStatistic
             For Each xPacketCol In xPacket.SubPackets
                 ' The SETTINGS entry of the schema is never shown as a column.
                 If UCase(xPacketCol.InnerText) <> "SETTINGS" Then
-                    Grid.Columns.Add(xPacketCol.InnerText.ToString, xPacketCol.InnerText.ToString)
+                    Grid.Columns.Add(xPacketCol.InnerText, xPacketCol.InnerText)
                 End If
             Next
         End If

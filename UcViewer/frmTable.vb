@@ -57,7 +57,7 @@ Public Class frmTable
                                 Grid.Columns.Add(sName & "\Name", sName & "\Name")
                                 Grid.Columns.Add(sName & "\DisplayName", sName & "\DisplayName")
                             Case Else
-                                Grid.Columns.Add(xPacket.InnerText.ToString, xPacket.InnerText.ToString)
+                                Grid.Columns.Add(xPacket.InnerText, xPacket.InnerText)
                         End Select
                     Next
                 End If
