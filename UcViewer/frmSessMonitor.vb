@@ -46,10 +46,10 @@ lxErrHand:
         Resume Next
 lxEndHand:
 
-        Dim f As SessionConfig = New SessionConfig
-        ' With no session id given, monitoring starts only if f.Init(Me) returns True.
+        Dim fConfig As SessionConfig = New SessionConfig
+        ' With no session id given, monitoring starts only if fConfig.Init(Me) returns True.
         If Len(SessionId) = 0 Then
-            If f.Init(Me) Then Init()
+            If fConfig.Init(Me) Then Init()
         Else
             Init()
         End If

@@ -164,14 +164,14 @@ PROC_ERR:
         Const PROC_NAME As String = "frmTable.Load"
         On Error GoTo PROC_ERR
 
-        Dim lpConfig As New WindowConfig
+        Dim fConfig As New WindowConfig
 
         If Len(Table) = 0 Then
             Table = "Device"
 
             ' With no table set, "Device" is used and Init runs only when WindowConfig.Init
             ' returns True.
-            If lpConfig.Init(Me) Then Init()
+            If fConfig.Init(Me) Then Init()
             GoTo PROC_EXIT
         End If
 
