@@ -2,7 +2,6 @@ Option Strict Off
 Option Explicit On
 Public Class frmOld
     Public Delegate Sub Delegate_UpdateDisplay(ByVal state As Object) 'Delegate used for UpdateDisplay
-    Const vbError As VariantType = VariantType.Error 'the VB6 constant GetVar tests against
 
 	Dim dlg As New OpenFileDialog
     Dim dbConn As New System.Data.OleDb.OleDbConnection
@@ -46,6 +45,7 @@ Public Class frmOld
         Dim bExists As Boolean
         Dim Result As UCClient.dbResult
 
+        Dim sContact As String
         Dim sCompany As String = ""
 
         dbConn.Open()
@@ -62,43 +62,40 @@ Public Class frmOld
 
             i = 1
             Do
-                sValue = ""
-                sName = GetVar(sOptions, i, sValue)
+                sName = ""
+                sValue = GetVar(sOptions, i, sName)
 
-                If Len(sValue) = 0 Then Exit Do
+                If Len(sName) = 0 Then Exit Do
 
-                sValue = NewName(sValue, sName)
+                sName = NewName(sName, sValue)
 
-                If Len(sName) > 0 Then Entity.Value(sValue) = sName
+                If Len(sValue) > 0 Then Entity.Value(sName) = sValue
 
                 i = i + 1
             Loop While i <= 50
 
-            sOptions = Trim(Entity("ContactName", Entity("Contact")))
-            sName = Trim(Entity("CompanyName", Entity("Company")))
+            sContact = Trim(Entity("ContactName", Entity("Contact")))
+            sCompany = Trim(Entity("CompanyName", Entity("Company")))
 
-            If UCase(sOptions) = "(UNKNOWN)" Then sOptions = ""
-            If UCase(sName) = "(UNKNOWN)" Then sName = ""
+            If UCase(sContact) = "(UNKNOWN)" Then sContact = ""
+            If UCase(sCompany) = "(UNKNOWN)" Then sCompany = ""
 
-            If Len(sOptions) > 0 And Len(sName) > 0 Then
-                Entity.Value("DisplayName") = sOptions & ", " & sName
+            If Len(sContact) > 0 And Len(sCompany) > 0 Then
+                Entity.Value("DisplayName") = sContact & ", " & sCompany
 
-            ElseIf Len(sOptions) > 0 Then
-                Entity.Value("DisplayName") = sOptions
+            ElseIf Len(sContact) > 0 Then
+                Entity.Value("DisplayName") = sContact
 
-            ElseIf Len(sName) > 0 Then
-                Entity.Value("DisplayName") = sName
+            ElseIf Len(sCompany) > 0 Then
+                Entity.Value("DisplayName") = sCompany
 
             End If
 
-            If Len(Entity("DisplayName")) = 0 Then
-                sName = sName
-
-            Else
+            If Len(Entity("DisplayName")) > 0 Then
                 Entity.Value("CompanyName") = ""
                 Entity.Value("ContactName") = ""
-                Entity.Value("Company") = sName
-                Entity.Value("Contact") = sOptions
+                Entity.Value("Company") = sCompany
+                Entity.Value("Contact") = sContact
 
                 bSuccess = False
 
@@ -235,9 +232,7 @@ Public Class frmOld
     Function GetVar(ByVal rd As String, ByVal Var As Object, Optional ByRef DefOrName As String = "") As String
 
 
-        Dim s As String
         Dim StrVal As String
-        Dim pend As Integer
         Dim holder As String = ""
         Dim pos As Long
         Dim length As Long
@@ -327,13 +322,13 @@ Public Class frmOld
 
             cseq = Mid(rd, pos + Len(StrVal) + 2, 10)
 
-            length = CDbl(Val(cseq))
+            length = Val(cseq)
 
             If length <> 0 Then
                 value = "S"
             Else
                 value = Mid(cseq, 1, 1)
-                length = CDbl(Val(Mid(cseq, 2)))
+                length = Val(Mid(cseq, 2))
 
             End If
 
@@ -360,7 +355,7 @@ Public Class frmOld
                 cseq = Mid(rd, pos + Len(StrVal) + 2)
                 holder = Mid(cseq, 1, InStr(cseq & "}", "}") - 1)
             ElseIf VarType(Var) <> vbInteger Then
-                If VarType(DefOrName) <> vbError Then holder = DefOrName
+                If VarType(DefOrName) <> VariantType.Error Then holder = DefOrName
 
             End If
 
