@@ -208,7 +208,7 @@ eh:
     Private Sub ep_StateChanged(ByVal sender As System.Object, ByVal e As Microsoft.Rtc.Signaling.EndpointStateChangedEventArgs) _
     Handles epTcp.StateChanged, epTls.StateChanged
 
-        Dim lPath As String
+        Dim sState As String
 
         On Error GoTo eh
 
@@ -216,12 +216,12 @@ eh:
         If gConfig Is Nothing Then Exit Sub
 
 110:    If e.State = EndpointState.Running Then
-120:        lPath = "RUNNING"
+120:        sState = "RUNNING"
 125:        SendText("Listening for connections")
 130:    ElseIf e.State = EndpointState.Starting Then
-140:        lPath = "STARTING"
+140:        sState = "STARTING"
 150:    ElseIf e.State = EndpointState.Failed Then
-160:        lPath = "FAILED"
+160:        sState = "FAILED"
 170:    ElseIf e.State = EndpointState.Stopped Then
 180:        Exit Sub
 190:    Else
@@ -230,7 +230,7 @@ eh:
 
 220:    scSession.dbSet("SYSTEMPAGE", _
             New dbFilter("Id", "OCS"), _
-            New dbValues("State=" & lPath))
+            New dbValues("State=" & sState))
 
 999:    Exit Sub
 eh:
