@@ -190,13 +190,13 @@ eh:
 
     Public Sub ParticipateCallback(ByVal ar As IAsyncResult)
         Dim mySes As SignalingSession
-        Dim sdPot As SipMessageData
+        Dim sdResponse As SipMessageData
 
         On Error GoTo eh
 
 100:    mySes = ar.AsyncState
-110:    sdPot = Nothing
-120:    sdPot = mySes.EndParticipate(ar)
+110:    sdResponse = Nothing
+120:    sdResponse = mySes.EndParticipate(ar)
 
 999:    Exit Sub
 eh:
