@@ -212,7 +212,7 @@ eh:
 
         On Error GoTo eh
 
-100:    ListAdd("EndPoint.StateChanged: " & CStr(e.State.ToString()), Nothing)
+100:    ListAdd("EndPoint.StateChanged: " & e.State.ToString(), Nothing)
         If gConfig Is Nothing Then Exit Sub
 
 110:    If e.State = EndpointState.Running Then
