@@ -212,13 +212,13 @@ L1:
     Return n
 
   End Function
-  Public Function Occur(ByVal sString1 As String, ByVal sString2 As String) As Integer
+  Public Function Occur(ByVal sText As String, ByVal sPattern As String) As Integer
 
     On Error GoTo L0 : GoTo L1
 L0: DealError(Err.Description & "  @  Common.Occur") : Resume Next
 L1:
 
-    Return System.Text.RegularExpressions.Regex.Matches(sString1, sString2).Count
+    Return System.Text.RegularExpressions.Regex.Matches(sText, sPattern).Count
 
   End Function
   Public Function FileEnd(ByVal FName As String) As String
