@@ -536,19 +536,19 @@ L1:
       dActual = CDate(dDate)
     End If
 
-    If CDate(dActual.Date) = CDate(Date.Today) Then
+    If dActual.Date = Date.Today Then
       If bDateOnly Then
         Return "Today"
       Else
         Return Format(dActual, "t")
       End If
-    ElseIf CDate(dActual.Date) = DateAdd(DateInterval.Day, -1, Date.Today) Then
+    ElseIf dActual.Date = DateAdd(DateInterval.Day, -1, Date.Today) Then
       Return "Yesterday"
-    ElseIf CDate(dActual.Date) = DateAdd(DateInterval.Day, 1, Date.Today) Then
+    ElseIf dActual.Date = DateAdd(DateInterval.Day, 1, Date.Today) Then
       Return "Tomorrow"
-    ElseIf CDate(dActual.Date) <= DateAdd(DateInterval.Day, -2, Date.Today) And CDate(dActual.Date) >= DateAdd(DateInterval.Day, -7, Date.Today) Then
+    ElseIf dActual.Date <= DateAdd(DateInterval.Day, -2, Date.Today) And dActual.Date >= DateAdd(DateInterval.Day, -7, Date.Today) Then
       Return Choose(Weekday(dActual, vbSunday), "Sunday", "Monday", "Tuesday", "Wednesday", "Thursday", "Friday", "Saturday")
-    ElseIf CDate(dActual) >= DateAdd(DateInterval.Day, 2, Date.Today) And CDate(dActual) <= DateAdd(DateInterval.Day, 7, Date.Today) Then
+    ElseIf dActual >= DateAdd(DateInterval.Day, 2, Date.Today) And dActual <= DateAdd(DateInterval.Day, 7, Date.Today) Then
       Return Choose(Weekday(dActual, vbSunday), "Sunday", "Monday", "Tuesday", "Wednesday", "Thursday", "Friday", "Saturday")
     Else
       Return Format(dActual, "d")
