@@ -715,7 +715,6 @@ L1:
     Dim inZipStream As IO.Compression.GZipStream
     Dim zipStream As IO.FileStream
     Dim s As String
-    Dim tmpStr As New Xml.XmlDocument
     zipStream = New IO.FileStream(sFilename, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
     inZipStream = New IO.Compression.GZipStream(zipStream, IO.Compression.CompressionMode.Decompress, False)
 
