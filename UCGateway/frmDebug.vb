@@ -19,8 +19,8 @@ L0:     DealError(Err.Description & "  @  Sip.Timer3_Tick") : Resume Next
 L1:     Dim s As String = xDeviceContext.DebugOutput("")
         lstSessions.Items.Clear()
         For Each sx As String In s.Split(","c)
-            ' Each comma-separated entry is trimmed and loses its first three characters, e.g. "
-            ' 12 abc" shows as "abc".
+            ' Each comma-separated entry is trimmed and loses its first three characters, e.g.
+            ' " 12 abc" shows as "abc".
             lstSessions.Items.Add(Mid(Trim(sx), 4))
         Next
     End Sub
