@@ -212,13 +212,13 @@ L1:
     Return n
 
   End Function
-  Public Function Occur(ByVal sString1 As String, ByVal sString2 As String) As Integer
+  Public Function Occur(ByVal sText As String, ByVal sPattern As String) As Integer
 
     On Error GoTo L0 : GoTo L1
 L0: DealError(Err.Description & "  @  Common.Occur") : Resume Next
 L1:
 
-    Return System.Text.RegularExpressions.Regex.Matches(sString1, sString2).Count
+    Return System.Text.RegularExpressions.Regex.Matches(sText, sPattern).Count
 
   End Function
   Public Function FileEnd(ByVal FName As String) As String
@@ -536,19 +536,19 @@ L1:
       dActual = CDate(dDate)
     End If
 
-    If CDate(dActual.Date) = CDate(Date.Today) Then
+    If dActual.Date = Date.Today Then
       If bDateOnly Then
         Return "Today"
       Else
         Return Format(dActual, "t")
       End If
-    ElseIf CDate(dActual.Date) = DateAdd(DateInterval.Day, -1, Date.Today) Then
+    ElseIf dActual.Date = DateAdd(DateInterval.Day, -1, Date.Today) Then
       Return "Yesterday"
-    ElseIf CDate(dActual.Date) = DateAdd(DateInterval.Day, 1, Date.Today) Then
+    ElseIf dActual.Date = DateAdd(DateInterval.Day, 1, Date.Today) Then
       Return "Tomorrow"
-    ElseIf CDate(dActual.Date) <= DateAdd(DateInterval.Day, -2, Date.Today) And CDate(dActual.Date) >= DateAdd(DateInterval.Day, -7, Date.Today) Then
+    ElseIf dActual.Date <= DateAdd(DateInterval.Day, -2, Date.Today) And dActual.Date >= DateAdd(DateInterval.Day, -7, Date.Today) Then
       Return Choose(Weekday(dActual, vbSunday), "Sunday", "Monday", "Tuesday", "Wednesday", "Thursday", "Friday", "Saturday")
-    ElseIf CDate(dActual) >= DateAdd(DateInterval.Day, 2, Date.Today) And CDate(dActual) <= DateAdd(DateInterval.Day, 7, Date.Today) Then
+    ElseIf dActual >= DateAdd(DateInterval.Day, 2, Date.Today) And dActual <= DateAdd(DateInterval.Day, 7, Date.Today) Then
       Return Choose(Weekday(dActual, vbSunday), "Sunday", "Monday", "Tuesday", "Wednesday", "Thursday", "Friday", "Saturday")
     Else
       Return Format(dActual, "d")
@@ -715,7 +715,6 @@ L1:
     Dim inZipStream As IO.Compression.GZipStream
     Dim zipStream As IO.FileStream
     Dim s As String
-    Dim tmpStr As New Xml.XmlDocument
     zipStream = New IO.FileStream(sFilename, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
     inZipStream = New IO.Compression.GZipStream(zipStream, IO.Compression.CompressionMode.Decompress, False)
 
