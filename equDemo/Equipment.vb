@@ -753,7 +753,7 @@ ErrorHandler:
         sConn = Packet.Value("Connection")
         sConsult = Packet.Value("Consultation")
 
-        Dim sRsp As String = UCase(Packet.Value("Command"))
+        Dim sCommand As String = UCase(Packet.Value("Command"))
 
 
         Dim sDest As String
@@ -776,7 +776,7 @@ ErrorHandler:
 
         ' MAKECALL, PICKUP and RESET need no existing connection. Every other command must
         ' name one. An empty command also skips the lookup and falls to COMMANDNOTSUPPORTED.
-        If InStr(",MAKECALL,PICKUP,RESET", sRsp, CompareMethod.Text) = 0 Then
+        If InStr(",MAKECALL,PICKUP,RESET", sCommand, CompareMethod.Text) = 0 Then
 
             If Len(sConn) = 0 Then Return New dbResult("FAILURE", "MISSINGPARAMETER")
             For Each oConnx As Connection In Connections
@@ -793,7 +793,7 @@ ErrorHandler:
         End If
 
         ' Select command
-        Select Case sRsp
+        Select Case sCommand
 
             Case "RESET"
                 ConnectionEvent(sDevice, "*", "CLEARED", Nothing)
