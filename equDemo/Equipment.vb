@@ -1031,7 +1031,7 @@ ErrorHandler:
     Sub Timer_Tick(ByVal state As Object)
         On Error GoTo ErrorHandler
 
-        Static X As Short
+        Static iBusy As Short
 
         Dim i As Integer
         Dim sDev As String = ""
@@ -1039,8 +1039,8 @@ ErrorHandler:
 
         ' Skips a tick while an earlier one is still running. Resume Next in the handler still
         ' reaches the reset at the end after an error.
-        If X <> 0 Then Exit Sub
-        X = -1
+        If iBusy <> 0 Then Exit Sub
+        iBusy = -1
 
         If m_Auto Then
             ' The chance per one-second tick is 0.001 × m_Step × the count Occur gives for
@@ -1106,7 +1106,7 @@ ErrorHandler:
             ConnectionCommand(Packet)
         End If
 
-        X = 0
+        iBusy = 0
         Exit Sub
 ErrorHandler:
         DealError(Err.Description + " @ Timer_Tick")
