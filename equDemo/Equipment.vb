@@ -525,8 +525,6 @@ ErrorHandler:
     Public Function Disconnect() As dbResult Implements Interfaces.IEquipment.Disconnect
         On Error GoTo ErrorHandler
 
-        Dim Vars As New dbPacket
-
         PostEquipmentInformation("Disconnected")
         PostEquipmentState("DISCONNECTED")
 
