@@ -161,18 +161,18 @@ PROC_ERR:
         On Error GoTo PROC_ERR
 
         Dim lPort As Integer
-        Dim sExcluId As String
+        Dim sArg As String
         Dim lTimer As Integer
 
         ' Load Registry Settings
         LoadSettings("")
 
         ' Load Command Line Arguments
-        For Each sExcluId In My.Application.CommandLineArgs
+        For Each sArg In My.Application.CommandLineArgs
             ' Each argument of the form -key=value overrides a machine setting. Every "-" is
             ' removed from the key. Example: "-Port=21060" sets Port to "21060". An argument with
             ' no "=" ("-debug") sets key "debug" to "".
-            xMachineSettings.Value(Replace(Left(sExcluId, InStr(sExcluId & "=", "=") - 1), "-", "")) = Mid(sExcluId, InStr(sExcluId & "=", "=") + 1)
+            xMachineSettings.Value(Replace(Left(sArg, InStr(sArg & "=", "=") - 1), "-", "")) = Mid(sArg, InStr(sArg & "=", "=") + 1)
         Next
 
         ' Start working directory
