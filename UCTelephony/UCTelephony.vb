@@ -368,8 +368,8 @@ PROC_ERR:
         Dim Equipment As EquipmentHost = Nothing
         Dim Row As Entity
         Dim con As Connection
-        Dim con1 As Connection
-        Dim con2 As Connection
+        Dim oConn As Connection
+        Dim oConsult As Connection
         Dim xPacket2 As dbPacket
         Dim xResult As dbResult = Nothing
         Dim sDeviceId As String = ""
@@ -551,8 +551,8 @@ PROC_ERR:
 
             Case "CONNECTION"
                 con = Nothing
-                con1 = Nothing
-                con2 = Nothing
+                oConn = Nothing
+                oConsult = Nothing
                 sDeviceId = xPacket.Value("Id")
                 sConsultId = xPacket.Value("ConsultId")
                 ' A 38-character id is taken as a braced GUID and reduced to the 36 lowercase
@@ -563,29 +563,29 @@ PROC_ERR:
 
                 ' Find Channel
                 SyncLock Connections_Lock
-                    For Each row2 As Connection In Connections.Values
-                        If row2.Id = sDeviceId Then con1 = row2
-                        If Len(sConsultId) > 0 And row2.Id = sConsultId Then con2 = row2
+                    For Each oItem As Connection In Connections.Values
+                        If oItem.Id = sDeviceId Then oConn = oItem
+                        If Len(sConsultId) > 0 And oItem.Id = sConsultId Then oConsult = oItem
                     Next
                 End SyncLock
 
                 ' Check for No Parameters
-                If con1 Is Nothing Then
+                If oConn Is Nothing Then
                     Return New dbResult("FAILURE", "NOENTITY")
                 Else
                     ' Each connection carries its switch's id; if that switch has been removed,
                     ' the command cannot be sent.
-                    If Equipments.TryGetValue(con1.Value("EquipmentId"), Equipment) = False Then
+                    If Equipments.TryGetValue(oConn.Value("EquipmentId"), Equipment) = False Then
                         Return New dbResult("FAILURE", "NOTAVAILABLE")
                     End If
 
                 End If
 
                 xPacket2.Value("Command") = xPacket.Value("Command")
-                xPacket2.Value("Device") = con1.Value("Device")
-                xPacket2.Value("Connection") = con1.Value("Connection")
-                If con2 IsNot Nothing Then
-                    xPacket2.Value("Consultation") = con2.Value("Connection")
+                xPacket2.Value("Device") = oConn.Value("Device")
+                xPacket2.Value("Connection") = oConn.Value("Connection")
+                If oConsult IsNot Nothing Then
+                    xPacket2.Value("Consultation") = oConsult.Value("Connection")
                 End If
                 sDest = CStr(xPacket.Value("Destination"))
                 xPacket2.Value("Destination") = ExternalNo(sDest, Equipment)
@@ -594,7 +594,7 @@ PROC_ERR:
                 If Len(xPacket.Value("NewConnectionId")) > 0 Then
                     Row = Nothing
                     For Each eq As EquipmentHost In Equipments.Values
-                        Row = eq.Devices.Item(con1.Value("DeviceId"))
+                        Row = eq.Devices.Item(oConn.Value("DeviceId"))
                         If Row IsNot Nothing Then
                             Row.Value("_NextConnectionId") = xPacket.Value("NewConnectionId")
                             Row.Value("_NextCallId") = xPacket.Value("NewCallId")
