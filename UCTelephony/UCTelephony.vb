@@ -373,6 +373,7 @@ PROC_ERR:
         Dim xPacket2 As dbPacket
         Dim xResult As dbResult = Nothing
         Dim sDeviceId As String = ""
+        Dim sConnId As String = ""
         Dim sConsultId As String = ""
         Dim sDest As String = ""
         Dim sDestName As String = ""
@@ -553,18 +554,18 @@ PROC_ERR:
                 con = Nothing
                 oConn = Nothing
                 oConsult = Nothing
-                sDeviceId = xPacket.Value("Id")
+                sConnId = xPacket.Value("Id")
                 sConsultId = xPacket.Value("ConsultId")
                 ' A 38-character id is taken as a braced GUID and reduced to the 36 lowercase
                 ' characters inside the braces, the form the connection ids are compared in.
                 ' Example: "{AB...}" becomes "ab...".
-                If Len(sDeviceId) = 38 Then sDeviceId = LCase(Mid(sDeviceId, 2, 36))
+                If Len(sConnId) = 38 Then sConnId = LCase(Mid(sConnId, 2, 36))
                 If Len(sConsultId) = 38 Then sConsultId = LCase(Mid(sConsultId, 2, 36))
 
                 ' Find Channel
                 SyncLock Connections_Lock
                     For Each oItem As Connection In Connections.Values
-                        If oItem.Id = sDeviceId Then oConn = oItem
+                        If oItem.Id = sConnId Then oConn = oItem
                         If Len(sConsultId) > 0 And oItem.Id = sConsultId Then oConsult = oItem
                     Next
                 End SyncLock
