@@ -12,10 +12,10 @@ Public Class frmDebug
                 ' Values follow grid column order; the three empty strings fill the ForwardState,
                 ' Dnd/VmState and AgentState columns for the equipment row.
                 grdDevices.Rows.Add("Equipment", eq.Config.Id, eq.Config.Value("ClassType"), eq.Config.Value("PbxType"), eq.Config.Value("Name"), eq.Config.Value("State"), "", "", "", eq.Config.DebugOutput)
-                Dim cds As UCClient.dbPacket = eq.Devices.Packet.Clone
+                Dim xDevices As UCClient.dbPacket = eq.Devices.Packet.Clone
                 ' When Clone returns Nothing, the equipment row still shows, with no device rows.
-                If cds IsNot Nothing Then
-                    For Each d As dbPacket In cds.SubPackets
+                If xDevices IsNot Nothing Then
+                    For Each d As dbPacket In xDevices.SubPackets
                         grdDevices.Rows.Add("", d.Id, d.Value("ClassType"), d.Value("ShortName"), d.Value("Name"), d.Value("State"), d.Value("ForwardState"), d.Value("DndState") & "/" & d.Value("MessageState"), d.Value("AgentState"), d.DebugOutput)
                     Next
                 End If
