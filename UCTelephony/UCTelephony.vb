@@ -161,18 +161,18 @@ PROC_ERR:
         On Error GoTo PROC_ERR
 
         Dim lPort As Integer
-        Dim sExcluId As String
+        Dim sArg As String
         Dim lTimer As Integer
 
         ' Load Registry Settings
         LoadSettings("")
 
         ' Load Command Line Arguments
-        For Each sExcluId In My.Application.CommandLineArgs
+        For Each sArg In My.Application.CommandLineArgs
             ' Each argument of the form -key=value overrides a machine setting. Every "-" is
             ' removed from the key. Example: "-Port=21060" sets Port to "21060". An argument with
             ' no "=" ("-debug") sets key "debug" to "".
-            xMachineSettings.Value(Replace(Left(sExcluId, InStr(sExcluId & "=", "=") - 1), "-", "")) = Mid(sExcluId, InStr(sExcluId & "=", "=") + 1)
+            xMachineSettings.Value(Replace(Left(sArg, InStr(sArg & "=", "=") - 1), "-", "")) = Mid(sArg, InStr(sArg & "=", "=") + 1)
         Next
 
         ' Start working directory
@@ -368,11 +368,12 @@ PROC_ERR:
         Dim Equipment As EquipmentHost = Nothing
         Dim Row As Entity
         Dim con As Connection
-        Dim con1 As Connection
-        Dim con2 As Connection
+        Dim oConn As Connection
+        Dim oConsult As Connection
         Dim xPacket2 As dbPacket
         Dim xResult As dbResult = Nothing
         Dim sDeviceId As String = ""
+        Dim sConnId As String = ""
         Dim sConsultId As String = ""
         Dim sDest As String = ""
         Dim sDestName As String = ""
@@ -551,41 +552,41 @@ PROC_ERR:
 
             Case "CONNECTION"
                 con = Nothing
-                con1 = Nothing
-                con2 = Nothing
-                sDeviceId = xPacket.Value("Id")
+                oConn = Nothing
+                oConsult = Nothing
+                sConnId = xPacket.Value("Id")
                 sConsultId = xPacket.Value("ConsultId")
                 ' A 38-character id is taken as a braced GUID and reduced to the 36 lowercase
                 ' characters inside the braces, the form the connection ids are compared in.
                 ' Example: "{AB...}" becomes "ab...".
-                If Len(sDeviceId) = 38 Then sDeviceId = LCase(Mid(sDeviceId, 2, 36))
+                If Len(sConnId) = 38 Then sConnId = LCase(Mid(sConnId, 2, 36))
                 If Len(sConsultId) = 38 Then sConsultId = LCase(Mid(sConsultId, 2, 36))
 
                 ' Find Channel
                 SyncLock Connections_Lock
-                    For Each row2 As Connection In Connections.Values
-                        If row2.Id = sDeviceId Then con1 = row2
-                        If Len(sConsultId) > 0 And row2.Id = sConsultId Then con2 = row2
+                    For Each oItem As Connection In Connections.Values
+                        If oItem.Id = sConnId Then oConn = oItem
+                        If Len(sConsultId) > 0 And oItem.Id = sConsultId Then oConsult = oItem
                     Next
                 End SyncLock
 
                 ' Check for No Parameters
-                If con1 Is Nothing Then
+                If oConn Is Nothing Then
                     Return New dbResult("FAILURE", "NOENTITY")
                 Else
                     ' Each connection carries its switch's id; if that switch has been removed,
                     ' the command cannot be sent.
-                    If Equipments.TryGetValue(con1.Value("EquipmentId"), Equipment) = False Then
+                    If Equipments.TryGetValue(oConn.Value("EquipmentId"), Equipment) = False Then
                         Return New dbResult("FAILURE", "NOTAVAILABLE")
                     End If
 
                 End If
 
                 xPacket2.Value("Command") = xPacket.Value("Command")
-                xPacket2.Value("Device") = con1.Value("Device")
-                xPacket2.Value("Connection") = con1.Value("Connection")
-                If con2 IsNot Nothing Then
-                    xPacket2.Value("Consultation") = con2.Value("Connection")
+                xPacket2.Value("Device") = oConn.Value("Device")
+                xPacket2.Value("Connection") = oConn.Value("Connection")
+                If oConsult IsNot Nothing Then
+                    xPacket2.Value("Consultation") = oConsult.Value("Connection")
                 End If
                 sDest = CStr(xPacket.Value("Destination"))
                 xPacket2.Value("Destination") = ExternalNo(sDest, Equipment)
@@ -594,7 +595,7 @@ PROC_ERR:
                 If Len(xPacket.Value("NewConnectionId")) > 0 Then
                     Row = Nothing
                     For Each eq As EquipmentHost In Equipments.Values
-                        Row = eq.Devices.Item(con1.Value("DeviceId"))
+                        Row = eq.Devices.Item(oConn.Value("DeviceId"))
                         If Row IsNot Nothing Then
                             Row.Value("_NextConnectionId") = xPacket.Value("NewConnectionId")
                             Row.Value("_NextCallId") = xPacket.Value("NewCallId")

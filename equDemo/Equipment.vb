@@ -525,8 +525,6 @@ ErrorHandler:
     Public Function Disconnect() As dbResult Implements Interfaces.IEquipment.Disconnect
         On Error GoTo ErrorHandler
 
-        Dim Vars As New dbPacket
-
         PostEquipmentInformation("Disconnected")
         PostEquipmentState("DISCONNECTED")
 
@@ -753,7 +751,7 @@ ErrorHandler:
         sConn = Packet.Value("Connection")
         sConsult = Packet.Value("Consultation")
 
-        Dim sRsp As String = UCase(Packet.Value("Command"))
+        Dim sCommand As String = UCase(Packet.Value("Command"))
 
 
         Dim sDest As String
@@ -776,7 +774,7 @@ ErrorHandler:
 
         ' MAKECALL, PICKUP and RESET need no existing connection. Every other command must
         ' name one. An empty command also skips the lookup and falls to COMMANDNOTSUPPORTED.
-        If InStr(",MAKECALL,PICKUP,RESET", sRsp, CompareMethod.Text) = 0 Then
+        If InStr(",MAKECALL,PICKUP,RESET", sCommand, CompareMethod.Text) = 0 Then
 
             If Len(sConn) = 0 Then Return New dbResult("FAILURE", "MISSINGPARAMETER")
             For Each oConnx As Connection In Connections
@@ -793,7 +791,7 @@ ErrorHandler:
         End If
 
         ' Select command
-        Select Case sRsp
+        Select Case sCommand
 
             Case "RESET"
                 ConnectionEvent(sDevice, "*", "CLEARED", Nothing)
@@ -1031,7 +1029,7 @@ ErrorHandler:
     Sub Timer_Tick(ByVal state As Object)
         On Error GoTo ErrorHandler
 
-        Static X As Short
+        Static iBusy As Short
 
         Dim i As Integer
         Dim sDev As String = ""
@@ -1039,8 +1037,8 @@ ErrorHandler:
 
         ' Skips a tick while an earlier one is still running. Resume Next in the handler still
         ' reaches the reset at the end after an error.
-        If X <> 0 Then Exit Sub
-        X = -1
+        If iBusy <> 0 Then Exit Sub
+        iBusy = -1
 
         If m_Auto Then
             ' The chance per one-second tick is 0.001 × m_Step × the count Occur gives for
@@ -1106,7 +1104,7 @@ ErrorHandler:
             ConnectionCommand(Packet)
         End If
 
-        X = 0
+        iBusy = 0
         Exit Sub
 ErrorHandler:
         DealError(Err.Description + " @ Timer_Tick")
