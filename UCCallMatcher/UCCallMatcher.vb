@@ -471,7 +471,6 @@ Err_Handler:
     Private Sub SessionEvent(ByVal sEventCategory As String, ByVal sCmd As String, ByVal xPacket As dbPacket)
         On Error GoTo Err_Handler
 
-        Dim dFilter As New dbFilter("ClassType=SM")
         Select Case sCmd
             Case "CONNECTED"
                 xService = scSession.dbGetEntity("SYSTEMPAGE", "MATCHING", Nothing, True)
