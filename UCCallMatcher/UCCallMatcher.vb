@@ -211,14 +211,14 @@ Err_Handler:
     Public Sub ShowDebug()
         ' The form runs on its own thread, with ShowDialog providing its message loop, so Main can
         ' block on mrQuit.
-        Dim x As New System.Threading.Thread(AddressOf ShowDebugThread)
-        x.Start()
+        Dim thr As New System.Threading.Thread(AddressOf ShowDebugThread)
+        thr.Start()
 
     End Sub
     Public Sub ShowDebugThread()
 
-        Dim f As New frmDebug
-        f.ShowDialog()
+        Dim frm As New frmDebug
+        frm.ShowDialog()
 
     End Sub
 
