@@ -559,7 +559,7 @@ Err_Handler:
                 iCT = 1
             End If
 
-        Else        ' I1.Direction = "O"
+        Else        ' Call1.Direction = "O"
             ' Call 1 is an outbound call, Call2 needs to be outbound as well
             iMAXPERC += 4
             If Call2.Direction = "O" Then
