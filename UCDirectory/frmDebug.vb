@@ -11,11 +11,11 @@ errout:
     ' The grid is rebuilt from scratch each tick, so any selection is lost.
     grdAB.Rows.Clear()
 
-    Dim o As DirectoryHost
+    Dim oHost As DirectoryHost
 
     SyncLock (Directories)
-      For Each o In Directories.Values
-        grdAB.Rows.Add(o.Config.Id, o.Config.Value("ClassType"), o.Config.Value("Type"), o.Config.Value("Name"), o.Config.Value("State"), o.Config.DebugOutput)
+      For Each oHost In Directories.Values
+        grdAB.Rows.Add(oHost.Config.Id, oHost.Config.Value("ClassType"), oHost.Config.Value("Type"), oHost.Config.Value("Name"), oHost.Config.Value("State"), oHost.Config.DebugOutput)
       Next
     End SyncLock
   End Sub
