@@ -211,14 +211,14 @@ Err_Handler:
     Public Sub ShowDebug()
         ' The form runs on its own thread, with ShowDialog providing its message loop, so Main can
         ' block on mrQuit.
-        Dim x As New System.Threading.Thread(AddressOf ShowDebugThread)
-        x.Start()
+        Dim thr As New System.Threading.Thread(AddressOf ShowDebugThread)
+        thr.Start()
 
     End Sub
     Public Sub ShowDebugThread()
 
-        Dim f As New frmDebug
-        f.ShowDialog()
+        Dim frm As New frmDebug
+        frm.ShowDialog()
 
     End Sub
 
@@ -471,7 +471,6 @@ Err_Handler:
     Private Sub SessionEvent(ByVal sEventCategory As String, ByVal sCmd As String, ByVal xPacket As dbPacket)
         On Error GoTo Err_Handler
 
-        Dim dFilter As New dbFilter("ClassType=SM")
         Select Case sCmd
             Case "CONNECTED"
                 xService = scSession.dbGetEntity("SYSTEMPAGE", "MATCHING", Nothing, True)
@@ -560,7 +559,7 @@ Err_Handler:
                 iCT = 1
             End If
 
-        Else        ' I1.Direction = "O"
+        Else        ' Call1.Direction = "O"
             ' Call 1 is an outbound call, Call2 needs to be outbound as well
             iMAXPERC += 4
             If Call2.Direction = "O" Then
