@@ -38,7 +38,7 @@ Module Database
 
         On Error GoTo HandleErr
         Dim dbCmd As SqlCommand
-        Dim Ds As SqlDataReader = Nothing       'DataSet of a Database listing
+        Dim oReader As SqlDataReader = Nothing  'Reader of a Database listing
         Dim sFile As String                     'Filename of a script file
         Dim sSql As String                      'SQL script from a file
         Dim sFiles As List(Of String)           'Collection of files from a directory
@@ -57,9 +57,9 @@ Module Database
 
         ' Check if Database already exists, if it does then just open and return
         dbCmd.CommandText = "select * from sys.databases where name='" & dbSafe(dbName) & "'"
-        Ds = dbCmd.ExecuteReader
+        oReader = dbCmd.ExecuteReader
         If (iTries <= 0) Then
-            If Ds.Read Then
+            If oReader.Read Then
                 dbConn = Nothing
                 dbConn = OpenConnection(dbName)
                 If dbConn Is Nothing Then GoTo Done
@@ -127,8 +127,8 @@ Stage4:
         ' Done
 Done:
         dbCmd.Dispose()
-        If Not (Ds Is Nothing) Then
-            Ds.Close()
+        If Not (oReader Is Nothing) Then
+            oReader.Close()
         End If
         Exit Sub
 
@@ -267,7 +267,7 @@ HandleErr:
     ' Returns:      open connection to the database, Nothing on failure
     Public Function OpenConnection(ByVal sDbName As String) As SqlConnection
         On Error GoTo HandleErr
-        Static i0500 As Integer
+        Static iErrors As Integer
         Dim sName As String = ""
         Dim iTry As Integer
         Dim oConn As SqlConnection
@@ -302,8 +302,8 @@ HandleErr:
         Exit Function
 
 HandleErr:
-        i0500 += 1
-        If (i0500 > 25) Then
+        iErrors += 1
+        If (iErrors > 25) Then
             Resume Next
         End If
         DealError(Err.Description & "  @  OpenConnection")
@@ -590,7 +590,7 @@ HandleErr:
         Dim sCol As String                         ' Field list of a sub entity
         Dim oBlock As dbPacket
         Dim fldName As String
-        Dim Cnf As String = ""
+        Dim sBaseTable As String = ""
         Dim sFields As String = "*"
 
         ' Assume no fields returns
@@ -599,11 +599,11 @@ HandleErr:
         If (xFields.Count = 0) Then Exit Function
 
         ' Default list of fields to all base table fields
-        Cnf = "[" & sBaseEnt & "]"
+        sBaseTable = "[" & sBaseEnt & "]"
         For Each oBlock In xFields.SubPackets
             vVal = oBlock.Attribute("Expression", "")
             If UCase(oBlock.Name) = "ALL" Then
-                sRet = sRet & IIf(Len(Cnf) <> 0, Cnf & ".*,", "*,")
+                sRet = sRet & IIf(Len(sBaseTable) <> 0, sBaseTable & ".*,", "*,")
             ElseIf oBlock.Count > 0 Then
                 ' Sub entity: add its fields, then join it
                 sCol = BuildSqlFields(oBlock, oBlock.Name, sOutJoins, bNoJoins)
@@ -631,7 +631,7 @@ HandleErr:
                 If InStr("CALLHISTORY-CONNECTIONHISTORY,QUESTIONNAIRE-SURVEY,CALLHISTORY-SURVEYRECORD", sBaseEnt & "-" & fldName) > 0 Then
                     sOutJoins = " LEFT OUTER JOIN " & _
                         fldName & " ON " & _
-                        Cnf & ".ID = " & _
+                        sBaseTable & ".ID = " & _
                         fldName & "." & sBaseEnt & "ID" & _
                         sOutJoins
                 ElseIf sBaseEnt = "CONNECTIONHISTORY" And (fldName = "CONTACT CALLERCONTACT" Or fldName = "CONTACT CALLEDCONTACT") Then
@@ -642,18 +642,18 @@ HandleErr:
                 ElseIf UCase(Left(oBlock.Name, 4)) = "LINK" Then
                     sOutJoins = " LEFT OUTER JOIN " & _
                         fldName & " ON " & _
-                        Cnf & ".ID = " & _
+                        sBaseTable & ".ID = " & _
                         fldName & "." & sBaseEnt & "ID" & _
                         sOutJoins
                 ElseIf UCase(Right(sBaseEnt, 6)) = "ENTITY" Then
                     sOutJoins = " LEFT OUTER JOIN " & _
                         fldName & " ON " & _
-                        Cnf & ".EntityId = [" & oBlock.Name & "].ID" & _
+                        sBaseTable & ".EntityId = [" & oBlock.Name & "].ID" & _
                         sOutJoins
                 Else
                     sOutJoins = " LEFT OUTER JOIN " & _
                         fldName & " ON " & _
-                        Cnf & "." & oBlock.Name & _
+                        sBaseTable & "." & oBlock.Name & _
                          "ID = [" & oBlock.Name & "].ID" & _
                          sOutJoins
                 End If
@@ -662,13 +662,13 @@ HandleErr:
                 sRet = sRet & "'' as sp_" & sBaseEnt & "_" & oBlock.Name & ","
                 If InStr(1, sRet, "xx_" & sBaseEnt & "_Id,", CompareMethod.Text) = 0 Then
                     ' Add primary key to work around DB forms with no ID
-                    sRet = sRet & Cnf & "." & "Id as xx_" & sBaseEnt & "_Id,"
+                    sRet = sRet & sBaseTable & "." & "Id as xx_" & sBaseEnt & "_Id,"
                 End If
             ElseIf Len(vVal) > 0 Then
                 ' Do expression substitution
                 sRet = sRet & vVal & " as " & oBlock.Name & ","
             Else
-                sRet = sRet & IIf(Len(Cnf) <> 0, Cnf & ".", "") & oBlock.Name & ","
+                sRet = sRet & IIf(Len(sBaseTable) <> 0, sBaseTable & ".", "") & oBlock.Name & ","
             End If
         Next
 
@@ -777,12 +777,12 @@ HandleErr:
     Public Function dbQuickScalar(ByVal sSql As String) As Object
         On Error GoTo HandleErr
         Dim oCmd As New SqlCommand(sSql, dbConn)
-        Dim sReturn As Object
+        Dim oReturn As Object
 
         On Error Resume Next
-        sReturn = oCmd.ExecuteScalar()
+        oReturn = oCmd.ExecuteScalar()
         oCmd.Dispose()
-        Return sReturn
+        Return oReturn
         Exit Function
 
 HandleErr:
