@@ -410,7 +410,7 @@ PreProcessFilter_error:
   End Sub
 
   Public Overridable Function ProcessDelete(ByRef Msg As QueueMessage) As Response
-    Dim sId, sChildren, sChild, sSql, sServerName, sMessage As String
+    Dim sId, sChildren, sChild, sSql, sParentField, sMessage As String
     Dim xFilter, oXResponse As dbPacket
     Dim oEntity As dbEntity
     Dim oDs As DataSet
@@ -533,8 +533,8 @@ PreProcessFilter_error:
       sChild = DeleteChildren
       If (IsTrue(Msg.Item("NoChildren"))) Then sChild = ""
       While (Len(sChild) > 0)
-        sServerName = IIf(Left(sChild, InStr(sChild & ",", ",") - 1) = sTableName, "Parent", "") & sTableName & "Id"
-        Queue.QuickCommand("Delete", "<Entity>" & Left(sChild, InStr(sChild & ",", ",") - 1) & "</Entity><Filter><" & sServerName & ">" & sId & "</" & sServerName & "></Filter>")
+        sParentField = IIf(Left(sChild, InStr(sChild & ",", ",") - 1) = sTableName, "Parent", "") & sTableName & "Id"
+        Queue.QuickCommand("Delete", "<Entity>" & Left(sChild, InStr(sChild & ",", ",") - 1) & "</Entity><Filter><" & sParentField & ">" & sId & "</" & sParentField & "></Filter>")
         sChild = Mid(sChild, InStr(sChild & ",", ",") + 1)
       End While
 
