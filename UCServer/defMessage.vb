@@ -12,7 +12,7 @@ Partial Class defMessage
         Dim sDestination As String
         Dim sDestinations() As String
         Dim sDest As String
-        Dim oDefMessage As dbEntity
+        Dim oMessage As dbEntity
         Dim nSend As Integer
         Dim nNoSend As Integer
 
@@ -61,16 +61,16 @@ Partial Class defMessage
                 oNewMsg.Packet.Value("Values\Sent") = Now
                 ProcessSet(oNewMsg)
 
-                oDefMessage = gDefMessage.GetEntity(sMessageId)
+                oMessage = gDefMessage.GetEntity(sMessageId)
 
-                sDestination = oDefMessage.Value("Destination", "")
+                sDestination = oMessage.Value("Destination", "")
 
                 sDestinations = sDestination.Split(";"c)
 
                 For Each sDest In sDestinations
                     sDest = Trim(sDest)
                     If Len(sDest) > 0 Then
-                        If SendMessage(sDest, oDefMessage) Then
+                        If SendMessage(sDest, oMessage) Then
                             nSend += 1
                         Else
                             nNoSend += 1
@@ -142,15 +142,15 @@ ErrHandler:
     Private Function GetFolderId(sUserId As String, sClassType As String)
         On Error GoTo ErrHandler
 
-        Dim oDefFolder As dbEntity
+        Dim oFolder As dbEntity
         Dim oNewMsg As QueueMessage
         Dim oResponse As Response
         Dim sFolderName As String
 
-        oDefFolder = gDefFolder.GetEntity("UserId", sUserId, "ClassType", sClassType)
+        oFolder = gDefFolder.GetEntity("UserId", sUserId, "ClassType", sClassType)
 
-        If oDefFolder IsNot Nothing Then
-            Return oDefFolder.Id
+        If oFolder IsNot Nothing Then
+            Return oFolder.Id
         End If
 
         '2]Create the user's folder
