@@ -13,12 +13,12 @@ ErrorHandler:
             Resume Next
 EndSub:
             Dim Statistic As dbEntity
-            Dim Response As dbPacket
+            Dim xResponse As dbPacket
             Dim sStatId As String
             Dim sMonitorId As String
             Dim xMonitor As StatisticMonitor = Nothing
 
-            Response = New dbPacket
+            xResponse = New dbPacket
             sStatId = Msg.Packet.Value("Id")
             If Len(sStatId) = 0 Then
                 Return New Response("FAILURE", "MISSINGPARAMETER")
@@ -31,7 +31,7 @@ EndSub:
                     If StatisticMonitors.TryGetValue(sStatId, xMonitor) = False Then
                         Return New Response("FAILURE", "NOTREADY")
                     End If
-                    Response.Value("Value") = xMonitor.Value
+                    xResponse.Value("Value") = xMonitor.Value
                 Case "MONITORVALUE"
                     sMonitorId = Msg.Packet.Value("MonitorId", sStatId)
                     SyncLock StatisticMonitors
@@ -39,7 +39,7 @@ EndSub:
                             xMonitor = CreateMonitor(Statistic)
                         End If
                     End SyncLock
-                    Response.Value("Value") = xMonitor.Value
+                    xResponse.Value("Value") = xMonitor.Value
                     xMonitor.SessionMonitors.Value("Mon" & Msg.SessionId) = sMonitorId
                 Case "UNMONITORVALUE"
                     If StatisticMonitors.TryGetValue(sStatId, xMonitor) = False Then
@@ -53,7 +53,7 @@ EndSub:
                     Return New Response("FAILURE", "COMMANDNOTSUPPORTED")
             End Select
 
-            Return New Response("SUCCESS", Response)
+            Return New Response("SUCCESS", xResponse)
         End Function
 
         Private Function CreateMonitor(entStat As dbEntity)
@@ -144,7 +144,7 @@ EndSub:
             If nCount <> Value Then SendNewValue(nCount)
         End Sub
 
-        Public Sub SendNewValue(v As Object)
+        Public Sub SendNewValue(oValue As Object)
             On Error GoTo ErrorHandler
             GoTo EndSub
 ErrorHandler:
@@ -155,7 +155,7 @@ EndSub:
             Dim Sess As ServerTcpSession
             Dim sMonId As String = ""
             Dim xSubMon As dbPacket
-            Value = v
+            Value = oValue
             Packet = New dbPacket("Packet")
             Packet.Attribute("type") = "Event"
             Packet.Value("Value") = Value
