@@ -39,7 +39,7 @@ ErrorHandler:
             ' A known id keeps the stored instance. The incoming XmlElement("") is copied onto it,
             ' and the caller's reference is swapped for it, so all holders share one object.
             If m_Dictionary.ContainsKey(_Entity.Id) = True Then
-                CType(m_Dictionary.Item(_Entity.Id), dbEntity).XmlElement("") = _Entity.XmlElement("")
+                m_Dictionary.Item(_Entity.Id).XmlElement("") = _Entity.XmlElement("")
                 _Entity = m_Dictionary.Item(_Entity.Id)
             Else
                 m_Dictionary.Add(_Entity.Id, _Entity)
