@@ -110,16 +110,16 @@ ErrorHandler:
     Public Function Remove(ByVal sId As String) As Boolean
         On Error GoTo ErrorHandler
 
-        Dim rt As Boolean = False
+        Dim bRemoved As Boolean = False
 
         SyncLock m_Dictionary
             If m_Dictionary.ContainsKey(sId) Then
                 m_Dictionary.Remove(sId)
-                rt = True
+                bRemoved = True
             End If
         End SyncLock
 
-        Return rt
+        Return bRemoved
 ErrorHandler:
         DealError(Err.Description & "  @  dbEntityArray.Remove")
         Resume Next
