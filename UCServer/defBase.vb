@@ -102,7 +102,7 @@ Init_error:
       Case "GETSCHEMA"
         Return ProcessGetSchema(Msg)
       Case "RELOAD"
-        Init((Name))
+        Init(Name)
         Return New Response("SUCCESS")
       Case "HOST"
         Return ProcessHost(Msg)
@@ -135,7 +135,7 @@ ProcessMessage_error:
       Dim oCommand As sqlClient.sqlCommand
       Dim oConn As sqlClient.sqlConnection
       Dim sDbName, sTableName, sSql As String
-      sTableName = UCase((IIf(Name = "GENERAL", Msg.Item("Entity", "Session", False), Name)))
+      sTableName = UCase(IIf(Name = "GENERAL", Msg.Item("Entity", "Session", False), Name))
       sSql = BuildSqlFilter(Msg.SubPacket("Filter", True), Replace(sTableName, "]", "]]"), "")
       oConn = Nothing
 
@@ -182,14 +182,14 @@ ProcessCount_error:
     Select Case Name
       Case "DEVICE"
         If (sCommand = "DELETE") Then
-          gDefConnection.RemoveDevice((Msg.Packet.Id))
+          gDefConnection.RemoveDevice(Msg.Packet.Id)
         End If
       Case "EQUIPMENT"
         If (sCommand = "CREATE") Or (sCommand = "DELETE") Then
           ThreadPool.QueueUserWorkItem(AddressOf ServiceCheck)
         End If
         If (sCommand = "CREATE") Then
-          AddLocation(Val((Msg.Packet.Value("LocationAreaId", Nothing))))
+          AddLocation(Val(Msg.Packet.Value("LocationAreaId", Nothing)))
         End If
 
       Case "PEER"
@@ -239,7 +239,7 @@ ProcessCount_error:
             oNewPacket.Value("Entity", Nothing) = "LINKCOMPUTERPACKAGE"
             oNewPacket.Value("CanCreate", Nothing) = "Yes"
             oNewPacket.Value("Command", Nothing) = "Set"
-            EnqueuePacket((oNewPacket))
+            EnqueuePacket(oNewPacket)
           Next
         End If
 
@@ -360,7 +360,7 @@ ProcessCount_error:
     		oEntity = gDefGroup.GetEntity("Name", sDepartment, "ParentGroupId", "10000000-1000-1000-1000-100000000c02")
         If (oEntity Is Nothing) Then
     			oQMsg = New QueueMessage("<Packet><Values><ParentGroupId>10000000-1000-1000-1000-100000000c02</ParentGroupId></Values></Packet>")
-    			oQMsg.Packet.Value("Values\ShortName", Nothing) = Left(UCase(Replace((sDepartment), " ", "")), 20)
+    			oQMsg.Packet.Value("Values\ShortName", Nothing) = Left(UCase(Replace(sDepartment, " ", "")), 20)
     			oQMsg.Packet.Value("Values\Name", Nothing) = sDepartment
     			gDefGroup.ProcessCreate(oQMsg)
         ElseIf (oEntity.Item("Name") <> sDepartment) Then
@@ -432,7 +432,7 @@ PreProcessFilter_error:
     oCommandBuilder = Nothing
     oDs = New DataSet
 
-    sTableName = UCase((IIf(Name = "GENERAL", Msg.Item("Entity", "Session", False), Name)))
+    sTableName = UCase(IIf(Name = "GENERAL", Msg.Item("Entity", "Session", False), Name))
     oXResponse = New dbPacket("Packet")
     sChildren = ""
 
@@ -501,9 +501,9 @@ PreProcessFilter_error:
         dwCount = 0
         For Each oRow In oDataTable.Rows
           dwCount += 1
-          oEntity = New dbEntity((sTableName), oRow)
+          oEntity = New dbEntity(sTableName, oRow)
           If (Not Cache Is Nothing) Then
-            Cache.Remove((oRow("Id").ToString & ""))
+            Cache.Remove(oRow("Id").ToString & "")
           End If
           CheckMatch("REMOVE", sTableName, oEntity)
           sChildren = sChildren & oRow("Id").ToString & ","
@@ -548,7 +548,7 @@ PreProcessFilter_error:
     If (Len(sMessage) > 0) Then
       Return New Response("FAILURE", sMessage)
     End If
-    Return New Response("SUCCESS", (oXResponse))
+    Return New Response("SUCCESS", oXResponse)
     Exit Function
 
 
@@ -570,13 +570,13 @@ ProcessDelete_fillerror:
     Dim sOldId, sId, sTableName As String
 
     On Error GoTo ProcessDuplicate_error
-    sTableName = UCase((IIf(Name = "GENERAL", Msg.Item("Entity", "Session", False), Name)))
+    sTableName = UCase(IIf(Name = "GENERAL", Msg.Item("Entity", "Session", False), Name))
 
     oXResponse = New dbPacket("Packet")
     sOldId = Msg.Packet.Value("Id", Msg.SubPacket("Filter").Value("Id", Nothing))
     If (Len(sOldId) = 0) Then Return New Response("FAILURE", "MISSINGPARAMETER")
 
-    xEntity = GetEntity((sOldId))
+    xEntity = GetEntity(sOldId)
     If (xEntity Is Nothing) Then Return New Response("FAILURE", "NOENTITY")
     oXEntity = CType(xEntity, dbPacket).Clone("Values")
 
@@ -619,7 +619,7 @@ ProcessDuplicate_error:
     xFailed = Nothing
 
     For Each xHost In xHosts.SubPackets
-      If (UCase((xHost.Name)) = "HOST") Then
+      If (UCase(xHost.Name) = "HOST") Then
         sId = xHost.Value("Id", "@@@")
         sHostId = xHost.Value("HostId", "")
         oEntity = Cache.GetItem(sId)
@@ -646,7 +646,7 @@ ProcessDuplicate_error:
       oXResponse.Append(xFailed)
     End If
     oXResponse.Value("RowsAffected") = dwCount
-    Return New Response("SUCCESS", (oXResponse))
+    Return New Response("SUCCESS", oXResponse)
 
     Exit Function
 
@@ -674,9 +674,9 @@ ProcessHost_error:
     If (InStr("EQUIPMENT,SERVICE,DEVICE,CONNECTION,ADDRESSBOOK", Name) > 0) Then
       If Not (oEntity Is Nothing) Then
         ' Default Action to Host
-        Select Case UCase((Msg.Item("Command")))
+        Select Case UCase(Msg.Item("Command"))
           Case "RECORDSUSPEND", "RECORDRESUME"
-            gDefConnection.RecordSuspend(Msg, (UCase((Msg.Item("Command"))) = "RECORDSUSPEND"))
+            gDefConnection.RecordSuspend(Msg, (UCase(Msg.Item("Command")) = "RECORDSUSPEND"))
             Exit Function
         End Select
         ProcessOther = ProcessCommandToHost(Msg.Item("Command"), Msg, oEntity, "")
@@ -797,7 +797,7 @@ EventRemove_error:
     xPacket.value("Changes", Nothing) = sChanges
     xPacket.value("Entity", Nothing) = Name
 
-    oHostSession.Send((xPacket.Outerxml))
+    oHostSession.Send(xPacket.Outerxml)
     Return New Response("PENDING")
     Exit Function
 
@@ -826,7 +826,7 @@ ProcessCommandToHost_error:
             xPacket.attribute("Type", Nothing) = "Event"
             xPacket.Value("Entity", Nothing) = Name
             xPacket.Value("Id", Nothing) = oEntity.Id
-            EnqueuePacket((xPacket))
+            EnqueuePacket(xPacket)
           Else
             oEntity.HostSession = Nothing
             oEntity.HostId = ""
@@ -902,7 +902,7 @@ GetEntity2_error:
         If (oReader.HasRows) Then
           If (oReader.Read) Then
             For dwThis = 0 To oReader.FieldCount - 1
-              If (UCase((oReader.GetName(dwThis))) = "SETTINGS") Then
+              If (UCase(oReader.GetName(dwThis)) = "SETTINGS") Then
                 xSettings = New dbPacket(XmlHelper.StringToElement(oReader.GetValue(dwThis).ToString))
               End If
             Next
@@ -953,7 +953,7 @@ GetEntity3_error:
       If Not (oReader Is Nothing) Then
         Do While (oReader.Read)
           For dwThis = 0 To oReader.FieldCount - 1
-            If (UCase((oReader.GetName(dwThis))) = "SETTINGS") Then
+            If (UCase(oReader.GetName(dwThis)) = "SETTINGS") Then
               xSettings = New dbPacket(XmlHelper.StringToElement(oReader.GetValue(dwThis).ToString))
             End If
           Next
@@ -975,7 +975,7 @@ GetEntity3_error:
 
     SyncLock Cache.m_Dictionary
       For Each oEntity In Cache.m_Dictionary.Values
-        If (oEntity.TestFilter((xFilter), False)) Then
+        If (oEntity.TestFilter(xFilter, False)) Then
           xEntities.Append(oEntity.Clone)
         End If
       Next
@@ -1005,7 +1005,7 @@ AddNew_error:
 
     On Error GoTo GetField_error
 
-    oEntity = GetEntity((sId))
+    oEntity = GetEntity(sId)
     If (oEntity Is Nothing) Then Return ""
 
     Return oEntity.Item(sField, "")

@@ -13,7 +13,7 @@ Partial Friend Class defBase
 		Dim dwMaxRows As Integer
 
 		On Error GoTo ProcessGet_error
-		sTableName = UCase((IIf(Name = "GENERAL", Msg.Item("Entity", "Session", False), Name)))
+		sTableName = UCase(IIf(Name = "GENERAL", Msg.Item("Entity", "Session", False), Name))
 
 		PreProcessGet(Msg)
 		ProcessCustom("PREGET", Msg)
@@ -174,7 +174,7 @@ SqlGetEntities_error:
 		Dim bStateOnly, bCanCreate, bNoSendToHost As Boolean
 
 		On Error GoTo ProcessSet_error
-		sTableName = UCase((IIf(Name = "GENERAL", Msg.Item("Entity", "Session", False), Name)))
+		sTableName = UCase(IIf(Name = "GENERAL", Msg.Item("Entity", "Session", False), Name))
 
 		PreProcessFilter(Msg)
 		ProcessCustom("PRESET", Msg)
@@ -256,7 +256,7 @@ ProcessSet_error:
 		Dim oEntity As dbEntity
 
 		On Error GoTo ProcessCreate_error
-		sTableName = UCase((IIf(Name = "GENERAL", Msg.Item("Entity", "Session", False), Name)))
+		sTableName = UCase(IIf(Name = "GENERAL", Msg.Item("Entity", "Session", False), Name))
 
 		xValues = Msg.SubPacket("Values", True)
 		sId = xValues.Value("Id", "")
@@ -312,7 +312,7 @@ ProcessCreate_error:
 		Dim oResponse As Response
 
 		On Error GoTo ProcessMonitor_error
-		sTableName = UCase((IIf(Name = "GENERAL", Msg.Item("Entity", "Session", False), Name)))
+		sTableName = UCase(IIf(Name = "GENERAL", Msg.Item("Entity", "Session", False), Name))
 		sMonitorId = Msg.Item("MonitorId", "")
 		If Len(sMonitorId) = 0 Then Return New Response("FAILURE", "MISSINGPARAMETER")
 		If Msg.m_TcpSession Is Nothing Then Return New Response("FAILURE", "NOSESSION")
