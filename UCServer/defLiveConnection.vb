@@ -360,8 +360,7 @@ L1:
             End If
         Else
             ' We got a number on a connected equipment (or if we are asking just external users got a number allocated on this equipment)
-            Dim sCmd As String = "select * from Contact where ForeignId='" & entDevice.Id & "' and DirectoryId='" & sDirectoryId & "'"
-            xContact = Database.dbQuickSql(sCmd)
+            xContact = Database.dbQuickSql("select * from Contact where ForeignId='" & entDevice.Id & "' and DirectoryId='" & sDirectoryId & "'")
             If xContact Is Nothing Then
                 sContactId = GetGuid(False)
                 cStmt = "insert into Contact(Id, Name, ClassType, Tel, ForeignId, DirectoryId) VALUES ('" & sContactId & "','" & Database.dbSafe(entDevice.Value("Name")) & "',"
