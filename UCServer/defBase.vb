@@ -246,7 +246,7 @@ ProcessCount_error:
       Case "USER"
         If (sCommand = "PRECREATE") Then
           If (Not Msg.HasValue("Values\PolicyId")) Then
-            Msg.Packet.value("Values\PolicyId", Nothing) = "10000000-1000-1000-1000-100000000c01"
+            Msg.Packet.value("Values\PolicyId", Nothing) = Guids.DefaultPolicyId
           End If
         ElseIf (sCommand = "SET") Then
           Dim xValues As dbValues
@@ -357,7 +357,7 @@ ProcessCount_error:
     	' Ensure Department Group Exists, and Assign to Group
     	sDepartment = Msg("Values\Department")&""
     	If (Len(sDepartment)>0) Then
-    		oEntity = gDefGroup.GetEntity("Name", sDepartment, "ParentGroupId", "10000000-1000-1000-1000-100000000c02")
+    		oEntity = gDefGroup.GetEntity("Name", sDepartment, "ParentGroupId", Guids.DeptGroupId)
         If (oEntity Is Nothing) Then
     			oQMsg = New QueueMessage("<Packet><Values><ParentGroupId>10000000-1000-1000-1000-100000000c02</ParentGroupId></Values></Packet>")
     			oQMsg.Packet.Value("Values\ShortName", Nothing) = Left(UCase(Replace(sDepartment, " ", "")), 20)
@@ -446,7 +446,7 @@ PreProcessFilter_error:
 
     ProcessCustom("PREDELETE", Msg)
 
-    dwNumRows = Msg.Item("MaxRows", 1000)
+    dwNumRows = Msg.Item("MaxRows", Defaults.MaxRows)
 
     If (Storage = "LIVE") Then
       bPhysicalDelete = False

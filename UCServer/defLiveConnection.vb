@@ -335,7 +335,7 @@ L1:
         End If
 
         ' Used as the directory only when no equipment is given.
-        Dim sDirectoryId As String = "10000000-1000-1000-1000-100000000c03"
+        Dim sDirectoryId As String = Guids.UnknownDirId
         If entEquip IsNot Nothing Then
             sDirectoryId = entEquip.Id
         End If
