@@ -338,19 +338,19 @@ ErrorHandler:
         DealError(Err.Description & "  @  dbEntity.New3")
         Resume Next
 EndSub:
-        Dim x As Integer
+        Dim dwThis As Integer
         Dim sSettings As String
         Dim oPack As dbPacket
-        For x = 0 To Rdr.FieldCount - 1
-            If Rdr.GetName(x).ToUpper() = "SETTINGS" Then
-                sSettings = Rdr.GetValue(x).ToString & ""
+        For dwThis = 0 To Rdr.FieldCount - 1
+            If Rdr.GetName(dwThis).ToUpper() = "SETTINGS" Then
+                sSettings = Rdr.GetValue(dwThis).ToString & ""
                 If Len(sSettings) > 0 Then
                     For Each oPack In UCDatabase.StringToPacket(sSettings).SubPackets
                         Me.Append(oPack)
                     Next
                 End If
             Else
-                Me.Value(Rdr.GetName(x)) = Rdr.GetValue(x)
+                Me.Value(Rdr.GetName(dwThis)) = Rdr.GetValue(dwThis)
             End If
         Next
         State = "UNKNOWN"
