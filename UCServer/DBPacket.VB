@@ -208,7 +208,7 @@ ErrorHandler:
 
 			If Value Is Nothing Then
 				If bCanCreate Then
-					Dim oNode As XmlElement = GetElement(m_xNode, sPacket, True)
+					GetElement(m_xNode, sPacket, True)
 				End If
 			Else
 				Dim oNode As XmlElement = GetElement(m_xNode, sPacket, True)
@@ -311,9 +311,7 @@ ErrorHandler:
 	Public Property Data() As Byte()
 		Get
 			On Error GoTo ErrorHandler
-			Dim bData() As Byte
-			bData = System.Convert.FromBase64String(InnerText)
-			Return bData
+			Return System.Convert.FromBase64String(InnerText)
 			Exit Property
 
 ErrorHandler:
