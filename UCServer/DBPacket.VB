@@ -584,16 +584,16 @@ ErrorHandler:
 		On Error GoTo ErrorHandler
 		Dim sDate As String = Me.InnerText
 		If Len(sDate) = 0 Then Return #12:00:00 AM#
-		Dim odTime As DateTime
-		Dim otstTime As TimeSpan
+		Dim dDay As DateTime
+		Dim tsTime As TimeSpan
 		If Mid(sDate, 3, 1) = "/" Then
-			odTime = DateSerial(CInt(Mid(sDate, 7, 4)), CInt(Mid(sDate, 4, 2)), CInt(Mid(sDate, 1, 2)))
-			otstTime = New TimeSpan(CInt(Mid(sDate, 12, 2)), CInt(Mid(sDate, 15, 2)), CInt(Mid(sDate, 18, 2)))
-			Return odTime.Add(otstTime)
+			dDay = DateSerial(CInt(Mid(sDate, 7, 4)), CInt(Mid(sDate, 4, 2)), CInt(Mid(sDate, 1, 2)))
+			tsTime = New TimeSpan(CInt(Mid(sDate, 12, 2)), CInt(Mid(sDate, 15, 2)), CInt(Mid(sDate, 18, 2)))
+			Return dDay.Add(tsTime)
 		Else
-			odTime = DateSerial(CInt(Left(sDate, 4)), CInt(Mid(sDate, 6, 2)), CInt(Mid(sDate, 9, 2)))
-			otstTime = New TimeSpan(CInt(Mid(sDate, 12, 2)), CInt(Mid(sDate, 15, 2)), CInt(Mid(sDate, 18, 2)))
-			Return odTime.Add(otstTime)
+			dDay = DateSerial(CInt(Left(sDate, 4)), CInt(Mid(sDate, 6, 2)), CInt(Mid(sDate, 9, 2)))
+			tsTime = New TimeSpan(CInt(Mid(sDate, 12, 2)), CInt(Mid(sDate, 15, 2)), CInt(Mid(sDate, 18, 2)))
+			Return dDay.Add(tsTime)
 		End If
 
 		Exit Function
