@@ -51,8 +51,7 @@ PROC_ERR:
             Dim n As Integer
             For n = 0 To m_xNode.ChildNodes.Count - 1
                 If Not (m_xNode.ChildNodes(n).NodeType <> XmlNodeType.Element) Then
-                    Dim xE0 As XmlElement = CType(m_xNode.ChildNodes(n), XmlElement)
-                    Dim xE As XmlElement = XmlHelper.GetElement(xE0, "Id", False)
+                    Dim xE As XmlElement = XmlHelper.GetElement(m_xNode.ChildNodes(n), "Id", False)
                     If xE IsNot Nothing Then sIDs = sIDs & xE.InnerText & ","
                 End If
             Next
