@@ -51,8 +51,8 @@ PROC_ERR:
             Dim n As Integer
             For n = 0 To m_xNode.ChildNodes.Count - 1
                 If Not (m_xNode.ChildNodes(n).NodeType <> XmlNodeType.Element) Then
-                    Dim xE As XmlElement = XmlHelper.GetElement(m_xNode.ChildNodes(n), "Id", False)
-                    If xE IsNot Nothing Then sIDs = sIDs & xE.InnerText & ","
+                    Dim xId As XmlElement = XmlHelper.GetElement(m_xNode.ChildNodes(n), "Id", False)
+                    If xId IsNot Nothing Then sIDs = sIDs & xId.InnerText & ","
                 End If
             Next
             Return sIDs
@@ -101,10 +101,10 @@ PROC_ERR:
         If m_xNode Is Nothing Then Return False
         sId = UCase(sId)
         SyncLock m_xNode
-            For Each xR As XmlElement In m_xNode.ChildNodes
-                Dim xE As XmlElement = XmlHelper.GetElement(xR, "Id", False)
-                If xE IsNot Nothing AndAlso UCase(xE.InnerText) = sId Then
-                    m_xNode.RemoveChild(xR)
+            For Each xRow As XmlElement In m_xNode.ChildNodes
+                Dim xId As XmlElement = XmlHelper.GetElement(xRow, "Id", False)
+                If xId IsNot Nothing AndAlso UCase(xId.InnerText) = sId Then
+                    m_xNode.RemoveChild(xRow)
                     Return True
                 End If
             Next
