@@ -33,7 +33,7 @@ Public Class dbPacketList
                 If (Len(m_Name) > 0) AndAlso (UCase(m_xNode.ChildNodes(n).Name) <> m_Name) Then
                     GoTo next_n
                 End If
-                If Not (m_xNode.ChildNodes(n).NodeType <> XmlNodeType.Element) Then iCount += 1
+                If m_xNode.ChildNodes(n).NodeType = XmlNodeType.Element Then iCount += 1
 next_n:
             Next
             Return iCount
@@ -50,7 +50,7 @@ PROC_ERR:
             Dim sIDs As String = ""
             Dim n As Integer
             For n = 0 To m_xNode.ChildNodes.Count - 1
-                If Not (m_xNode.ChildNodes(n).NodeType <> XmlNodeType.Element) Then
+                If m_xNode.ChildNodes(n).NodeType = XmlNodeType.Element Then
                     Dim xId As XmlElement = XmlHelper.GetElement(m_xNode.ChildNodes(n), "Id", False)
                     If xId IsNot Nothing Then sIDs = sIDs & xId.InnerText & ","
                 End If
@@ -177,7 +177,7 @@ PROC_ERR:
             If (Len(m_Name) > 0) AndAlso (UCase(m_xNode.ChildNodes(m_Position).Name) <> m_Name) Then
                 GoTo next_n
             End If
-            If Not (m_xNode.ChildNodes(m_Position).NodeType <> XmlNodeType.Element) Then Return True
+            If m_xNode.ChildNodes(m_Position).NodeType = XmlNodeType.Element Then Return True
 next_n:
         Loop
         Return False
