@@ -22,7 +22,7 @@ Public Class dbPacketList
             Return New dbPacket(m_xNode)
         End Get
     End Property
-    '返回Packet的个数
+    'Returns the number of packets
     Public ReadOnly Property Count() As Integer
         Get
             On Error GoTo PROC_ERR
