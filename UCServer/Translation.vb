@@ -673,7 +673,7 @@ L1:
 
         If controls Is Nothing Then Exit Sub
 
-        For Each ctl As Control In CType(controls, Control.ControlCollection)
+        For Each ctl As Control In controls
             Dim bIsContainer As Boolean
 
             If m_dbgCreate Then
