@@ -1,5 +1,5 @@
 ''' <summary>
-''' An outgoing TCP link: 005's link to its PBX (Binary) and the packet link under Session.
+''' An outgoing TCP link: equPanasonic2's link to its PBX (Binary) and the packet link under Session.
 ''' The connect runs in the background; its outcome arrives as AsyncEvent CONNECTED or
 ''' CONNECTIONFAILED, and as AsyncResponse for the connect request id when one was given.
 ''' </summary>

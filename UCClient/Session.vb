@@ -1,6 +1,5 @@
 ''' <summary>
-''' A client session with UCServer over the packet port (base 21050; wire format in
-''' notes/ucclient.md §3).
+''' A client session with UCServer over the packet port (base 21050).
 ''' - Each db* call and GetSchema sends a request with a new RequestId and blocks until the reply
 '''   with that id arrives (TIMEOUT after 30 seconds, NOSESSION when not connected). When the caller
 '''   passes its own request id the call returns PENDING at once, and each reply to it is raised

@@ -1,3 +1,3 @@
-'Named by 008's Imports only; it holds nothing
+'Named by UCDirectory's Imports only; it holds nothing
 Public Class dbAttributes
 End Class
