@@ -22,7 +22,7 @@ Public Class dbPacketList
             Return New dbPacket(m_xNode)
         End Get
     End Property
-    '返回Packet的个数
+    'Returns the number of packets
     Public ReadOnly Property Count() As Integer
         Get
             On Error GoTo PROC_ERR
@@ -33,7 +33,7 @@ Public Class dbPacketList
                 If (Len(m_Name) > 0) AndAlso (UCase(m_xNode.ChildNodes(n).Name) <> m_Name) Then
                     GoTo next_n
                 End If
-                If Not (m_xNode.ChildNodes(n).NodeType <> XmlNodeType.Element) Then iCount += 1
+                If m_xNode.ChildNodes(n).NodeType = XmlNodeType.Element Then iCount += 1
 next_n:
             Next
             Return iCount
@@ -50,10 +50,9 @@ PROC_ERR:
             Dim sIDs As String = ""
             Dim n As Integer
             For n = 0 To m_xNode.ChildNodes.Count - 1
-                If Not (m_xNode.ChildNodes(n).NodeType <> XmlNodeType.Element) Then
-                    Dim xE0 As XmlElement = CType(m_xNode.ChildNodes(n), XmlElement)
-                    Dim xE As XmlElement = XmlHelper.GetElement(xE0, "Id", False)
-                    If xE IsNot Nothing Then sIDs = sIDs & xE.InnerText & ","
+                If m_xNode.ChildNodes(n).NodeType = XmlNodeType.Element Then
+                    Dim xId As XmlElement = XmlHelper.GetElement(m_xNode.ChildNodes(n), "Id", False)
+                    If xId IsNot Nothing Then sIDs = sIDs & xId.InnerText & ","
                 End If
             Next
             Return sIDs
@@ -102,10 +101,10 @@ PROC_ERR:
         If m_xNode Is Nothing Then Return False
         sId = UCase(sId)
         SyncLock m_xNode
-            For Each xR As XmlElement In m_xNode.ChildNodes
-                Dim xE As XmlElement = XmlHelper.GetElement(xR, "Id", False)
-                If xE IsNot Nothing AndAlso UCase(xE.InnerText) = sId Then
-                    m_xNode.RemoveChild(xR)
+            For Each xRow As XmlElement In m_xNode.ChildNodes
+                Dim xId As XmlElement = XmlHelper.GetElement(xRow, "Id", False)
+                If xId IsNot Nothing AndAlso UCase(xId.InnerText) = sId Then
+                    m_xNode.RemoveChild(xRow)
                     Return True
                 End If
             Next
@@ -178,7 +177,7 @@ PROC_ERR:
             If (Len(m_Name) > 0) AndAlso (UCase(m_xNode.ChildNodes(m_Position).Name) <> m_Name) Then
                 GoTo next_n
             End If
-            If Not (m_xNode.ChildNodes(m_Position).NodeType <> XmlNodeType.Element) Then Return True
+            If m_xNode.ChildNodes(m_Position).NodeType = XmlNodeType.Element Then Return True
 next_n:
         Loop
         Return False
