@@ -1,4 +1,4 @@
-' S19 federation, S20 service provisioning (and the equipment's location area, S18), each through
+' Federation, service provisioning (and the equipment's location area), each through
 ' started servers and TCP clients.
 Public Class CatalogueFederationTests
 	Private Shared Function Entities(xReply As dbPacket) As dbPacketList

@@ -1,4 +1,4 @@
-' The report catalogue (S17) and number location (S18), read from the shipped Reports.lib and
+' The report catalogue and number location, read from the shipped Reports.lib and
 ' Areas.lib through the Jet stand-in (stubs/Jet).
 <Collection("Server")>
 Public Class CatalogueTests

@@ -1,4 +1,4 @@
-' One test per job of the server (JOBS.md S2-S16), each through the started server and a TCP
+' One test per job of the server, each through the started server and a TCP
 ' client, plus the licence refusal.
 <Collection("Server")>
 Public Class ServerJobsTests

@@ -1,4 +1,4 @@
-' The text links (JOBS.md S12-S15) as a plain TCP client opens them on a started server: telnet,
+' The text links as a plain TCP client opens them on a started server: telnet,
 ' the API and OAI licence refusals, and an SMDR record.
 <Collection("Server")>
 Public Class TextLinksTests
