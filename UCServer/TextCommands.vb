@@ -7,7 +7,6 @@ Module TextCommands
         Dim sVerb As String
         Dim sEntity As String
         Dim iCount As Integer
-        Dim ltemp As Object
         Dim sText As String
         Dim oDef As defBase
         Dim qm As QueueMessage
@@ -70,8 +69,7 @@ Module TextCommands
                 Msg.Packet.Value("RequestId", Nothing) = "Console"
                 qm.m_TcpSession = Msg.m_TcpSession
                 qm.Packet.Value("Entity", Nothing) = sEntity
-                ltemp = oDef.ProcessMessage(qm)
-                Return ltemp
+                Return oDef.ProcessMessage(qm)
                 '
             Case "OAI"
                 If Left(sText, 1) = Chr(135) Then
