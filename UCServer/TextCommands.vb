@@ -98,17 +98,17 @@ ErrorHandler:
         On Error GoTo ErrorHandler
 
         '
-        Dim eExt As dbEntity
+        Dim eUser As dbEntity
         Dim qmAttach As QueueMessage
         Dim qmSDK As QueueMessage
         Dim rSDK As Response
         '
         Select Case Msg.Item("Tag", "", True)
             Case "TELNET"
-                eExt = gDefUser.GetEntity("ShortName", "SYSTEM", "", "")
-                If Not eExt Is Nothing Then
+                eUser = gDefUser.GetEntity("ShortName", "SYSTEM", "", "")
+                If Not eUser Is Nothing Then
                     qmAttach = New QueueMessage("<Packet><NoSendToHost /><Values><Application>Telnet</Application><Transport>Telnet</Transport></Values></Packet>")
-                    qmAttach.Packet.Value("Values\UserId", Nothing) = eExt.Id
+                    qmAttach.Packet.Value("Values\UserId", Nothing) = eUser.Id
                     qmAttach.Packet.Value("Id", Nothing) = Msg.m_TcpSession.m_Session.Id
                     gDefSession.ProcessSet(qmAttach)
                 End If
@@ -175,7 +175,7 @@ ErrorHandler:
         Dim sService As String
         Dim qs As dbPacket
         Dim qsMonitor As dbPacket
-        Dim qsUser As dbPacket
+        Dim qsDevice As dbPacket
         Dim rDN As Response
         Dim sList As System.Text.StringBuilder
         Dim qsDN As dbPacket
@@ -232,16 +232,16 @@ ErrorHandler:
                 qs = gDefDevice.Cache.GetEntities(New dbFilter(sFilter), "ShortName,Name,State", "ShortName", 1, 1000)
                 '
                 sResults = "CF,_MS," & sSequence & ",0," & qs.Count & ","
-                For Each qsUser In qs.SubPackets
-                    sResults = sResults & qsUser.Value("ShortName", Nothing) & ",1:" & qsUser.Value("ShortName", Nothing) & ","
+                For Each qsDevice In qs.SubPackets
+                    sResults = sResults & qsDevice.Value("ShortName", Nothing) & ",1:" & qsDevice.Value("ShortName", Nothing) & ","
                 Next
                 '
                 SendOAI(Session, sResults & "A:00FC,C:FFFC,F:01F9")
-                For Each qsUser In qs.SubPackets
-                    SendOAI(Session, "DND,1," & qsUser.Value("ShortName", Nothing) & ",1:" & qsUser.Value("ShortName", Nothing) & ",,")
-                    SendOAI(Session, "FW,1," & qsUser.Value("ShortName", Nothing) & ",1:" & qsUser.Value("ShortName", Nothing) & ",,,N")
-                    SendOAI(Session, "OL,1," & qsUser.Value("ShortName", Nothing) & ",1:" & qsUser.Value("ShortName", Nothing) & ",0")
-                    SendOAI(Session, "FE,1," & qsUser.Value("ShortName", Nothing) & ",1:" & qsUser.Value("ShortName", Nothing) & ",101D808")
+                For Each qsDevice In qs.SubPackets
+                    SendOAI(Session, "DND,1," & qsDevice.Value("ShortName", Nothing) & ",1:" & qsDevice.Value("ShortName", Nothing) & ",,")
+                    SendOAI(Session, "FW,1," & qsDevice.Value("ShortName", Nothing) & ",1:" & qsDevice.Value("ShortName", Nothing) & ",,,N")
+                    SendOAI(Session, "OL,1," & qsDevice.Value("ShortName", Nothing) & ",1:" & qsDevice.Value("ShortName", Nothing) & ",0")
+                    SendOAI(Session, "FE,1," & qsDevice.Value("ShortName", Nothing) & ",1:" & qsDevice.Value("ShortName", Nothing) & ",101D808")
                 Next
                 '
                 If sMonitorType = "6" Then
@@ -639,7 +639,7 @@ ErrorHandler:
         Resume Next
     End Sub
     Public Sub SendAPIEvent(ByVal Session As TcpSession, ByVal Packet As dbPacket, ByVal sChanges As String)
-        Dim sAuth As String = ""
+        Dim sApi As String = ""
         Dim sButtons As String
         Dim qsConn As dbEntity
         Dim sOldApi As String
@@ -658,13 +658,13 @@ ErrorHandler:
             Case "REMOVE"
                 qsConn = gDefConnection.GetEntity(sConnectionId)
                 sDN = qsConn("Contact\Tel", Nothing)
-                If CBool(gApiCustom) Then sAuth = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\RalmeLin", "ApiCLEA", "")
-                If Len(sAuth) = 0 Then sAuth = "CLEA{[9]}" & sDN & "{[9]}" & sConnectionId & "{[9]}" & qsConn("CallHistoryId", qsConn("CallId", Nothing))
+                If CBool(gApiCustom) Then sApi = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\RalmeLin", "ApiCLEA", "")
+                If Len(sApi) = 0 Then sApi = "CLEA{[9]}" & sDN & "{[9]}" & sConnectionId & "{[9]}" & qsConn("CallHistoryId", qsConn("CallId", Nothing))
             Case Else
                 If Len(sDN) = 0 Then Exit Sub
                 If InStr("," & sChanges, ",CallId", CompareMethod.Text) > 0 AndAlso Len(Packet.Value("Values\_OriginalCallId", Nothing)) > 0 Then
-                    sAuth = "CCHG{[9]}" & sDN & "{[9]}" & sConnectionId & "{[9]}" & Packet.Value("Values\_OriginalCallId", Nothing) & "{[9]}" & Packet.Value("Values\CallId", Nothing)
-                    SendAPI(Session, sAuth)
+                    sApi = "CCHG{[9]}" & sDN & "{[9]}" & sConnectionId & "{[9]}" & Packet.Value("Values\_OriginalCallId", Nothing) & "{[9]}" & Packet.Value("Values\CallId", Nothing)
+                    SendAPI(Session, sApi)
                     Exit Sub
                 End If
                 sEvent = Left(UCase(Packet.Value("Values\State", Nothing)), 4)
@@ -679,27 +679,27 @@ ErrorHandler:
                         If IsTrue(Packet.Value("Values\_Connected-" & CType(Session, ServerTcpSession).m_Session.Id, Nothing)) Then
                             sEvent = "RECO"
                         Else
-                            Dim qsCall As dbEntity = gDefConnection.Cache.GetEntity(sConnectionId)
-                            qsCall("_Connected-" & CType(Session, ServerTcpSession).m_Session.Id, Nothing) = "1"
+                            Dim qsConnection As dbEntity = gDefConnection.Cache.GetEntity(sConnectionId)
+                            qsConnection("_Connected-" & CType(Session, ServerTcpSession).m_Session.Id, Nothing) = "1"
                         End If
                 End Select
                 sCaller = Packet.Value("Values\Call\CallerContact\Tel", Nothing)
                 If Len(sCaller) = 0 Then sCaller = "{[-]}"
-                If CBool(gApiCustom) Then sAuth = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\RalmeLin", "Api" & sEvent, "")
-                If Len(sAuth) = 0 Then sAuth = sEvent & "{[9]}" & sDN & "{[9]}" & sConnectionId & "{[9]}" & Packet.Value("Values\CallId", Nothing) & "{[9]}" & Packet.Value("Values\Direction", "{[-]}") & "{[9]}" & sCaller & "{[9]}" & Packet.Value("Values\Call\CalledContact\Tel", "{[-]}") & "{[9]}" & Packet.Value("Values\Call\Trunk", "{[-]}") & "{[9]}" & Packet.Value("Values\Call\Channel", "{[-]}")
+                If CBool(gApiCustom) Then sApi = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\RalmeLin", "Api" & sEvent, "")
+                If Len(sApi) = 0 Then sApi = sEvent & "{[9]}" & sDN & "{[9]}" & sConnectionId & "{[9]}" & Packet.Value("Values\CallId", Nothing) & "{[9]}" & Packet.Value("Values\Direction", "{[-]}") & "{[9]}" & sCaller & "{[9]}" & Packet.Value("Values\Call\CalledContact\Tel", "{[-]}") & "{[9]}" & Packet.Value("Values\Call\Trunk", "{[-]}") & "{[9]}" & Packet.Value("Values\Call\Channel", "{[-]}")
         End Select
-        sAuth = Replace(sAuth, "{[Extension]}", sDN)
-        sAuth = Replace(sAuth, "{[Call]}", Packet.Value("Values\CallId", "{[-]}"))
-        sAuth = Replace(sAuth, "{[Direction]}", Packet.Value("Values\Direction", "{[-]}"))
-        sAuth = Replace(sAuth, "{[Trunk]}", Packet.Value("Values\Call\Trunk", "{[-]}"))
-        sAuth = Replace(sAuth, "{[Caller]}", Packet.Value("Values\Call\CallerContact\Tel", "{[-]}"))
-        sAuth = Replace(sAuth, "{[Called]}", Packet.Value("Values\Call\CalledContact\Tel", "{[-]}"))
+        sApi = Replace(sApi, "{[Extension]}", sDN)
+        sApi = Replace(sApi, "{[Call]}", Packet.Value("Values\CallId", "{[-]}"))
+        sApi = Replace(sApi, "{[Direction]}", Packet.Value("Values\Direction", "{[-]}"))
+        sApi = Replace(sApi, "{[Trunk]}", Packet.Value("Values\Call\Trunk", "{[-]}"))
+        sApi = Replace(sApi, "{[Caller]}", Packet.Value("Values\Call\CallerContact\Tel", "{[-]}"))
+        sApi = Replace(sApi, "{[Called]}", Packet.Value("Values\Call\CalledContact\Tel", "{[-]}"))
 
         sOldApi = Packet.Value("Values\_LastApiSend-" & CType(Session, ServerTcpSession).m_Session.Id, Nothing)
-        If sOldApi = sAuth Then Exit Sub
+        If sOldApi = sApi Then Exit Sub
         qsConn = gDefConnection.Cache.GetEntity(sConnectionId)
-        qsConn("_LastApiSend-" & CType(Session, ServerTcpSession).m_Session.Id, Nothing) = sAuth
-        SendAPI(Session, sAuth)
+        qsConn("_LastApiSend-" & CType(Session, ServerTcpSession).m_Session.Id, Nothing) = sApi
+        SendAPI(Session, sApi)
         '
 L_Exit:
         Exit Sub
