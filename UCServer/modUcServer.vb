@@ -478,11 +478,11 @@ derror:
         DealError(Err.Description & "  @  TimerTick60")
         Resume Next
 dskip:
-        Dim xRemove As Boolean
-        Dim xResult As String = ""
-        Dim xValue As Integer
+        Dim bRemove As Boolean
+        Dim sRemoveIds As String = ""
+        Dim iTimeToLive As Integer
         Dim xEnt As dbEntity
-        Dim xRem As String
+        Dim sId As String
         ' Expired ids are collected under the lock and removed only after the loop. This way the
         ' Remove commands never run while the cache is being enumerated.
         SyncLock gDefConnection.Cache.m_Dictionary
@@ -491,30 +491,30 @@ dskip:
                 ' does not expire the connection. With ttlRinging = 3, an untouched RINGING
                 ' connection passes through counts 0 to 3 and is removed on the fifth tick, when 4
                 ' > 3.
-                xValue = xEnt("_TimeToLive", 0)
+                iTimeToLive = xEnt("_TimeToLive", 0)
                 Select Case xEnt("State", Nothing)
                     Case "CONNECTED", "CONFERENCED"
-                        xRemove = CBool(xValue > ttlConnected)
+                        bRemove = CBool(iTimeToLive > ttlConnected)
                     Case "RINGING"
-                        xRemove = CBool(xValue > ttlRinging)
+                        bRemove = CBool(iTimeToLive > ttlRinging)
                     Case "HELD", "HELDXFER"
-                        xRemove = CBool(xValue > ttlHeld)
+                        bRemove = CBool(iTimeToLive > ttlHeld)
                     Case "DISCONNECTED", "CLOSING"
-                        xRemove = CBool(xValue > ttlDisconnected)
+                        bRemove = CBool(iTimeToLive > ttlDisconnected)
                     Case Else
-                        xRemove = CBool(xValue > ttlOther)
+                        bRemove = CBool(iTimeToLive > ttlOther)
                 End Select
-                If xRemove Then
-                    xResult &= xEnt.Id & ","
+                If bRemove Then
+                    sRemoveIds &= xEnt.Id & ","
                 Else
-                    xEnt("_TimeToLive", Nothing) = xValue + 1
+                    xEnt("_TimeToLive", Nothing) = iTimeToLive + 1
                 End If
             Next
         End SyncLock
 
-        For Each xRem In xResult.Split(",")
-            If Len(xRem) > 0 Then
-                QuickCommand("Remove", "<Entity>Connection</Entity><Id>" & xRem & "</Id>", Nothing)
+        For Each sId In sRemoveIds.Split(",")
+            If Len(sId) > 0 Then
+                QuickCommand("Remove", "<Entity>Connection</Entity><Id>" & sId & "</Id>", Nothing)
             End If
         Next
         QuickCommand("PurgeCalls", "", Nothing)
@@ -527,17 +527,17 @@ derror:
         Resume Next
 dskip:
         sType = UCase(sType)
-        Dim xSearch As String
-        Dim xReplace As String
+        Dim sSearch As String
+        Dim sReplace As String
         Dim xRule As dbPacket
         ' Rules run in order, and each one works on the number left by the previous rule. A rule
         ' without ContactType applies to every type, because its default is sType itself. Match is
         ' a regular expression.
         For Each xRule In gNumberRules.SubPackets
             If sType = xRule.Value("ContactType", sType) Then
-                xSearch = xRule.Value("Match", Nothing)
-                xReplace = xRule.Value("Replace", Nothing)
-                sTel = System.Text.RegularExpressions.Regex.Replace(sTel, xSearch, xReplace)
+                sSearch = xRule.Value("Match", Nothing)
+                sReplace = xRule.Value("Replace", Nothing)
+                sTel = System.Text.RegularExpressions.Regex.Replace(sTel, sSearch, sReplace)
             End If
         Next
     End Sub
