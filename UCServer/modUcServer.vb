@@ -494,15 +494,15 @@ dskip:
                 iTimeToLive = xEnt("_TimeToLive", 0)
                 Select Case xEnt("State", Nothing)
                     Case "CONNECTED", "CONFERENCED"
-                        bRemove = CBool(iTimeToLive > ttlConnected)
+                        bRemove = iTimeToLive > ttlConnected
                     Case "RINGING"
-                        bRemove = CBool(iTimeToLive > ttlRinging)
+                        bRemove = iTimeToLive > ttlRinging
                     Case "HELD", "HELDXFER"
-                        bRemove = CBool(iTimeToLive > ttlHeld)
+                        bRemove = iTimeToLive > ttlHeld
                     Case "DISCONNECTED", "CLOSING"
-                        bRemove = CBool(iTimeToLive > ttlDisconnected)
+                        bRemove = iTimeToLive > ttlDisconnected
                     Case Else
-                        bRemove = CBool(iTimeToLive > ttlOther)
+                        bRemove = iTimeToLive > ttlOther
                 End Select
                 If bRemove Then
                     sRemoveIds &= xEnt.Id & ","
