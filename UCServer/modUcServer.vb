@@ -716,7 +716,7 @@ derror:
 dskip:
         If InStr(Command$(), "-NoServiceCheck", CompareMethod.Text) > 0 Then Exit Sub
 
-        Dim bCreate As Boolean
+        Dim bDelete As Boolean
         Dim bUpdateGateway As Boolean
         Dim bUpdateMatcher As Boolean
         Dim bUpdateRecorder As Boolean
@@ -724,7 +724,7 @@ dskip:
         Dim iManager As Integer
         Dim iRet As Integer
 
-        Dim gStatus As ServiceStatus
+        Dim oStatus As ServiceStatus
         Dim sEquipList As String
         Dim sPath As String
         Dim sParams As String
@@ -734,7 +734,7 @@ dskip:
         Dim xKey As Microsoft.Win32.RegistryKey
         Dim xEq As dbPacket
         Dim xEquip As dbPacket
-        Dim xEnt As String
+        Dim sService As String
         Dim ServiceNames() As String
 
         iManager = OpenSCManager(Nothing, Nothing, SC_MANAGER_ALL_ACCESS)
@@ -751,14 +751,14 @@ dskip:
         bUpdateMatcher = IsTrue(gDefSystemPage.GetField("MATCHING", "Active"))
         ServiceNames = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services").GetSubKeyNames
 
-        For Each xEnt In ServiceNames
-            If UCase(Left(xEnt, 13)) = "UCCALLMATCHER" Or _
-                UCase(Left(xEnt, 9)) = "UCGATEWAY" Or _
-                 UCase(Left(xEnt, 11)) = "UCTELEPHONY" Or _
-                  UCase(Left(xEnt, 10)) = "UCRECORDER" Then
-                xKey = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\" & xEnt)
+        For Each sService In ServiceNames
+            If UCase(Left(sService, 13)) = "UCCALLMATCHER" Or _
+                UCase(Left(sService, 9)) = "UCGATEWAY" Or _
+                 UCase(Left(sService, 11)) = "UCTELEPHONY" Or _
+                  UCase(Left(sService, 10)) = "UCRECORDER" Then
+                xKey = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\" & sService)
                 sTitle = xKey.GetValue("DisplayName")
-                sServices = sServices & xEnt & ","
+                sServices = sServices & sService & ","
                 sPath = xKey.GetValue("ImagePath")
                 sServiceName = Mid(sPath, InStr(sPath & "-id=", "-id=") + 4)
                 sServiceName = Left(sServiceName, InStr(sServiceName & " ", " ") - 1)
@@ -775,15 +775,15 @@ dskip:
 
                 ' For the single-instance helpers, the first matching service is kept if that
                 ' helper is wanted. Clearing the flag then stops a second one from being created
-                ' later. Any further matching service then has bCreate set and is removed.
-                If UCase(Left(xEnt, 13)) = "UCCALLMATCHER" Then
-                    bCreate = Not bUpdateMatcher
+                ' later. Any further matching service then has bDelete set and is removed.
+                If UCase(Left(sService, 13)) = "UCCALLMATCHER" Then
+                    bDelete = Not bUpdateMatcher
                     bUpdateMatcher = False
-                ElseIf UCase(Left(xEnt, 9)) = "UCGATEWAY" Then
-                    bCreate = Not bUpdateGateway
+                ElseIf UCase(Left(sService, 9)) = "UCGATEWAY" Then
+                    bDelete = Not bUpdateGateway
                     bUpdateGateway = False
-                ElseIf UCase(Left(xEnt, 10)) = "UCRECORDER" Then
-                    bCreate = Not bUpdateRecorder
+                ElseIf UCase(Left(sService, 10)) = "UCRECORDER" Then
+                    bDelete = Not bUpdateRecorder
                     bUpdateRecorder = False
                 Else
                     xEq = Nothing
@@ -793,24 +793,23 @@ dskip:
                     ' A telephony service is removed when its equipment id was already claimed by
                     ' an earlier service, when the equipment no longer exists, or when the
                     ' equipment is marked Remote.
-                    bCreate = InStr(sEquipList, sServiceName, CompareMethod.Text) > 0 Or (xEq Is Nothing)
+                    bDelete = InStr(sEquipList, sServiceName, CompareMethod.Text) > 0 Or (xEq Is Nothing)
                     If Not xEq Is Nothing Then
-                        If IsTrue(xEq.Value("Remote", Nothing)) Then bCreate = True
+                        If IsTrue(xEq.Value("Remote", Nothing)) Then bDelete = True
                         ' A kept telephony service writes its service name back onto the equipment
                         ' when the stored name differs.
-                        If Not bCreate And xEq.Value("Service", Nothing) <> xEnt Then gDefEquipment.ProcessSet(New QueueMessage("<Packet><Id>" & xEq.Id & "</Id><Values><Service>" & xEnt & "</Service></Values></Packet>"))
+                        If Not bDelete And xEq.Value("Service", Nothing) <> sService Then gDefEquipment.ProcessSet(New QueueMessage("<Packet><Id>" & xEq.Id & "</Id><Values><Service>" & sService & "</Service></Values></Packet>"))
                     End If
                 End If
-                ' Despite the name, a set bCreate means the existing service is stopped and
-                ' deleted here.
-                If bCreate Then
+                ' A set bDelete means the existing service is stopped and deleted here.
+                If bDelete Then
                     xKey.Close()
                     xKey = Nothing
 
                     ' The service is sent a stop request before it is deleted.
-                    iService = OpenService(iManager, xEnt, SERVICE_ALL_ACCESS)
+                    iService = OpenService(iManager, sService, SERVICE_ALL_ACCESS)
                     If iService Then
-                        iRet = ControlService(iService, SERVICE_CONTROL_STOP, gStatus)
+                        iRet = ControlService(iService, SERVICE_CONTROL_STOP, oStatus)
                         DeleteService(iService)
                         CloseServiceHandle(iService)
                     End If
@@ -818,7 +817,7 @@ dskip:
                     sEquipList = sEquipList & sServiceName & ","
                     xKey.Close()
                     xKey = Nothing
-                    xEnt = xEnt
+                    sService = sService
                 End If
             End If
         Next
