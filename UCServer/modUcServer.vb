@@ -817,7 +817,6 @@ dskip:
                     sEquipList = sEquipList & sServiceName & ","
                     xKey.Close()
                     xKey = Nothing
-                    sService = sService
                 End If
             End If
         Next
