@@ -310,7 +310,6 @@ dskip:
                 DealError("UDP Quit")
                 Exit Sub
             End If
-            Dim s As String = Text.Encoding.Unicode.GetString(Bs)
             Bs = Text.Encoding.Unicode.GetBytes("<packet><command>ServerIsHere</command></packet>")
             udpBroadcast.Send(Bs, Bs.Length, IPEP)
         End While
