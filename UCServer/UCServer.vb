@@ -170,7 +170,7 @@ SkipError:
 
         Dim sCompany As String
         Dim sContact As String
-        Dim sName As String
+        Dim sCompanyId As String
         Dim sDeleteIDs As String
         Dim vDirectoryId As Object
 
@@ -221,7 +221,7 @@ SkipError:
 
             Case "CREATE", "SET", "DELETE"
 
-                sName = xValues.Value("Id", xValues.Value("Filter\Id"))
+                sCompanyId = xValues.Value("Id", xValues.Value("Filter\Id"))
 
                 ' RUN A DISPLAY NAME
                 xValues.Value("DisplayName") = GetDisplayName(xValues)
@@ -229,7 +229,7 @@ SkipError:
 
                 If sCommand = "DELETE" Then
                     ' remove matching directory entries
-                    QuickCommand("Delete", "<Entity>Contact</Entity><Filter><ForeignId>" & System.Security.SecurityElement.Escape(sName) & "</ForeignId></Filter>", Nothing)
+                    QuickCommand("Delete", "<Entity>Contact</Entity><Filter><ForeignId>" & System.Security.SecurityElement.Escape(sCompanyId) & "</ForeignId></Filter>", Nothing)
 
                 Else
                     ' split necessary words
@@ -245,7 +245,7 @@ SkipError:
                         End If
                     Next
                     If xFilterCompany.Count > 0 Then
-                        xInsertValues.Value("ForeignId") = sName
+                        xInsertValues.Value("ForeignId") = sCompanyId
                         xInsertValues.Value("Name") = xValues.Value("DisplayName")
                         xInsertValues.Value("ClassType") = "CE"
                         QuickCommand("Set", "<Entity>Contact</Entity>" & xFilterCompany.OuterXml & xInsertValues.OuterXml, Nothing)
@@ -254,11 +254,11 @@ SkipError:
                 End If
 
                 ' FIND EXISTING COMPANY WORDS IN DATABASE
-                If sCommand <> "CREATE" And Len(sName) > 0 Then
+                If sCommand <> "CREATE" And Len(sCompanyId) > 0 Then
 
                     ' GET WORDS OF THIS COMPANY
                     cmd = New SqlCommand("select * from CompanyWord where CompanyId=cast(@CompanyId as uniqueidentifier)", dbConn)
-                    cmd.Parameters.AddWithValue("@CompanyId", sName)
+                    cmd.Parameters.AddWithValue("@CompanyId", sCompanyId)
                     cmd.CommandTimeout = dbCommandTimeout
                     rst = cmd.ExecuteReader
                     If Not rst Is Nothing Then
@@ -291,7 +291,7 @@ SkipError:
                 For i = 1 To UBound(sWords, 2)
                     If Len(sWords(0, i)) > 0 Then
                         sDeleteIDs = sDeleteIDs & "insert into CompanyWord (CompanyId, Word, ClassType) values ('" _
-                                & Replace(sName, "'", "''") & "','" & Replace(Left$(sWords(0, i), 50), "'", "''") & "','" & Replace(sWords(1, i), "'", "''") & "'); "
+                                & Replace(sCompanyId, "'", "''") & "','" & Replace(Left$(sWords(0, i), 50), "'", "''") & "','" & Replace(sWords(1, i), "'", "''") & "'); "
                     End If
                     If Len(sDeleteIDs) > 1000 Then
                         cmd = New SqlCommand(sDeleteIDs, dbConn)
