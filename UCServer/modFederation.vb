@@ -600,16 +600,16 @@ ErrorHandler:
 
                 Case "EQUIPMENTS", "DEVICES"
                     Dim defEntity As defBase = IIf(UCase$(sResponseId) = "EQUIPMENTS", gDefEquipment, gDefDevice)
-                    Dim Queue As New QueueMessage
+                    Dim Msg As New QueueMessage
                     For Each entPacket As dbPacket In Packet("Entities", False).SubPackets
                         If IsTrue(entPacket("Remote", Nothing)) Then Continue For
 
-                        Queue.Packet("CanCreate") = "1"
-                        Queue.Packet("Filter\Id") = entPacket.Id
-                        Queue.SubPacket("Values", False) = entPacket
-                        Queue.Packet("Values\Remote") = "1"
-                        Queue.Packet("Values\EnterpriseId") = Id
-                        defEntity.ProcessSet(Queue)
+                        Msg.Packet("CanCreate") = "1"
+                        Msg.Packet("Filter\Id") = entPacket.Id
+                        Msg.SubPacket("Values", False) = entPacket
+                        Msg.Packet("Values\Remote") = "1"
+                        Msg.Packet("Values\EnterpriseId") = Id
+                        defEntity.ProcessSet(Msg)
                     Next
 
                 Case "MESSAGES"
@@ -637,8 +637,8 @@ ErrorHandler:
             Dim sEvent As String
             Dim sDestination As String
             Dim entValues As dbPacket
-            Dim entEntity As defBase
-            Dim Queue As QueueMessage
+            Dim defEntity As defBase
+            Dim Msg As QueueMessage
 
             On Error GoTo ErrorHandler
 
@@ -660,24 +660,24 @@ ErrorHandler:
                     End If
 
                 Case "FEDEQUIPMENTS", "FEDDEVICES"
-                    entEntity = IIf(UCase(Packet("MonitorId")) = "FEDEQUIPMENTS", gDefEquipment, gDefDevice)
-                    Queue = New QueueMessage
+                    defEntity = IIf(UCase(Packet("MonitorId")) = "FEDEQUIPMENTS", gDefEquipment, gDefDevice)
+                    Msg = New QueueMessage
 
                     ' Is this a local or remote event
                     If IsTrue(Packet("Values\Remote")) Then Exit Sub
 
                     Select Case UCase(Packet("Event"))
                         Case "ADD", "UPDATE"
-                            Queue.Packet("CanCreate") = "1"
-                            Queue.Packet("Filter\Id") = Packet.Id
-                            Queue.SubPacket("Values", False) = Packet("Values", False)
-                            Queue.Packet("Values\Remote") = "1"
-                            Queue.Packet("Values\EnterpriseId") = Id
-                            entEntity.ProcessSet(Queue)
+                            Msg.Packet("CanCreate") = "1"
+                            Msg.Packet("Filter\Id") = Packet.Id
+                            Msg.SubPacket("Values", False) = Packet("Values", False)
+                            Msg.Packet("Values\Remote") = "1"
+                            Msg.Packet("Values\EnterpriseId") = Id
+                            defEntity.ProcessSet(Msg)
 
                         Case "REMOVE"
-                            Queue.Packet("Filter\Id") = Packet.Id
-                            entEntity.ProcessDelete(Queue)
+                            Msg.Packet("Filter\Id") = Packet.Id
+                            defEntity.ProcessDelete(Msg)
                     End Select
 
             End Select
