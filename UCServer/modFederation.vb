@@ -36,8 +36,8 @@ Friend Module modFederation
         Dim entPacket As dbPacket
         Dim nBase As Integer
         Dim nFree As Integer
-        Dim bFederationOff As Boolean
-        Dim bOnlineOff As Boolean
+        Dim bFederationWasActive As Boolean
+        Dim bOnlineWasActive As Boolean
 
         On Error GoTo ErrorHandler
 
@@ -58,8 +58,8 @@ Friend Module modFederation
             gOnlinePort = GetSetting("Machine\OnlinePort", gOnlinePort)
 
             ' Get status
-            bFederationOff = gFederationActive
-            bOnlineOff = gOnlineActive
+            bFederationWasActive = gFederationActive
+            bOnlineWasActive = gOnlineActive
 
             If entFederation IsNot Nothing AndAlso Len(entFederation.Id) > 0 Then
                 gFederationActive = IsTrue(entFederation("Active", Nothing))
@@ -148,14 +148,14 @@ Friend Module modFederation
         End With
 
         ' Update the status
-        If bFederationOff <> gFederationActive Then
+        If bFederationWasActive <> gFederationActive Then
             If gFederationActive Then
                 QuickSet("SYSTEMPAGE", entFederation.Id, New dbValues("State=READY"))
             ElseIf entFederation IsNot Nothing Then
                 QuickSet("SYSTEMPAGE", entFederation.Id, New dbValues("State=OFFLINE"))
             End If
         End If
-        If bOnlineOff <> gOnlineActive Then
+        If bOnlineWasActive <> gOnlineActive Then
             If gOnlineActive Then
                 QuickSet("SYSTEMPAGE", entOnline.Id, New dbValues("State=CONNECTING"))
             ElseIf entOnline IsNot Nothing Then
