@@ -7,7 +7,7 @@ Module Areas
 
     Public Function GetLocation(ByRef sTel As String, ByVal iLocationId As Integer, ByVal bCleanCalled As Boolean) As dbPacket
         Dim bCountryFound As Boolean
-        Dim lAreaId As Long, lAreaId2 As Long
+        Dim lTimeZoneId As Long, lTimeZoneId2 As Long
         On Error GoTo DealError
         If iLocationId = 0 Then Return Nothing
 
@@ -24,8 +24,8 @@ Module Areas
         ' they are read from this clone rather than from the entry kept in gLocations.
         Loc = Loc.Clone
 
-        Dim sId As String, sSd As String, sTd As String, iGmtOffset As Integer
-        sId = Loc.Value("Country\InternationalAccess") 'This needs to have default setting (typically 011)
+        Dim sIntAccess As String, sSd As String, sTd As String, iGmtOffset As Integer
+        sIntAccess = Loc.Value("Country\InternationalAccess") 'This needs to have default setting (typically 011)
         sSd = Loc.Value("Country\StdAccess")
 
         sLoc = "" : sResult = ""
@@ -34,13 +34,13 @@ Module Areas
         LocArea = Loc("Area")
         sTelFormat = LocCountry.Value("Format")
         If Len(sTelFormat) = 0 Then sTelFormat = "C (SA) NNN N" Else If InStr(sTelFormat, "C") = 0 Then sTelFormat = "C " & sTelFormat
-        If Left(sTel, 1) = "+" Then sTel = sId & Mid(sTel, 2)
-        If sId = "011" AndAlso Left(sTel, 1) = "1" AndAlso Len(sTel) = 11 Then sTel = Mid(sTel, 2)
+        If Left(sTel, 1) = "+" Then sTel = sIntAccess & Mid(sTel, 2)
+        If sIntAccess = "011" AndAlso Left(sTel, 1) = "1" AndAlso Len(sTel) = 11 Then sTel = Mid(sTel, 2)
         sTd = DigitsOnly(sTel)
         ResLoc.Value("Tel") = sTd
 
-        If Left(sTd, Len(sId)) = sId And Len(sId) > 0 Then      'Was international access provided
-            sTd = Mid(sTd, Len(sId) + 1)
+        If Left(sTd, Len(sIntAccess)) = sIntAccess And Len(sIntAccess) > 0 Then      'Was international access provided
+            sTd = Mid(sTd, Len(sIntAccess) + 1)
             lRes = GetLocationRes(sTd)
         Else
             If Left(sTd, Len(sSd)) = sSd Then                   'Not ignoring std?
@@ -97,7 +97,7 @@ NonGeoGraphLookup:
 
         If lRes IsNot Nothing AndAlso lRes.HasRows Then
             ' bCountryFound is set only when the number belongs to another country. That decides
-            ' "+code" versus the std prefix in the format, and the sId prefix on the returned Tel.
+            ' "+code" versus the std prefix in the format, and the international prefix on the returned Tel.
             If Len(lRes("CCode")) > 0 And lRes("CCode") <> Val(LocCountry.Value("Code")) Then
                 bCountryFound = True
                 LocCountry.Value("Id") = lRes("CId")
@@ -110,8 +110,8 @@ NonGeoGraphLookup:
             iFrom = Val(lRes("CRemainderMin") & "")
             iTo = Val(lRes("CRemainderMax") & "")
 
-            lAreaId = Val(lRes("CTimeZoneId") & "")
-            lAreaId2 = Val(lRes("CTimeZoneId2") & "")
+            lTimeZoneId = Val(lRes("CTimeZoneId") & "")
+            lTimeZoneId2 = Val(lRes("CTimeZoneId2") & "")
             On Error GoTo DealError
 
             If Len(lRes("Code") & "") > 0 Then
@@ -167,7 +167,7 @@ NonGeoGraphLookup:
                 If Val(lRes("RemainderMax") & "") > 0 Then iTo = lRes("RemainderMax")
                 ' An area with its own time zone replaces the country zone and drops the second
                 ' zone.
-                If Val(lRes("TimeZoneID") & "") > 0 Then lAreaId = lRes("TimeZoneId") : lAreaId2 = 0 'If Area has independant TimeZoneId - Don't show the neighbours
+                If Val(lRes("TimeZoneID") & "") > 0 Then lTimeZoneId = lRes("TimeZoneId") : lTimeZoneId2 = 0 'If Area has independant TimeZoneId - Don't show the neighbours
                 'Area must have been found by now!!!
                 On Error GoTo DealError
                 If iFrom > 0 And Len(sTd) < iFrom Then
@@ -216,17 +216,17 @@ NonGeoGraphLookup:
         ResLoc.Value("DisplayTel") = sResult
 
         ' sTel is passed ByRef and is rewritten to the normalised digits.
-        sTel = IIf(bCountryFound, sId, "") & DigitsOnly(sResult) : ResLoc.Value("Tel") = sTel
+        sTel = IIf(bCountryFound, sIntAccess, "") & DigitsOnly(sResult) : ResLoc.Value("Tel") = sTel
         'Get the TimeZone - If there isn't one get it from the country
-        If lAreaId = 0 Then lAreaId = Val(Loc.Value("TimeZone\Id"))
+        If lTimeZoneId = 0 Then lTimeZoneId = Val(Loc.Value("TimeZone\Id"))
 
-        If lAreaId > 0 Then
+        If lTimeZoneId > 0 Then
             Dim Tz As dbPacket, Tz2 As dbPacket
-            Tz = GetTimeZone("TimeZone", lAreaId)
+            Tz = GetTimeZone("TimeZone", lTimeZoneId)
 
-            If lAreaId2 > 0 Then
-                Tz2 = GetTimeZone("TimeZone2", lAreaId2) : ResLoc.Append(Tz2)
-            ElseIf lAreaId <> Loc.Value("TimeZone\Id", 0) Then                           'Get my differences - Only when we have changed timeZone
+            If lTimeZoneId2 > 0 Then
+                Tz2 = GetTimeZone("TimeZone2", lTimeZoneId2) : ResLoc.Append(Tz2)
+            ElseIf lTimeZoneId <> Loc.Value("TimeZone\Id", 0) Then                           'Get my differences - Only when we have changed timeZone
                 Tz.Value("DisplayName") = QT("TimeZone:" & Tz.Value("Name"))
                 iGmtOffset = Tz.Value("GmtOffset", 0) - Loc.Value("TimeZone\GmtOffset", 0)
                 Tz.Value("Difference") = IIf(iGmtOffset > 0, "+", "") & iGmtOffset
@@ -315,7 +315,7 @@ DealError:
     Private Function GetTimeZone(ByVal sName As String, ByVal TimeZoneId As Object) As dbPacket
         On Error GoTo DealError
         Dim lCommand As OleDbCommand, lRes As OleDbDataReader
-        Dim Loc As dbPacket = Nothing
+        Dim Tz As dbPacket = Nothing
 
         ' TimeZoneId is untyped. A null value or zero returns Nothing, and a missing row also
         ' returns Nothing.
@@ -327,14 +327,14 @@ DealError:
         lCommand = New OleDbCommand("SELECT * from TimeZone where Id=" & TimeZoneId, gLocConn)
         lRes = lCommand.ExecuteReader() : lCommand.Dispose()
         If lRes.Read Then
-            Loc = New dbPacket(sName)
-            Loc.Value("Id") = TimeZoneId
-            Loc.Value("Code") = lRes("Code") & ""
-            Loc.Value("Name") = lRes("Name") & ""
-            Loc.Value("GmtOffset") = lRes("GmtOffset")
+            Tz = New dbPacket(sName)
+            Tz.Value("Id") = TimeZoneId
+            Tz.Value("Code") = lRes("Code") & ""
+            Tz.Value("Name") = lRes("Name") & ""
+            Tz.Value("GmtOffset") = lRes("GmtOffset")
         End If
         lRes.Close()
-        Return Loc
+        Return Tz
 DealError:
         DealError(Err.Description & " @ basLocation.GetTimeZone")
         Resume Next
@@ -362,7 +362,7 @@ DealError:
         Dim Loc As dbPacket
         Dim Command As OleDbCommand         'Generates sql
         Dim lRes As OleDbDataReader          'The options of the relevent selection
-        Dim sIdent As String, sName As String
+        Dim sIdent As String, sCountryCode As String
         Dim x As Integer          'Field counter
 
         Loc = New dbPacket("Loc" & iLocationId)
@@ -393,8 +393,8 @@ DealError:
             lRes = Command.ExecuteReader() : Command.Dispose()
 
             If lRes.Read Then
-                sName = lRes("Code")
-                Loc.Value("Country") = sName
+                sCountryCode = lRes("Code")
+                Loc.Value("Country") = sCountryCode
                 '----Place The Country Data in the packet----
                 For x = 1 To lRes.FieldCount
                     Loc.Value("Country\" & lRes.GetName(x - 1)) = lRes.GetValue(x - 1)
