@@ -193,7 +193,7 @@ ErrorHandler:
     Resume Next
   End Sub
 
-  Friend Overrides Sub OnReceive(ByVal m_ByteBlock() As Byte, ByVal iLength As Integer)
+  Friend Overrides Sub OnReceive(ByVal Bytes() As Byte, ByVal iLength As Integer)
     On Error GoTo ErrorHandler
 
     Dim iStart As Integer = 0
@@ -205,22 +205,22 @@ ErrorHandler:
     End If
 
     While iLength > 0
-      If iLength < 4 OrElse iStart + 4 > m_ByteBlock.Length Then
+      If iLength < 4 OrElse iStart + 4 > Bytes.Length Then
         Exit While
       End If
 
       Dim sbTemp As Text.StringBuilder = New Text.StringBuilder
 
-      iLen = m_ByteBlock(iStart) + m_ByteBlock(iStart + 1) * 256
+      iLen = Bytes(iStart) + Bytes(iStart + 1) * 256
 
-      If iLen > iLength - 4 OrElse iStart + 4 + iLen > m_ByteBlock.Length Then
+      If iLen > iLength - 4 OrElse iStart + 4 + iLen > Bytes.Length Then
         Exit While
       End If
 
       iStart = iStart + 4
 
       For iSeg = iStart To CInt(iStart + iLen - 1)
-        sbTemp.Append(Chr(m_ByteBlock(iSeg)))
+        sbTemp.Append(Chr(Bytes(iSeg)))
       Next
 
       iLength = CInt(iLength - (iLen + 4))

@@ -24,8 +24,8 @@ Public Class TcpSession
     Public Encrypted As Boolean = False
     Friend Sub DoReceive(ByVal ar As IAsyncResult)
         On Error GoTo PROC_ERR
-        Dim xRow As New XmlDocument
-        xRow.XmlResolver = Nothing
+        Dim xDoc As New XmlDocument
+        xDoc.XmlResolver = Nothing
         Dim bytes As Integer
         Dim BytesInEncryptedBuffer As Long
         Dim iStartIndex, iEndIndex As Integer
@@ -91,15 +91,15 @@ Public Class TcpSession
                     Dim iEnd As Long = sLine.IndexOf("</packet>", StringComparison.CurrentCultureIgnoreCase)
                     If iEnd = -1 Then Exit Do
                     sXML = sLine.Substring(0, iEnd + 9)
-                    xRow.PreserveWhitespace = False
-                    xRow.LoadXml(sXML)
+                    xDoc.PreserveWhitespace = False
+                    xDoc.LoadXml(sXML)
                     sLine = Mid(sLine, iEnd + 10)
-                    If xRow.DocumentElement Is Nothing Then
+                    If xDoc.DocumentElement Is Nothing Then
                         m_Buffer = sLine
                         OnMalformed(sXML)
                         GoTo ReceiveNext
                     End If
-                    Packet = New dbPacket(xRow.DocumentElement)
+                    Packet = New dbPacket(xDoc.DocumentElement)
                     OnReceive(Packet)
                 Loop
                 m_Buffer = sLine
@@ -146,12 +146,12 @@ PROC_ERR:
         On Error GoTo PROC_ERR
         If m_Socket Is Nothing Then Exit Sub
         If m_Type = ClientSessionType.Binary Or bForceBinary Then
-            Dim m_ByteBlock(Len(sData) - 1) As Byte
+            Dim Bytes(Len(sData) - 1) As Byte
             Dim i As Integer
             For i = 1 To Len(sData)
-                m_ByteBlock(i - 1) = Asc(Mid(sData, i, 1))
+                Bytes(i - 1) = Asc(Mid(sData, i, 1))
             Next
-            m_Socket.Send(m_ByteBlock)
+            m_Socket.Send(Bytes)
             Exit Sub
         End If
         On Error Resume Next
@@ -235,7 +235,7 @@ PROC_ERR:
     End Sub
     Friend Overridable Sub OnMalformed(ByVal sData As String)
     End Sub
-    Friend Overridable Sub OnReceive(ByVal m_ByteBlock() As Byte, ByVal iLength As Integer)
+    Friend Overridable Sub OnReceive(ByVal Bytes() As Byte, ByVal iLength As Integer)
     End Sub
     Friend Overridable Sub OnReceive(ByVal Packet As dbPacket)
     End Sub
