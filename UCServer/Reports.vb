@@ -24,9 +24,9 @@ PROC_EXIT:
 
 
     Public Function GetReportDefinitions(ByVal Msg As QueueMessage) As Response
-        Dim rs As OleDbDataReader
-        Dim rs1 As OleDbDataReader
-        Dim rs2 As OleDbDataReader
+        Dim rsReports As OleDbDataReader
+        Dim rsSections As OleDbDataReader
+        Dim rsTabs As OleDbDataReader
         Dim sCommand As OleDbCommand
         On Error GoTo PROC_ERR
         InitReports()
@@ -43,43 +43,43 @@ PROC_EXIT:
         ' Builds Tabs > Tab > Section > Report, each level sorted by its [Order] column; ORDER is
         ' bracketed because it is a reserved word.
         sCommand = New OleDbCommand("SELECT Id,Title from Tabs order by [Order]", gRepConn)
-        rs2 = sCommand.ExecuteReader
-        If rs2 Is Nothing Then
+        rsTabs = sCommand.ExecuteReader
+        If rsTabs Is Nothing Then
             Return New Response("FAILURE", "DATAERROR")
         End If
-        Do While rs2.Read
+        Do While rsTabs.Read
             pTabs = New dbPacket("Tab")
             ' Appending "" turns a DBNull column into an empty string.
-            pTabs.Attribute("Id") = rs2("Id") & ""
-            pTabs.Attribute("Title") = rs2("Title") & ""
+            pTabs.Attribute("Id") = rsTabs("Id") & ""
+            pTabs.Attribute("Title") = rsTabs("Title") & ""
             sCommand = New OleDbCommand("SELECT Id,Picture,Title from Sections where TabId=? order by [Order]", gRepConn)
-            sCommand.Parameters.AddWithValue("@TabId", rs2("Id") & "")
-            rs1 = sCommand.ExecuteReader
-            Do While rs1.Read
+            sCommand.Parameters.AddWithValue("@TabId", rsTabs("Id") & "")
+            rsSections = sCommand.ExecuteReader
+            Do While rsSections.Read
                 pSections = New dbPacket("Section")
-                pSections.Attribute("Id") = rs1("Id") & ""
-                pSections.Attribute("Picture") = rs1("Picture") & ""
-                pSections.Attribute("Title") = rs1("Title") & ""
+                pSections.Attribute("Id") = rsSections("Id") & ""
+                pSections.Attribute("Picture") = rsSections("Picture") & ""
+                pSections.Attribute("Title") = rsSections("Title") & ""
 
                 sCommand = New OleDbCommand("SELECT Id,Picture,Title from Reports where SectionId=? order by [Order]", gRepConn)
-                sCommand.Parameters.AddWithValue("@SectionId", rs1("Id") & "")
-                rs = sCommand.ExecuteReader
-                Do While rs.Read
+                sCommand.Parameters.AddWithValue("@SectionId", rsSections("Id") & "")
+                rsReports = sCommand.ExecuteReader
+                Do While rsReports.Read
                     pReports = New dbPacket("Report")
-                    pReports.Attribute("Id") = rs("Id") & ""
-                    pReports.Attribute("Picture") = rs("Picture") & ""
-                    pReports.Attribute("Title") = rs("Title") & ""
+                    pReports.Attribute("Id") = rsReports("Id") & ""
+                    pReports.Attribute("Picture") = rsReports("Picture") & ""
+                    pReports.Attribute("Title") = rsReports("Title") & ""
                     pSections.Append(pReports)
                 Loop
-                rs.Close()
+                rsReports.Close()
 
                 pTabs.Append(pSections)
             Loop
-            rs1.Close()
+            rsSections.Close()
 
             packetTabs.Append(pTabs)
         Loop
-        rs2.Close()
+        rsTabs.Close()
 
         packet.Append(packetTabs)
         GetReportDefinitions = New Response("SUCCESS", packet)
