@@ -27,7 +27,7 @@ PROC_EXIT:
         Dim rsReports As OleDbDataReader
         Dim rsSections As OleDbDataReader
         Dim rsTabs As OleDbDataReader
-        Dim sCommand As OleDbCommand
+        Dim oCommand As OleDbCommand
         On Error GoTo PROC_ERR
         InitReports()
         If gRepConn.State <> System.Data.ConnectionState.Open Then
@@ -42,8 +42,8 @@ PROC_EXIT:
 
         ' Builds Tabs > Tab > Section > Report, each level sorted by its [Order] column; ORDER is
         ' bracketed because it is a reserved word.
-        sCommand = New OleDbCommand("SELECT Id,Title from Tabs order by [Order]", gRepConn)
-        rsTabs = sCommand.ExecuteReader
+        oCommand = New OleDbCommand("SELECT Id,Title from Tabs order by [Order]", gRepConn)
+        rsTabs = oCommand.ExecuteReader
         If rsTabs Is Nothing Then
             Return New Response("FAILURE", "DATAERROR")
         End If
@@ -52,18 +52,18 @@ PROC_EXIT:
             ' Appending "" turns a DBNull column into an empty string.
             pTabs.Attribute("Id") = rsTabs("Id") & ""
             pTabs.Attribute("Title") = rsTabs("Title") & ""
-            sCommand = New OleDbCommand("SELECT Id,Picture,Title from Sections where TabId=? order by [Order]", gRepConn)
-            sCommand.Parameters.AddWithValue("@TabId", rsTabs("Id") & "")
-            rsSections = sCommand.ExecuteReader
+            oCommand = New OleDbCommand("SELECT Id,Picture,Title from Sections where TabId=? order by [Order]", gRepConn)
+            oCommand.Parameters.AddWithValue("@TabId", rsTabs("Id") & "")
+            rsSections = oCommand.ExecuteReader
             Do While rsSections.Read
                 pSections = New dbPacket("Section")
                 pSections.Attribute("Id") = rsSections("Id") & ""
                 pSections.Attribute("Picture") = rsSections("Picture") & ""
                 pSections.Attribute("Title") = rsSections("Title") & ""
 
-                sCommand = New OleDbCommand("SELECT Id,Picture,Title from Reports where SectionId=? order by [Order]", gRepConn)
-                sCommand.Parameters.AddWithValue("@SectionId", rsSections("Id") & "")
-                rsReports = sCommand.ExecuteReader
+                oCommand = New OleDbCommand("SELECT Id,Picture,Title from Reports where SectionId=? order by [Order]", gRepConn)
+                oCommand.Parameters.AddWithValue("@SectionId", rsSections("Id") & "")
+                rsReports = oCommand.ExecuteReader
                 Do While rsReports.Read
                     pReports = New dbPacket("Report")
                     pReports.Attribute("Id") = rsReports("Id") & ""
@@ -98,7 +98,7 @@ PROC_ERR:
 
     Public Function GetReportDefinition(ByVal Msg As QueueMessage) As Response
         Dim rs As OleDbDataReader
-        Dim sCommand As OleDbCommand
+        Dim oCommand As OleDbCommand
         On Error GoTo PROC_ERR
         InitReports()
         If gRepConn.State <> System.Data.ConnectionState.Open Then GoTo PROC_BROKEN
@@ -108,9 +108,9 @@ PROC_ERR:
 
         ' The left outer join still finds a report whose SectionId matches no section; its
         ' SectionTitle then comes back as an empty string.
-        sCommand = New OleDbCommand("SELECT Reports.*,Sections.Title as SectionTitle from [Reports]  left outer join Sections on Sections.Id=Reports.SectionId where Reports.Id=?", gRepConn)
-        sCommand.Parameters.AddWithValue("@ReportId", UCase(Msg.Packet.Value("ReportDefinitionId")) & "")
-        rs = sCommand.ExecuteReader
+        oCommand = New OleDbCommand("SELECT Reports.*,Sections.Title as SectionTitle from [Reports]  left outer join Sections on Sections.Id=Reports.SectionId where Reports.Id=?", gRepConn)
+        oCommand.Parameters.AddWithValue("@ReportId", UCase(Msg.Packet.Value("ReportDefinitionId")) & "")
+        rs = oCommand.ExecuteReader
         ' Only the first matching row is used; no match falls through to the same NOTAVAILABLE
         ' reply as a closed connection.
         If rs.Read Then
