@@ -32,7 +32,7 @@ Friend Module modFederation
         ' Returns: nothing
         ' ********************************************************************************************
 
-        Static bLocal As Boolean
+        Static bReloading As Boolean
         Dim entPacket As dbPacket
         Dim nBase As Integer
         Dim nFree As Integer
@@ -41,8 +41,8 @@ Friend Module modFederation
 
         On Error GoTo ErrorHandler
 
-        If bLocal Then Exit Sub
-        bLocal = True
+        If bReloading Then Exit Sub
+        bReloading = True
 
         ' Get all the federators and host
         With gDefGeneral
@@ -171,7 +171,7 @@ Friend Module modFederation
             End If
         End If
 
-        bLocal = False
+        bReloading = False
         Exit Sub
 
 ErrorHandler:
