@@ -13,7 +13,7 @@ Module Areas
 
         Dim Loc As dbPacket, ResLoc As dbPacket, LocCountry As dbPacket, LocArea As dbPacket
         Dim sLoc As String, sTelFormat As String, sAreaCode As String
-        Dim iFrom As Integer, iTo As Integer, iLocationRes As Integer
+        Dim iFrom As Integer, iTo As Integer, iMissingDigits As Integer
         Dim lRes As OleDbDataReader, sResult As String
 
         Loc = gLocations("Loc" & iLocationId)
@@ -128,9 +128,9 @@ NonGeoGraphLookup:
                         sAreaCode = Left(sAreaCode, lRes("Digits"))
                     Else
                         sTd = Mid(sTd, Len(lRes("Code")) + 1)
-                        iLocationRes = Val(lRes("Digits") & "") - Len(sAreaCode)
-                        sAreaCode = sAreaCode & Left(sTd, iLocationRes)
-                        sTd = Mid(sTd, iLocationRes + 1)
+                        iMissingDigits = Val(lRes("Digits") & "") - Len(sAreaCode)
+                        sAreaCode = sAreaCode & Left(sTd, iMissingDigits)
+                        sTd = Mid(sTd, iMissingDigits + 1)
                     End If
                 Else
                     sTd = Mid(sTd, Len(lRes("Code")) + 1)
