@@ -24,10 +24,10 @@ PROC_EXIT:
 
 
     Public Function GetReportDefinitions(ByVal Msg As QueueMessage) As Response
-        Dim rs As OleDbDataReader
-        Dim rs1 As OleDbDataReader
-        Dim rs2 As OleDbDataReader
-        Dim sCommand As OleDbCommand
+        Dim rsReports As OleDbDataReader
+        Dim rsSections As OleDbDataReader
+        Dim rsTabs As OleDbDataReader
+        Dim oCommand As OleDbCommand
         On Error GoTo PROC_ERR
         InitReports()
         If gRepConn.State <> System.Data.ConnectionState.Open Then
@@ -42,44 +42,44 @@ PROC_EXIT:
 
         ' Builds Tabs > Tab > Section > Report, each level sorted by its [Order] column; ORDER is
         ' bracketed because it is a reserved word.
-        sCommand = New OleDbCommand("SELECT Id,Title from Tabs order by [Order]", gRepConn)
-        rs2 = sCommand.ExecuteReader
-        If rs2 Is Nothing Then
+        oCommand = New OleDbCommand("SELECT Id,Title from Tabs order by [Order]", gRepConn)
+        rsTabs = oCommand.ExecuteReader
+        If rsTabs Is Nothing Then
             Return New Response("FAILURE", "DATAERROR")
         End If
-        Do While rs2.Read
+        Do While rsTabs.Read
             pTabs = New dbPacket("Tab")
             ' Appending "" turns a DBNull column into an empty string.
-            pTabs.Attribute("Id") = rs2("Id") & ""
-            pTabs.Attribute("Title") = rs2("Title") & ""
-            sCommand = New OleDbCommand("SELECT Id,Picture,Title from Sections where TabId=? order by [Order]", gRepConn)
-            sCommand.Parameters.AddWithValue("@TabId", rs2("Id") & "")
-            rs1 = sCommand.ExecuteReader
-            Do While rs1.Read
+            pTabs.Attribute("Id") = rsTabs("Id") & ""
+            pTabs.Attribute("Title") = rsTabs("Title") & ""
+            oCommand = New OleDbCommand("SELECT Id,Picture,Title from Sections where TabId=? order by [Order]", gRepConn)
+            oCommand.Parameters.AddWithValue("@TabId", rsTabs("Id") & "")
+            rsSections = oCommand.ExecuteReader
+            Do While rsSections.Read
                 pSections = New dbPacket("Section")
-                pSections.Attribute("Id") = rs1("Id") & ""
-                pSections.Attribute("Picture") = rs1("Picture") & ""
-                pSections.Attribute("Title") = rs1("Title") & ""
+                pSections.Attribute("Id") = rsSections("Id") & ""
+                pSections.Attribute("Picture") = rsSections("Picture") & ""
+                pSections.Attribute("Title") = rsSections("Title") & ""
 
-                sCommand = New OleDbCommand("SELECT Id,Picture,Title from Reports where SectionId=? order by [Order]", gRepConn)
-                sCommand.Parameters.AddWithValue("@SectionId", rs1("Id") & "")
-                rs = sCommand.ExecuteReader
-                Do While rs.Read
+                oCommand = New OleDbCommand("SELECT Id,Picture,Title from Reports where SectionId=? order by [Order]", gRepConn)
+                oCommand.Parameters.AddWithValue("@SectionId", rsSections("Id") & "")
+                rsReports = oCommand.ExecuteReader
+                Do While rsReports.Read
                     pReports = New dbPacket("Report")
-                    pReports.Attribute("Id") = rs("Id") & ""
-                    pReports.Attribute("Picture") = rs("Picture") & ""
-                    pReports.Attribute("Title") = rs("Title") & ""
+                    pReports.Attribute("Id") = rsReports("Id") & ""
+                    pReports.Attribute("Picture") = rsReports("Picture") & ""
+                    pReports.Attribute("Title") = rsReports("Title") & ""
                     pSections.Append(pReports)
                 Loop
-                rs.Close()
+                rsReports.Close()
 
                 pTabs.Append(pSections)
             Loop
-            rs1.Close()
+            rsSections.Close()
 
             packetTabs.Append(pTabs)
         Loop
-        rs2.Close()
+        rsTabs.Close()
 
         packet.Append(packetTabs)
         GetReportDefinitions = New Response("SUCCESS", packet)
@@ -98,7 +98,7 @@ PROC_ERR:
 
     Public Function GetReportDefinition(ByVal Msg As QueueMessage) As Response
         Dim rs As OleDbDataReader
-        Dim sCommand As OleDbCommand
+        Dim oCommand As OleDbCommand
         On Error GoTo PROC_ERR
         InitReports()
         If gRepConn.State <> System.Data.ConnectionState.Open Then GoTo PROC_BROKEN
@@ -108,9 +108,9 @@ PROC_ERR:
 
         ' The left outer join still finds a report whose SectionId matches no section; its
         ' SectionTitle then comes back as an empty string.
-        sCommand = New OleDbCommand("SELECT Reports.*,Sections.Title as SectionTitle from [Reports]  left outer join Sections on Sections.Id=Reports.SectionId where Reports.Id=?", gRepConn)
-        sCommand.Parameters.AddWithValue("@ReportId", UCase(Msg.Packet.Value("ReportDefinitionId")) & "")
-        rs = sCommand.ExecuteReader
+        oCommand = New OleDbCommand("SELECT Reports.*,Sections.Title as SectionTitle from [Reports]  left outer join Sections on Sections.Id=Reports.SectionId where Reports.Id=?", gRepConn)
+        oCommand.Parameters.AddWithValue("@ReportId", UCase(Msg.Packet.Value("ReportDefinitionId")) & "")
+        rs = oCommand.ExecuteReader
         ' Only the first matching row is used; no match falls through to the same NOTAVAILABLE
         ' reply as a closed connection.
         If rs.Read Then

@@ -32,17 +32,17 @@ Friend Module modFederation
         ' Returns: nothing
         ' ********************************************************************************************
 
-        Static bLocal As Boolean
+        Static bReloading As Boolean
         Dim entPacket As dbPacket
         Dim nBase As Integer
         Dim nFree As Integer
-        Dim bFederationOff As Boolean
-        Dim bOnlineOff As Boolean
+        Dim bFederationWasActive As Boolean
+        Dim bOnlineWasActive As Boolean
 
         On Error GoTo ErrorHandler
 
-        If bLocal Then Exit Sub
-        bLocal = True
+        If bReloading Then Exit Sub
+        bReloading = True
 
         ' Get all the federators and host
         With gDefGeneral
@@ -58,8 +58,8 @@ Friend Module modFederation
             gOnlinePort = GetSetting("Machine\OnlinePort", gOnlinePort)
 
             ' Get status
-            bFederationOff = gFederationActive
-            bOnlineOff = gOnlineActive
+            bFederationWasActive = gFederationActive
+            bOnlineWasActive = gOnlineActive
 
             If entFederation IsNot Nothing AndAlso Len(entFederation.Id) > 0 Then
                 gFederationActive = IsTrue(entFederation("Active", Nothing))
@@ -148,14 +148,14 @@ Friend Module modFederation
         End With
 
         ' Update the status
-        If bFederationOff <> gFederationActive Then
+        If bFederationWasActive <> gFederationActive Then
             If gFederationActive Then
                 QuickSet("SYSTEMPAGE", entFederation.Id, New dbValues("State=READY"))
             ElseIf entFederation IsNot Nothing Then
                 QuickSet("SYSTEMPAGE", entFederation.Id, New dbValues("State=OFFLINE"))
             End If
         End If
-        If bOnlineOff <> gOnlineActive Then
+        If bOnlineWasActive <> gOnlineActive Then
             If gOnlineActive Then
                 QuickSet("SYSTEMPAGE", entOnline.Id, New dbValues("State=CONNECTING"))
             ElseIf entOnline IsNot Nothing Then
@@ -171,7 +171,7 @@ Friend Module modFederation
             End If
         End If
 
-        bLocal = False
+        bReloading = False
         Exit Sub
 
 ErrorHandler:
@@ -600,16 +600,16 @@ ErrorHandler:
 
                 Case "EQUIPMENTS", "DEVICES"
                     Dim defEntity As defBase = IIf(UCase$(sResponseId) = "EQUIPMENTS", gDefEquipment, gDefDevice)
-                    Dim Queue As New QueueMessage
+                    Dim Msg As New QueueMessage
                     For Each entPacket As dbPacket In Packet("Entities", False).SubPackets
                         If IsTrue(entPacket("Remote", Nothing)) Then Continue For
 
-                        Queue.Packet("CanCreate") = "1"
-                        Queue.Packet("Filter\Id") = entPacket.Id
-                        Queue.SubPacket("Values", False) = entPacket
-                        Queue.Packet("Values\Remote") = "1"
-                        Queue.Packet("Values\EnterpriseId") = Id
-                        defEntity.ProcessSet(Queue)
+                        Msg.Packet("CanCreate") = "1"
+                        Msg.Packet("Filter\Id") = entPacket.Id
+                        Msg.SubPacket("Values", False) = entPacket
+                        Msg.Packet("Values\Remote") = "1"
+                        Msg.Packet("Values\EnterpriseId") = Id
+                        defEntity.ProcessSet(Msg)
                     Next
 
                 Case "MESSAGES"
@@ -637,8 +637,8 @@ ErrorHandler:
             Dim sEvent As String
             Dim sDestination As String
             Dim entValues As dbPacket
-            Dim entEntity As defBase
-            Dim Queue As QueueMessage
+            Dim defEntity As defBase
+            Dim Msg As QueueMessage
 
             On Error GoTo ErrorHandler
 
@@ -660,24 +660,24 @@ ErrorHandler:
                     End If
 
                 Case "FEDEQUIPMENTS", "FEDDEVICES"
-                    entEntity = IIf(UCase(Packet("MonitorId")) = "FEDEQUIPMENTS", gDefEquipment, gDefDevice)
-                    Queue = New QueueMessage
+                    defEntity = IIf(UCase(Packet("MonitorId")) = "FEDEQUIPMENTS", gDefEquipment, gDefDevice)
+                    Msg = New QueueMessage
 
                     ' Is this a local or remote event
                     If IsTrue(Packet("Values\Remote")) Then Exit Sub
 
                     Select Case UCase(Packet("Event"))
                         Case "ADD", "UPDATE"
-                            Queue.Packet("CanCreate") = "1"
-                            Queue.Packet("Filter\Id") = Packet.Id
-                            Queue.SubPacket("Values", False) = Packet("Values", False)
-                            Queue.Packet("Values\Remote") = "1"
-                            Queue.Packet("Values\EnterpriseId") = Id
-                            entEntity.ProcessSet(Queue)
+                            Msg.Packet("CanCreate") = "1"
+                            Msg.Packet("Filter\Id") = Packet.Id
+                            Msg.SubPacket("Values", False) = Packet("Values", False)
+                            Msg.Packet("Values\Remote") = "1"
+                            Msg.Packet("Values\EnterpriseId") = Id
+                            defEntity.ProcessSet(Msg)
 
                         Case "REMOVE"
-                            Queue.Packet("Filter\Id") = Packet.Id
-                            entEntity.ProcessDelete(Queue)
+                            Msg.Packet("Filter\Id") = Packet.Id
+                            defEntity.ProcessDelete(Msg)
                     End Select
 
             End Select

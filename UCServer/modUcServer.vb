@@ -310,7 +310,6 @@ dskip:
                 DealError("UDP Quit")
                 Exit Sub
             End If
-            Dim s As String = Text.Encoding.Unicode.GetString(Bs)
             Bs = Text.Encoding.Unicode.GetBytes("<packet><command>ServerIsHere</command></packet>")
             udpBroadcast.Send(Bs, Bs.Length, IPEP)
         End While
@@ -478,11 +477,11 @@ derror:
         DealError(Err.Description & "  @  TimerTick60")
         Resume Next
 dskip:
-        Dim xRemove As Boolean
-        Dim xResult As String = ""
-        Dim xValue As Integer
+        Dim bRemove As Boolean
+        Dim sRemoveIds As String = ""
+        Dim iTimeToLive As Integer
         Dim xEnt As dbEntity
-        Dim xRem As String
+        Dim sId As String
         ' Expired ids are collected under the lock and removed only after the loop. This way the
         ' Remove commands never run while the cache is being enumerated.
         SyncLock gDefConnection.Cache.m_Dictionary
@@ -491,30 +490,30 @@ dskip:
                 ' does not expire the connection. With ttlRinging = 3, an untouched RINGING
                 ' connection passes through counts 0 to 3 and is removed on the fifth tick, when 4
                 ' > 3.
-                xValue = xEnt("_TimeToLive", 0)
+                iTimeToLive = xEnt("_TimeToLive", 0)
                 Select Case xEnt("State", Nothing)
                     Case "CONNECTED", "CONFERENCED"
-                        xRemove = CBool(xValue > ttlConnected)
+                        bRemove = iTimeToLive > ttlConnected
                     Case "RINGING"
-                        xRemove = CBool(xValue > ttlRinging)
+                        bRemove = iTimeToLive > ttlRinging
                     Case "HELD", "HELDXFER"
-                        xRemove = CBool(xValue > ttlHeld)
+                        bRemove = iTimeToLive > ttlHeld
                     Case "DISCONNECTED", "CLOSING"
-                        xRemove = CBool(xValue > ttlDisconnected)
+                        bRemove = iTimeToLive > ttlDisconnected
                     Case Else
-                        xRemove = CBool(xValue > ttlOther)
+                        bRemove = iTimeToLive > ttlOther
                 End Select
-                If xRemove Then
-                    xResult &= xEnt.Id & ","
+                If bRemove Then
+                    sRemoveIds &= xEnt.Id & ","
                 Else
-                    xEnt("_TimeToLive", Nothing) = xValue + 1
+                    xEnt("_TimeToLive", Nothing) = iTimeToLive + 1
                 End If
             Next
         End SyncLock
 
-        For Each xRem In xResult.Split(",")
-            If Len(xRem) > 0 Then
-                QuickCommand("Remove", "<Entity>Connection</Entity><Id>" & xRem & "</Id>", Nothing)
+        For Each sId In sRemoveIds.Split(",")
+            If Len(sId) > 0 Then
+                QuickCommand("Remove", "<Entity>Connection</Entity><Id>" & sId & "</Id>", Nothing)
             End If
         Next
         QuickCommand("PurgeCalls", "", Nothing)
@@ -527,17 +526,17 @@ derror:
         Resume Next
 dskip:
         sType = UCase(sType)
-        Dim xSearch As String
-        Dim xReplace As String
+        Dim sSearch As String
+        Dim sReplace As String
         Dim xRule As dbPacket
         ' Rules run in order, and each one works on the number left by the previous rule. A rule
         ' without ContactType applies to every type, because its default is sType itself. Match is
         ' a regular expression.
         For Each xRule In gNumberRules.SubPackets
             If sType = xRule.Value("ContactType", sType) Then
-                xSearch = xRule.Value("Match", Nothing)
-                xReplace = xRule.Value("Replace", Nothing)
-                sTel = System.Text.RegularExpressions.Regex.Replace(sTel, xSearch, xReplace)
+                sSearch = xRule.Value("Match", Nothing)
+                sReplace = xRule.Value("Replace", Nothing)
+                sTel = System.Text.RegularExpressions.Regex.Replace(sTel, sSearch, sReplace)
             End If
         Next
     End Sub
@@ -716,7 +715,7 @@ derror:
 dskip:
         If InStr(Command$(), "-NoServiceCheck", CompareMethod.Text) > 0 Then Exit Sub
 
-        Dim bCreate As Boolean
+        Dim bDelete As Boolean
         Dim bUpdateGateway As Boolean
         Dim bUpdateMatcher As Boolean
         Dim bUpdateRecorder As Boolean
@@ -724,7 +723,7 @@ dskip:
         Dim iManager As Integer
         Dim iRet As Integer
 
-        Dim gStatus As ServiceStatus
+        Dim oStatus As ServiceStatus
         Dim sEquipList As String
         Dim sPath As String
         Dim sParams As String
@@ -734,7 +733,7 @@ dskip:
         Dim xKey As Microsoft.Win32.RegistryKey
         Dim xEq As dbPacket
         Dim xEquip As dbPacket
-        Dim xEnt As String
+        Dim sService As String
         Dim ServiceNames() As String
 
         iManager = OpenSCManager(Nothing, Nothing, SC_MANAGER_ALL_ACCESS)
@@ -751,14 +750,14 @@ dskip:
         bUpdateMatcher = IsTrue(gDefSystemPage.GetField("MATCHING", "Active"))
         ServiceNames = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services").GetSubKeyNames
 
-        For Each xEnt In ServiceNames
-            If UCase(Left(xEnt, 13)) = "UCCALLMATCHER" Or _
-                UCase(Left(xEnt, 9)) = "UCGATEWAY" Or _
-                 UCase(Left(xEnt, 11)) = "UCTELEPHONY" Or _
-                  UCase(Left(xEnt, 10)) = "UCRECORDER" Then
-                xKey = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\" & xEnt)
+        For Each sService In ServiceNames
+            If UCase(Left(sService, 13)) = "UCCALLMATCHER" Or _
+                UCase(Left(sService, 9)) = "UCGATEWAY" Or _
+                 UCase(Left(sService, 11)) = "UCTELEPHONY" Or _
+                  UCase(Left(sService, 10)) = "UCRECORDER" Then
+                xKey = My.Computer.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Services\" & sService)
                 sTitle = xKey.GetValue("DisplayName")
-                sServices = sServices & xEnt & ","
+                sServices = sServices & sService & ","
                 sPath = xKey.GetValue("ImagePath")
                 sServiceName = Mid(sPath, InStr(sPath & "-id=", "-id=") + 4)
                 sServiceName = Left(sServiceName, InStr(sServiceName & " ", " ") - 1)
@@ -775,15 +774,15 @@ dskip:
 
                 ' For the single-instance helpers, the first matching service is kept if that
                 ' helper is wanted. Clearing the flag then stops a second one from being created
-                ' later. Any further matching service then has bCreate set and is removed.
-                If UCase(Left(xEnt, 13)) = "UCCALLMATCHER" Then
-                    bCreate = Not bUpdateMatcher
+                ' later. Any further matching service then has bDelete set and is removed.
+                If UCase(Left(sService, 13)) = "UCCALLMATCHER" Then
+                    bDelete = Not bUpdateMatcher
                     bUpdateMatcher = False
-                ElseIf UCase(Left(xEnt, 9)) = "UCGATEWAY" Then
-                    bCreate = Not bUpdateGateway
+                ElseIf UCase(Left(sService, 9)) = "UCGATEWAY" Then
+                    bDelete = Not bUpdateGateway
                     bUpdateGateway = False
-                ElseIf UCase(Left(xEnt, 10)) = "UCRECORDER" Then
-                    bCreate = Not bUpdateRecorder
+                ElseIf UCase(Left(sService, 10)) = "UCRECORDER" Then
+                    bDelete = Not bUpdateRecorder
                     bUpdateRecorder = False
                 Else
                     xEq = Nothing
@@ -793,24 +792,23 @@ dskip:
                     ' A telephony service is removed when its equipment id was already claimed by
                     ' an earlier service, when the equipment no longer exists, or when the
                     ' equipment is marked Remote.
-                    bCreate = InStr(sEquipList, sServiceName, CompareMethod.Text) > 0 Or (xEq Is Nothing)
+                    bDelete = InStr(sEquipList, sServiceName, CompareMethod.Text) > 0 Or (xEq Is Nothing)
                     If Not xEq Is Nothing Then
-                        If IsTrue(xEq.Value("Remote", Nothing)) Then bCreate = True
+                        If IsTrue(xEq.Value("Remote", Nothing)) Then bDelete = True
                         ' A kept telephony service writes its service name back onto the equipment
                         ' when the stored name differs.
-                        If Not bCreate And xEq.Value("Service", Nothing) <> xEnt Then gDefEquipment.ProcessSet(New QueueMessage("<Packet><Id>" & xEq.Id & "</Id><Values><Service>" & xEnt & "</Service></Values></Packet>"))
+                        If Not bDelete And xEq.Value("Service", Nothing) <> sService Then gDefEquipment.ProcessSet(New QueueMessage("<Packet><Id>" & xEq.Id & "</Id><Values><Service>" & sService & "</Service></Values></Packet>"))
                     End If
                 End If
-                ' Despite the name, a set bCreate means the existing service is stopped and
-                ' deleted here.
-                If bCreate Then
+                ' A set bDelete means the existing service is stopped and deleted here.
+                If bDelete Then
                     xKey.Close()
                     xKey = Nothing
 
                     ' The service is sent a stop request before it is deleted.
-                    iService = OpenService(iManager, xEnt, SERVICE_ALL_ACCESS)
+                    iService = OpenService(iManager, sService, SERVICE_ALL_ACCESS)
                     If iService Then
-                        iRet = ControlService(iService, SERVICE_CONTROL_STOP, gStatus)
+                        iRet = ControlService(iService, SERVICE_CONTROL_STOP, oStatus)
                         DeleteService(iService)
                         CloseServiceHandle(iService)
                     End If
@@ -818,7 +816,6 @@ dskip:
                     sEquipList = sEquipList & sServiceName & ","
                     xKey.Close()
                     xKey = Nothing
-                    xEnt = xEnt
                 End If
             End If
         Next
