@@ -294,7 +294,7 @@ ErrorPresent:
             ' Bit &H20 set marks a constructed element, whose content is parsed again one level
             ' down with a new stem and name list. Otherwise the element is a primitive value
             ' stored under a name.
-            If iType And CTI_APP Then
+            If iType And &H20 Then
                 sNext = ""
                 ' At the top level the first constructed tag is the ROSE PDU type. It fixes the
                 ' Event and Outcome keys and the names given, in order, to the first primitives
@@ -584,9 +584,8 @@ ErrorPresent:
                 Else
                     ' Only the low four bits of the tag choose the decoding, so context tags are
                     ' read by their number, e.g. &H81 falls in the typState case and &H82 in the
-                    ' integer case. fnAnswer, fnClearConn and fnSetFeature serve here only for
-                    ' their values 2, 5 and &HF.
-                    Select Case iType And fnSetFeature
+                    ' integer case.
+                    Select Case iType And &HF
                         Case typASN1_ENUMERATED
 
                             lLen = 0
@@ -603,7 +602,7 @@ ErrorPresent:
                                 sName = Packet.Value("Event") & "Enum"
                             End If
                             vData = GetCstaText(sName, lLen)
-                        Case typState, fnAnswer, fnClearConn
+                        Case typState, typShortInt, typLongInt
                             lLen = 0
                             sData2 = Left(sData2, 4)
                             Do While Len(sData2) <> 0
@@ -707,16 +706,16 @@ ErrorPresent:
         Do While Len(sData) <> 0
             iType = Asc(Left(sData, 1))
             ' Asc reads only the first character of the rest, which is the length byte. Only the
-            ' one-byte long form is handled here: length byte &H81 (the value of typMonitorId)
-            ' means the next byte is the length, and content starts at the fourth byte.
+            ' one-byte long form is handled here: length byte &H81 means the next byte is the
+            ' length, and content starts at the fourth byte.
             lLen = Asc(Mid(sData, 2))
-            If lLen = typMonitorId Then
+            If lLen = &H81 Then
                 lLen = Asc(Mid(sData, 3))
                 iHead = 4
             Else
                 iHead = 3
             End If
-            If iType And CTI_APP Then
+            If iType And &H20 Then
                 ' Each constructed child becomes its own sub-packet named by its tag in hex, with
                 ' a "P" prefix below &HA0, so nested data keeps its structure.
                 Dim myPacket As New dbPacket(CStr(IIf(iType >= &HA0, Hex(iType), "P" & Hex(iType))))
@@ -784,7 +783,7 @@ ErrorPresent:
         End If
         ' From &H80 up, a single byte would have its top bit set, so at least two bytes are used:
         ' 200 becomes 00 C8, and 300 becomes 01 2C.
-        If (lRest >= typDevice) And (minsize = -1) Then minsize = 2
+        If (lRest >= &H80) And (minsize = -1) Then minsize = 2
         Do While Len(csPack) < minsize Or lRest > 0
 
             lPart = Int(lRest / 256)
@@ -866,7 +865,7 @@ ErrorPresent:
                 End Select
             Case "ERRORCAUSE"
                 Select Case CInt(iValue)
-                    Case fnQuery : Return "InvalidDeviceId"
+                    Case 12 : Return "InvalidDeviceId"
                     ' Every error cause gets a text, so this table never reaches the fallback.
                     Case Else : Return "Error" & CInt(iValue)
                 End Select
@@ -904,7 +903,7 @@ ErrorPresent:
                 End Select
             Case "EVENT"
                 Select Case CInt(iValue)
-                    Case fnEventReport : Return "EventReport"
+                    Case evtEventReport : Return "EventReport"
                     Case evtSystemStatus : Return "SystemStatus"
                     Case evtSystemDir : Return "SystemDirectory"
                     Case fnEscape : Return "Escape"
