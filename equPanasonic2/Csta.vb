@@ -773,7 +773,7 @@ ErrorPresent:
         Const errTitle As String = "csPack"
         On Error GoTo ErrorPresent
         csPack = ""
-        lRest = CInt(iValue)
+        lRest = iValue
 
         ' minsize -1 means no minimum. An enumerated value always gets at least one byte, so 0
         ' encodes as 00 rather than as empty content.
@@ -817,14 +817,14 @@ ErrorPresent:
         Select Case UCase(sType)
             Case "SYSTEMSTATUSENUM"
 
-                Select Case CInt(iValue)
+                Select Case iValue
                     ' -1 maps to an empty text rather than the fallback form.
                     Case -1 : Return ""
                     Case 2 : Return "Normal"
                 End Select
             Case "FORWARDENUM", "EVENTREPORTENUM"
 
-                Select Case CInt(iValue)
+                Select Case iValue
                     Case forwardDndExt : Return "DND"
                     Case forwardDndInt : Return "DNDINT"
                     Case forwardImmExt : Return "FORWARD"
@@ -833,9 +833,9 @@ ErrorPresent:
             Case "RESPONSEENUM"
 
                 ' Response enums come back as the bare number in text form.
-                Return CInt(iValue) & ""
+                Return iValue & ""
             Case "CONNECTIONSTATE"
-                Select Case CInt(iValue)
+                Select Case iValue
                     Case 0 : Return "Idle"
                     Case 1 : Return "Dialtone"
                     Case 2 : Return "Ringing"
@@ -845,7 +845,7 @@ ErrorPresent:
                     Case 6 : Return "Failed"
                 End Select
             Case "AGENTSTATE"
-                Select Case CInt(iValue)
+                Select Case iValue
                     Case 0 : Return "AVAILABLE"
                     Case 1 : Return "LOGGEDOUT"
                     Case 2 : Return "BREAK"
@@ -853,7 +853,7 @@ ErrorPresent:
                     Case 4 : Return "WRAPUP"
                 End Select
             Case "REASON"
-                Select Case CInt(iValue)
+                Select Case iValue
                     Case 1 : Return "Generic"
                     Case 2 : Return "ServiceBusy"
                     Case 3 : Return "ResourceBusy"
@@ -864,13 +864,13 @@ ErrorPresent:
                     Case 8 : Return "ConferenceMemberLimitExceeded"
                 End Select
             Case "ERRORCAUSE"
-                Select Case CInt(iValue)
+                Select Case iValue
                     Case 12 : Return "InvalidDeviceId"
                     ' Every error cause gets a text, so this table never reaches the fallback.
-                    Case Else : Return "Error" & CInt(iValue)
+                    Case Else : Return "Error" & iValue
                 End Select
             Case "FUNCTION"
-                Select Case CInt(iValue)
+                Select Case iValue
                     Case fnAltCall : Return "Alternate"
                     Case fnAnswer : Return "Answer"
                     Case fnClearConn : Return "ClearConn"
@@ -902,14 +902,14 @@ ErrorPresent:
                     Case fnSendDTMF : Return "SendDTMF"
                 End Select
             Case "EVENT"
-                Select Case CInt(iValue)
+                Select Case iValue
                     Case evtEventReport : Return "EventReport"
                     Case evtSystemStatus : Return "SystemStatus"
                     Case evtSystemDir : Return "SystemDirectory"
                     Case fnEscape : Return "Escape"
                 End Select
             Case "CAUSE"
-                Select Case CInt(iValue)
+                Select Case iValue
                     Case 9 : Return "CallForward"
                     Case 250 : Return ""          'typ SetForward
                     Case 255, -1 : Return "NormalClearing"
