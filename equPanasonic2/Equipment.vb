@@ -174,7 +174,7 @@ ErrorHandler:
 
                 ' Two requests go out, differing only in the value after the first field (10, then
                 ' 11). Each gets its own invoke id.
-                Dim str02 As String = csPack(dirDoorphone, 10) & csPack(1, IIf(IsTrue(sOnOff), 255, 0), 1)
+                Dim str02 As String = csPack(typASN1_ENUMERATED, 10) & csPack(1, IIf(IsTrue(sOnOff), 255, 0), 1)
 
                 str01 = csPack(48, str01 & str02)
 
@@ -188,7 +188,7 @@ ErrorHandler:
                 sDevice1 &= csPack(2, 317)
                 str01 = csPack(48, csPack(&H80, Packet.Value("Device")))
 
-                str02 = csPack(dirDoorphone, dirVmGroup) & csPack(1, IIf(IsTrue(sOnOff), 255, 0), 1)
+                str02 = csPack(typASN1_ENUMERATED, dirVmGroup) & csPack(1, IIf(IsTrue(sOnOff), 255, 0), 1)
 
                 str01 = csPack(48, str01 & str02)
 
@@ -208,7 +208,7 @@ ErrorHandler:
 
 
                 ' As with DND, two requests are sent, here with 7 and then 8.
-                str02 = csPack(dirDoorphone, 7)
+                str02 = csPack(typASN1_ENUMERATED, 7)
                 ' An empty State or "OFF" turns forwarding off. Any other State is sent as the
                 ' forward destination.
                 If Len(sOnOff) = 0 Or UCase(sOnOff) = "OFF" Then
@@ -231,7 +231,7 @@ ErrorHandler:
 
                 str01 = csPack(48, csPack(&H80, Packet.Value("Device")))
 
-                str02 = csPack(dirDoorphone, 8)
+                str02 = csPack(typASN1_ENUMERATED, 8)
                 If Len(sOnOff) = 0 Or UCase(sOnOff) = "OFF" Then
                     str02 &= csPack(1, 0, 1)
                 Else
@@ -362,7 +362,7 @@ ErrorHandler:
         Dim str02 As String = csPack(2, NextInvokeId("Directory"))
         str02 &= csPack(2, 204)
 
-        Dim str01 As String = csPack(48, csPack(dirDoorphone, iType))
+        Dim str01 As String = csPack(48, csPack(typASN1_ENUMERATED, iType))
 
         Dim str03 As String = csPack(&HA1, str02 & str01)
 
@@ -399,19 +399,19 @@ ErrorHandler:
 
         Select Case sType
             Case "I"
-                sDevice = csPack(&HA0, csPack(dirDoorphone, dirWhoAmi))
+                sDevice = csPack(&HA0, csPack(typASN1_ENUMERATED, dirWhoAmi))
 
             Case "V"
-                sDevice = csPack(&HA0, csPack(dirDoorphone, dirVersion))
+                sDevice = csPack(&HA0, csPack(typASN1_ENUMERATED, dirVersion))
 
             Case "E"
-                sDevice = csPack(&HA2, csPack(2, 255) & csPack(dirDoorphone, 1))
+                sDevice = csPack(&HA2, csPack(2, 255) & csPack(typASN1_ENUMERATED, 1))
 
             Case "T"
-                sDevice = csPack(&HA2, csPack(2, 255) & csPack(dirDoorphone, 0))
+                sDevice = csPack(&HA2, csPack(2, 255) & csPack(typASN1_ENUMERATED, 0))
 
             Case "G"
-                sDevice = csPack(&HA0, csPack(dirDoorphone, 8))
+                sDevice = csPack(&HA0, csPack(typASN1_ENUMERATED, 8))
 
             ' An unknown letter sends nothing, and the chain stops here, because only a reply
             ' triggers the next fetch.
@@ -660,7 +660,7 @@ ErrorHandler:
 
                 str01 = csPack(48, csPack(&H80, Packet.Value("Device")))
 
-                sDevice1 = csPack(dirDoorphone, 0) & csPack(&H82, sGroup)
+                sDevice1 = csPack(typASN1_ENUMERATED, 0) & csPack(&H82, sGroup)
 
                 sDevice1 = csPack(&H30, str01 & sDevice1)
                 sDevice1 = csPack(&HA1, str02 & sDevice1)
@@ -675,7 +675,7 @@ ErrorHandler:
 
                 str01 = csPack(48, csPack(&H80, Packet.Value("Device")))
 
-                sDevice1 = csPack(dirDoorphone, 1)
+                sDevice1 = csPack(typASN1_ENUMERATED, 1)
 
                 sDevice1 = csPack(&H30, str01 & sDevice1)
                 sDevice1 = csPack(&HA1, str02 & sDevice1)
