@@ -174,7 +174,7 @@ ErrorHandler:
 
                 ' Two requests go out, differing only in the value after the first field (10, then
                 ' 11). Each gets its own invoke id.
-                Dim str02 As String = csPack(typASN1_ENUMERATED, 10) & csPack(1, IIf(IsTrue(sOnOff), 255, 0), 1)
+                Dim str02 As String = csPack(typASN1_ENUMERATED, forwardDndInt) & csPack(1, IIf(IsTrue(sOnOff), 255, 0), 1)
 
                 str01 = csPack(48, str01 & str02)
 
@@ -188,7 +188,7 @@ ErrorHandler:
                 sDevice1 &= csPack(2, 317)
                 str01 = csPack(48, csPack(&H80, Packet.Value("Device")))
 
-                str02 = csPack(typASN1_ENUMERATED, dirVmGroup) & csPack(1, IIf(IsTrue(sOnOff), 255, 0), 1)
+                str02 = csPack(typASN1_ENUMERATED, forwardDndExt) & csPack(1, IIf(IsTrue(sOnOff), 255, 0), 1)
 
                 str01 = csPack(48, str01 & str02)
 
@@ -208,7 +208,7 @@ ErrorHandler:
 
 
                 ' As with DND, two requests are sent, here with 7 and then 8.
-                str02 = csPack(typASN1_ENUMERATED, 7)
+                str02 = csPack(typASN1_ENUMERATED, forwardImmInt)
                 ' An empty State or "OFF" turns forwarding off. Any other State is sent as the
                 ' forward destination.
                 If Len(sOnOff) = 0 Or UCase(sOnOff) = "OFF" Then
@@ -231,7 +231,7 @@ ErrorHandler:
 
                 str01 = csPack(48, csPack(&H80, Packet.Value("Device")))
 
-                str02 = csPack(typASN1_ENUMERATED, 8)
+                str02 = csPack(typASN1_ENUMERATED, forwardImmExt)
                 If Len(sOnOff) = 0 Or UCase(sOnOff) = "OFF" Then
                     str02 &= csPack(1, 0, 1)
                 Else
@@ -1824,10 +1824,10 @@ ErrorHandler:
                     Select Case Val(Packet.Value("ResponseEnum" & sCall))
                         Case 0
                             Exit Do
-                        Case 11 ' StatusDND
+                        Case forwardDndExt ' StatusDND
                             sStat = UCase(Packet.Value("State" & sCall))
 
-                        Case 8
+                        Case forwardImmExt
                             If IsTrue(Packet.Value("State" & sCall)) Then
                                 sRequest = Packet.Value("Device" & sCall)
                             End If
