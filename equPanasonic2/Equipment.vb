@@ -169,7 +169,7 @@ ErrorHandler:
                 sOnOff = Packet.Value("State")
 
                 Dim sDevice1 As String = csPack(2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(2, 317)
+                sDevice1 &= csPack(2, fnSetForward)
                 Dim str01 As String = csPack(48, csPack(&H80, Packet.Value("Device")))
 
                 ' Two requests go out, differing only in the value after the first field (10, then
@@ -185,7 +185,7 @@ ErrorHandler:
                 sOnOff = Packet.Value("State")
 
                 sDevice1 = csPack(2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(2, 317)
+                sDevice1 &= csPack(2, fnSetForward)
                 str01 = csPack(48, csPack(&H80, Packet.Value("Device")))
 
                 str02 = csPack(typASN1_ENUMERATED, forwardDndExt) & csPack(1, IIf(IsTrue(sOnOff), 255, 0), 1)
@@ -201,7 +201,7 @@ ErrorHandler:
                 sOnOff = Packet.Value("State")
 
                 Dim sDevice1 As String = csPack(2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(2, 317)
+                sDevice1 &= csPack(2, fnSetForward)
                 Dim str02 As String
 
                 Dim str01 As String = csPack(48, csPack(&H80, Packet.Value("Device")))
@@ -227,7 +227,7 @@ ErrorHandler:
                 sOnOff = Packet.Value("State")
 
                 sDevice1 = csPack(2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(2, 317)
+                sDevice1 &= csPack(2, fnSetForward)
 
                 str01 = csPack(48, csPack(&H80, Packet.Value("Device")))
 
@@ -261,7 +261,7 @@ ErrorHandler:
                 End If
 
                 Dim sDevice1 As String = csPack(2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(2, 51)
+                sDevice1 &= csPack(2, fnEscape)
                 Dim str01 As String = csPack(&HA1, csPack(48, csPack(&H80, sDevice)))
                 ' Only the first 16 characters of the text are sent.
                 sText = csPack(&HA2, csPack(&HA3, csPack(&HA0, csPack(4, Left(sText, 16)))))
@@ -360,7 +360,7 @@ ErrorHandler:
 
 
         Dim str02 As String = csPack(2, NextInvokeId("Directory"))
-        str02 &= csPack(2, 204)
+        str02 &= csPack(2, fnGetSwitchingFunctionDevices)
 
         Dim str01 As String = csPack(48, csPack(typASN1_ENUMERATED, iType))
 
@@ -395,7 +395,7 @@ ErrorHandler:
         ' The invoke id is the letter's character code and is not added to Requests. The reply
         ' reaches ProcessDirectoryCustom, not ProcessResponse.
         Dim str02 As String = csPack(2, Asc(sType))
-        str02 &= csPack(2, 51)
+        str02 &= csPack(2, fnEscape)
 
         Select Case sType
             Case "I"
@@ -472,7 +472,7 @@ ErrorHandler:
 
 
         sPacket = csPack(2, NextInvokeId("Monitor:" & sDevice), 0)
-        sPacket &= csPack(2, 71, 0)
+        sPacket &= csPack(2, fnMonitorStart, 0)
 
         ' A name starting with "L" is a line number sent as four bytes with tag &H81. For example,
         ' "L0300" gives Chr(1), "1", Chr(1), Chr(44).
@@ -493,8 +493,8 @@ ErrorHandler:
         ' For DE devices, forward and message status are requested right after the monitor request
         ' so their current state is reported.
         If sClassType = "DE" Then
-            GetStatus(309, sDevice)
-            GetStatus(267, sDevice)
+            GetStatus(fnGetFwd, sDevice)
+            GetStatus(fnGetMsg, sDevice)
         End If
 
         Return New UCClient.dbResult("PENDING")
@@ -531,7 +531,7 @@ ErrorHandler:
 
 
         sPacket = csPack(2, NextInvokeId("Snapshot:" & sDevice), 0)
-        sPacket &= csPack(2, 74, 0)
+        sPacket &= csPack(2, fnSnapshot, 0)
 
         If UCase(Left(sDevice, 1)) = "L" Then
             iLine = Val(Mid(sDevice, 2))
@@ -560,13 +560,13 @@ ErrorHandler:
         Dim sDevice1 As String
         Dim sRequestId As String = ""
 
-        If iType = 308 Then
+        If iType = fnGetDnd Then
             sRequestId = "GetDND"
-        ElseIf iType = 304 Then
+        ElseIf iType = fnGetAgent Then
             sRequestId = "GetAgent"
-        ElseIf iType = 309 Then
+        ElseIf iType = fnGetFwd Then
             sRequestId = "GetForward"
-        ElseIf iType = 267 Then
+        ElseIf iType = fnGetMsg Then
             sRequestId = "GetMessage"
         End If
 
@@ -607,7 +607,7 @@ ErrorHandler:
         End If
 
         Dim str02 As String = csPack(2, NextInvokeId("Unmonitor:" & sDevice))
-        str02 &= csPack(2, 73)
+        str02 &= csPack(2, fnMonitorStop)
 
         Dim str01 As String = csPack(48, csPack(&H55, UnitorMe, 2))
 
@@ -656,7 +656,7 @@ ErrorHandler:
                 sDevice = Packet.Value("Device")
 
                 str02 = csPack(2, NextInvokeId(sRequestId))
-                str02 &= csPack(2, 312)
+                str02 &= csPack(2, fnSetAgentState)
 
                 str01 = csPack(48, csPack(&H80, Packet.Value("Device")))
 
@@ -671,7 +671,7 @@ ErrorHandler:
                 sDevice = Packet.Value("Device")
 
                 str02 = csPack(2, NextInvokeId(sRequestId))
-                str02 &= csPack(2, 312)
+                str02 &= csPack(2, fnSetAgentState)
 
                 str01 = csPack(48, csPack(&H80, Packet.Value("Device")))
 
@@ -730,7 +730,7 @@ ErrorHandler:
 
             Case "ANSWER"
                 sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, 2)
+                sDevice1 &= csPack(&H2, fnAnswer)
 
                 str02 = csPackConnection(&H6B, nConnId, connectedDevice)
 
@@ -741,7 +741,7 @@ ErrorHandler:
 
             Case "CONFERENCECOMPLETE"
                 sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, 6)
+                sDevice1 &= csPack(&H2, fnConference)
 
                 str01 = csPackConnection(&H6B, nConnId, connectedDevice)
 
@@ -753,7 +753,7 @@ ErrorHandler:
 
             Case "DEFLECT"
                 sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, &HDA, 2)
+                sDevice1 &= csPack(&H2, fnDeflect, 2)
 
                 str01 = csPackConnection(&H6B, nConnId, connectedDevice)
 
@@ -766,7 +766,7 @@ ErrorHandler:
                 ' hang up the designated connection
 
                 sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, 5)
+                sDevice1 &= csPack(&H2, fnClearConn)
 
                 str02 = csPackConnection(&H6B, nConnId, connectedDevice)
 
@@ -778,7 +778,7 @@ ErrorHandler:
                 ' put the designated call on hold
 
                 sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, 9)
+                sDevice1 &= csPack(&H2, fnHold)
 
                 str02 = csPackConnection(&H6B, nConnId, connectedDevice)
 
@@ -790,7 +790,7 @@ ErrorHandler:
                 ' Make a call from the designated extension
                 ' FEATURE is used for pickup
                 sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, dirDoorphone)
+                sDevice1 &= csPack(&H2, fnMakecall)
 
                 str01 = csPack(48, csPack(&H80, Packet.Value("Device")))
 
@@ -813,7 +813,7 @@ ErrorHandler:
                 sDevice1 = csPack(&H2, NextInvokeId("PICKUP"))
                 ' Always tagged "PICKUP", so a failure response matches only the empty PICKUP case
                 ' in ProcessResponse.
-                sDevice1 &= csPack(&H2, &HDA, 2)
+                sDevice1 &= csPack(&H2, fnDeflect, 2)
 
                 str01 = csPackConnection(&H6B, nConnId, connectedDevice)
 
@@ -827,7 +827,7 @@ ErrorHandler:
 
             Case "RECORDSTART", "RECORDSTOP"
                 sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, &H33)
+                sDevice1 &= csPack(&H2, fnEscape)
 
                 str01 = csPackConnection(&H6B, nConnId, connectedDevice)
 
@@ -843,7 +843,7 @@ ErrorHandler:
                 ' release the consultation call
 
                 sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, 5)
+                sDevice1 &= csPack(&H2, fnClearConn)
 
                 str02 = csPackConnection(&H6B, consultationCall, connectedDevice)
 
@@ -854,7 +854,7 @@ ErrorHandler:
                 ' takeback the held call
 
                 sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, dirVersion)
+                sDevice1 &= csPack(&H2, fnRetrieve)
 
                 str02 = csPackConnection(&H6B, nConnId, connectedDevice)
 
@@ -865,7 +865,7 @@ ErrorHandler:
                 ' Answer the call just picked up to release the call on the switch
 
                 sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, 2)
+                sDevice1 &= csPack(&H2, fnAnswer)
 
                 str02 = csPackConnection(&H6B, nConnId, connectedDevice)
 
@@ -890,7 +890,7 @@ ErrorHandler:
 
                                         ' Get rid of the dialtone caller on the held call
                                         sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                                        sDevice1 &= csPack(&H2, 5)
+                                        sDevice1 &= csPack(&H2, fnClearConn)
 
                                         str02 = csPackConnection(&H6B, consultationCall, connectedDevice)
 
@@ -910,7 +910,7 @@ ErrorHandler:
                 ' takeback the held call
 
                 sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, dirVersion)
+                sDevice1 &= csPack(&H2, fnRetrieve)
 
                 str02 = csPackConnection(&H6B, nConnId, connectedDevice)
 
@@ -922,7 +922,7 @@ ErrorHandler:
             Case "SENDMESSAGE"
 
                 sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, 274)
+                sDevice1 &= csPack(&H2, fnSetDisplay)
 
                 str02 = csPack(&H80, Packet.Value("Device")) & csPack(4, Packet.Value("Text"))
 
@@ -944,7 +944,7 @@ ErrorHandler:
                             sName = Left(cbTemp, InStr(cbTemp & "-", "-") - 1)
                             If Mid(cbTemp, InStr(cbTemp & "-", "-") + 1) = nConnId Then
                                 sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                                sDevice1 &= csPack(&H2, 232, 2)
+                                sDevice1 &= csPack(&H2, fnGenerateDigits, 2)
 
                                 str01 = csPackConnection(&H6B, nConnId, sName)
 
@@ -969,7 +969,7 @@ ErrorHandler:
                 ' be first answered
 
                 sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, 7)
+                sDevice1 &= csPack(&H2, fnConsult)
 
                 str01 = csPackConnection(&HA0, nConnId, connectedDevice)
 
@@ -988,7 +988,7 @@ ErrorHandler:
                 sRequestId = NextInvokeId("BLIND:" & connectedDevice & "-" & nConnId)
 
                 sDevice1 = csPack(&H2, CInt(sRequestId))
-                sDevice1 &= csPack(&H2, 7)
+                sDevice1 &= csPack(&H2, fnConsult)
 
                 ' make the call
                 str01 = csPackConnection(&HA0, nConnId, connectedDevice)
@@ -1007,7 +1007,7 @@ ErrorHandler:
                 'to complete the transfer, the active call is first cleared and then the held call is answered
 
                 sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, 16)
+                sDevice1 &= csPack(&H2, fnTransfer)
 
 
                 str01 = csPackConnection(&H6B, nConnId, connectedDevice)
@@ -1527,7 +1527,7 @@ ErrorHandler:
         ' Status messages are held back while the snapshot queue is busy.
         If SnapshotWait Then Exit Sub
 
-        str01 = csPack(&HA2, csPack(2, NextInvokeId) & csPack(&H30, csPack(2, &HD3, 2) & csPack(5, "")))
+        str01 = csPack(&HA2, csPack(2, NextInvokeId) & csPack(&H30, csPack(2, evtSystemStatus, 2) & csPack(5, "")))
 
         S5Send(str01)
         Exit Sub
