@@ -168,81 +168,81 @@ ErrorHandler:
                 sDevice = Packet.Value("Device")
                 sOnOff = Packet.Value("State")
 
-                Dim sDevice1 As String = csPack(2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(2, fnSetForward)
-                Dim str01 As String = csPack(48, csPack(&H80, Packet.Value("Device")))
+                Dim sHeader As String = csPack(2, NextInvokeId(sRequestId))
+                sHeader &= csPack(2, fnSetForward)
+                Dim sMessage As String = csPack(48, csPack(&H80, Packet.Value("Device")))
 
                 ' Two requests go out, differing only in the value after the first field (10, then
                 ' 11). Each gets its own invoke id.
-                Dim str02 As String = csPack(typASN1_ENUMERATED, forwardDndInt) & csPack(1, IIf(IsTrue(sOnOff), 255, 0), 1)
+                Dim sSetting As String = csPack(typASN1_ENUMERATED, forwardDndInt) & csPack(1, IIf(IsTrue(sOnOff), 255, 0), 1)
 
-                str01 = csPack(48, str01 & str02)
+                sMessage = csPack(48, sMessage & sSetting)
 
-                str01 = csPack(&HA1, sDevice1 & str01)
-                S5Send(str01)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
                 sDevice = Packet.Value("Device")
                 sOnOff = Packet.Value("State")
 
-                sDevice1 = csPack(2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(2, fnSetForward)
-                str01 = csPack(48, csPack(&H80, Packet.Value("Device")))
+                sHeader = csPack(2, NextInvokeId(sRequestId))
+                sHeader &= csPack(2, fnSetForward)
+                sMessage = csPack(48, csPack(&H80, Packet.Value("Device")))
 
-                str02 = csPack(typASN1_ENUMERATED, forwardDndExt) & csPack(1, IIf(IsTrue(sOnOff), 255, 0), 1)
+                sSetting = csPack(typASN1_ENUMERATED, forwardDndExt) & csPack(1, IIf(IsTrue(sOnOff), 255, 0), 1)
 
-                str01 = csPack(48, str01 & str02)
+                sMessage = csPack(48, sMessage & sSetting)
 
-                str01 = csPack(&HA1, sDevice1 & str01)
-                S5Send(str01)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
 
             Case "FORWARD"
                 sDevice = Packet.Value("Device")
                 sOnOff = Packet.Value("State")
 
-                Dim sDevice1 As String = csPack(2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(2, fnSetForward)
-                Dim str02 As String
+                Dim sHeader As String = csPack(2, NextInvokeId(sRequestId))
+                sHeader &= csPack(2, fnSetForward)
+                Dim sSetting As String
 
-                Dim str01 As String = csPack(48, csPack(&H80, Packet.Value("Device")))
+                Dim sMessage As String = csPack(48, csPack(&H80, Packet.Value("Device")))
 
 
                 ' As with DND, two requests are sent, here with 7 and then 8.
-                str02 = csPack(typASN1_ENUMERATED, forwardImmInt)
+                sSetting = csPack(typASN1_ENUMERATED, forwardImmInt)
                 ' An empty State or "OFF" turns forwarding off. Any other State is sent as the
                 ' forward destination.
                 If Len(sOnOff) = 0 Or UCase(sOnOff) = "OFF" Then
-                    str02 &= csPack(1, 0, 1)
+                    sSetting &= csPack(1, 0, 1)
                 Else
-                    str02 &= csPack(1, 255, 1)
-                    str02 &= csPack(48, csPack(&H80, sOnOff))
+                    sSetting &= csPack(1, 255, 1)
+                    sSetting &= csPack(48, csPack(&H80, sOnOff))
                 End If
 
-                str01 = csPack(48, str01 & str02)
+                sMessage = csPack(48, sMessage & sSetting)
 
-                str01 = csPack(&HA1, sDevice1 & str01)
-                S5Send(str01)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
                 sDevice = Packet.Value("Device")
                 sOnOff = Packet.Value("State")
 
-                sDevice1 = csPack(2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(2, fnSetForward)
+                sHeader = csPack(2, NextInvokeId(sRequestId))
+                sHeader &= csPack(2, fnSetForward)
 
-                str01 = csPack(48, csPack(&H80, Packet.Value("Device")))
+                sMessage = csPack(48, csPack(&H80, Packet.Value("Device")))
 
-                str02 = csPack(typASN1_ENUMERATED, forwardImmExt)
+                sSetting = csPack(typASN1_ENUMERATED, forwardImmExt)
                 If Len(sOnOff) = 0 Or UCase(sOnOff) = "OFF" Then
-                    str02 &= csPack(1, 0, 1)
+                    sSetting &= csPack(1, 0, 1)
                 Else
-                    str02 &= csPack(1, 255, 1)
-                    str02 &= csPack(48, csPack(&H80, sOnOff))
+                    sSetting &= csPack(1, 255, 1)
+                    sSetting &= csPack(48, csPack(&H80, sOnOff))
                 End If
 
-                str01 = csPack(48, str01 & str02)
+                sMessage = csPack(48, sMessage & sSetting)
 
-                str01 = csPack(&HA1, sDevice1 & str01)
-                S5Send(str01)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
             Case "USERSTATE"
                 sDevice = Packet.Value("Device")
                 sOnOff = Packet.Value("UserState")
@@ -260,15 +260,15 @@ ErrorHandler:
                     End Select
                 End If
 
-                Dim sDevice1 As String = csPack(2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(2, fnEscape)
-                Dim str01 As String = csPack(&HA1, csPack(48, csPack(&H80, sDevice)))
+                Dim sHeader As String = csPack(2, NextInvokeId(sRequestId))
+                sHeader &= csPack(2, fnEscape)
+                Dim sTarget As String = csPack(&HA1, csPack(48, csPack(&H80, sDevice)))
                 ' Only the first 16 characters of the text are sent.
                 sText = csPack(&HA2, csPack(&HA3, csPack(&HA0, csPack(4, Left(sText, 16)))))
-                Dim str02 As String = csPack(48, csPack(&HA4, csPack(&HA1, csPack(&HA1, csPack(48, str01 & sText)))))
+                Dim sMessage As String = csPack(48, csPack(&HA4, csPack(&HA1, csPack(&HA1, csPack(48, sTarget & sText)))))
 
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
             Case Else
                 Return New UCClient.dbResult("FAILURE", "COMMANDNOTSUPPORTED")
 
