@@ -359,14 +359,14 @@ ErrorHandler:
         End Select
 
 
-        Dim str02 As String = csPack(2, NextInvokeId("Directory"))
-        str02 &= csPack(2, fnGetSwitchingFunctionDevices)
+        Dim sHeader As String = csPack(2, NextInvokeId("Directory"))
+        sHeader &= csPack(2, fnGetSwitchingFunctionDevices)
 
-        Dim str01 As String = csPack(48, csPack(typASN1_ENUMERATED, iType))
+        Dim sArgs As String = csPack(48, csPack(typASN1_ENUMERATED, iType))
 
-        Dim str03 As String = csPack(&HA1, str02 & str01)
+        Dim sMessage As String = csPack(&HA1, sHeader & sArgs)
 
-        S5Send(str03)
+        S5Send(sMessage)
 
         Exit Sub
 ErrorHandler:
@@ -376,7 +376,7 @@ ErrorHandler:
 
     Public Sub GetDirectoryCustom(ByVal sType As String)
         On Error GoTo ErrorHandler
-        Dim sDevice As String
+        Dim sMessage As String
 
 
         If Len(sType) = 0 Then
@@ -394,24 +394,24 @@ ErrorHandler:
 
         ' The invoke id is the letter's character code and is not added to Requests. The reply
         ' reaches ProcessDirectoryCustom, not ProcessResponse.
-        Dim str02 As String = csPack(2, Asc(sType))
-        str02 &= csPack(2, fnEscape)
+        Dim sHeader As String = csPack(2, Asc(sType))
+        sHeader &= csPack(2, fnEscape)
 
         Select Case sType
             Case "I"
-                sDevice = csPack(&HA0, csPack(typASN1_ENUMERATED, dirWhoAmi))
+                sMessage = csPack(&HA0, csPack(typASN1_ENUMERATED, dirWhoAmi))
 
             Case "V"
-                sDevice = csPack(&HA0, csPack(typASN1_ENUMERATED, dirVersion))
+                sMessage = csPack(&HA0, csPack(typASN1_ENUMERATED, dirVersion))
 
             Case "E"
-                sDevice = csPack(&HA2, csPack(2, 255) & csPack(typASN1_ENUMERATED, 1))
+                sMessage = csPack(&HA2, csPack(2, 255) & csPack(typASN1_ENUMERATED, 1))
 
             Case "T"
-                sDevice = csPack(&HA2, csPack(2, 255) & csPack(typASN1_ENUMERATED, 0))
+                sMessage = csPack(&HA2, csPack(2, 255) & csPack(typASN1_ENUMERATED, 0))
 
             Case "G"
-                sDevice = csPack(&HA0, csPack(typASN1_ENUMERATED, 8))
+                sMessage = csPack(&HA0, csPack(typASN1_ENUMERATED, 8))
 
             ' An unknown letter sends nothing, and the chain stops here, because only a reply
             ' triggers the next fetch.
@@ -419,12 +419,12 @@ ErrorHandler:
                 Exit Sub
         End Select
 
-        sDevice = csPack(&H30, csPack(&HA4, csPack(&HA0, sDevice)))
+        sMessage = csPack(&H30, csPack(&HA4, csPack(&HA0, sMessage)))
 
-        sDevice = csPack(&HA1, str02 & sDevice)
+        sMessage = csPack(&HA1, sHeader & sMessage)
 
 
-        S5Send(sDevice)
+        S5Send(sMessage)
 
         Exit Sub
 ErrorHandler:
@@ -556,8 +556,8 @@ ErrorHandler:
 
     Private Sub GetStatus(ByVal iType As Integer, ByVal sDevice As String)
         On Error GoTo ErrorHandler
-        Dim str02 As String
-        Dim sDevice1 As String
+        Dim sHeader As String
+        Dim sMessage As String
         Dim sRequestId As String = ""
 
         If iType = fnGetDnd Then
@@ -570,16 +570,16 @@ ErrorHandler:
             sRequestId = "GetMessage"
         End If
 
-        str02 = csPack(2, NextInvokeId(sRequestId & ":" & sDevice))
-        str02 &= csPack(2, iType)
+        sHeader = csPack(2, NextInvokeId(sRequestId & ":" & sDevice))
+        sHeader &= csPack(2, iType)
 
-        sDevice1 = csPack(&H80, sDevice)
+        sMessage = csPack(&H80, sDevice)
 
-        sDevice1 = csPack(48, csPack(48, sDevice1))
+        sMessage = csPack(48, csPack(48, sMessage))
 
-        sDevice1 = csPack(&HA1, str02 & sDevice1)
+        sMessage = csPack(&HA1, sHeader & sMessage)
 
-        S5Send(sDevice1)
+        S5Send(sMessage)
 
         Exit Sub
 ErrorHandler:
@@ -606,13 +606,13 @@ ErrorHandler:
             Return New UCClient.dbResult("FAILURE", "NODESTINATION")
         End If
 
-        Dim str02 As String = csPack(2, NextInvokeId("Unmonitor:" & sDevice))
-        str02 &= csPack(2, fnMonitorStop)
+        Dim sHeader As String = csPack(2, NextInvokeId("Unmonitor:" & sDevice))
+        sHeader &= csPack(2, fnMonitorStop)
 
-        Dim str01 As String = csPack(48, csPack(&H55, UnitorMe, 2))
+        Dim sMessage As String = csPack(48, csPack(&H55, UnitorMe, 2))
 
-        str01 = csPack(&HA1, str02 & str01)
-        S5Send(str01)
+        sMessage = csPack(&HA1, sHeader & sMessage)
+        S5Send(sMessage)
 
         ' OFFLINE is posted before the switch answers. The MONITORSTOP response removes the
         ' cross-reference.
@@ -627,8 +627,8 @@ ErrorHandler:
 
     Public Function AgentCommand(ByVal Packet As UCClient.dbPacket) As UCClient.dbResult Implements UCClient.Interfaces.IEquipment.AgentCommand
         On Error GoTo ErrorHandler
-        Dim str02 As String
-        Dim sDevice1 As String
+        Dim sHeader As String
+        Dim sMessage As String
         Dim sDevice As String = Packet.Value("Device")
         Dim sGroup As String
 
@@ -638,7 +638,7 @@ ErrorHandler:
 
         Dim sRequestId As String = Packet.Value("RequestId", "")
 
-        Dim str01 As String
+        Dim sTarget As String
         Dim Packet1 As New UCClient.dbPacket
 
 
@@ -655,31 +655,31 @@ ErrorHandler:
 
                 sDevice = Packet.Value("Device")
 
-                str02 = csPack(2, NextInvokeId(sRequestId))
-                str02 &= csPack(2, fnSetAgentState)
+                sHeader = csPack(2, NextInvokeId(sRequestId))
+                sHeader &= csPack(2, fnSetAgentState)
 
-                str01 = csPack(48, csPack(&H80, Packet.Value("Device")))
+                sTarget = csPack(48, csPack(&H80, Packet.Value("Device")))
 
-                sDevice1 = csPack(typASN1_ENUMERATED, 0) & csPack(&H82, sGroup)
+                sMessage = csPack(typASN1_ENUMERATED, 0) & csPack(&H82, sGroup)
 
-                sDevice1 = csPack(&H30, str01 & sDevice1)
-                sDevice1 = csPack(&HA1, str02 & sDevice1)
-                S5Send(sDevice1)
+                sMessage = csPack(&H30, sTarget & sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
 
             Case "AGENTLOGOUT"
                 sDevice = Packet.Value("Device")
 
-                str02 = csPack(2, NextInvokeId(sRequestId))
-                str02 &= csPack(2, fnSetAgentState)
+                sHeader = csPack(2, NextInvokeId(sRequestId))
+                sHeader &= csPack(2, fnSetAgentState)
 
-                str01 = csPack(48, csPack(&H80, Packet.Value("Device")))
+                sTarget = csPack(48, csPack(&H80, Packet.Value("Device")))
 
-                sDevice1 = csPack(typASN1_ENUMERATED, 1)
+                sMessage = csPack(typASN1_ENUMERATED, 1)
 
-                sDevice1 = csPack(&H30, str01 & sDevice1)
-                sDevice1 = csPack(&HA1, str02 & sDevice1)
-                S5Send(sDevice1)
+                sMessage = csPack(&H30, sTarget & sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
             Case Else
                 Return New UCClient.dbResult("FAILURE", "COMMANDNOTSUPPORTED")
