@@ -696,13 +696,13 @@ ErrorHandler:
 
     Public Function ConnectionCommand(ByVal Packet As UCClient.dbPacket) As UCClient.dbResult Implements UCClient.Interfaces.IEquipment.ConnectionCommand
         On Error GoTo ErrorHandler
-        Dim sDevice1 As String
+        Dim sHeader As String
         Dim connectedDevice As String
         Dim consultationCall As Integer
         Dim nConnId As Integer
         Dim consultationDevice As String
-        Dim str01 As String
-        Dim str02 As String
+        Dim sTarget As String
+        Dim sMessage As String
 
         Dim sDestination As String = DigitsOnly(Packet.Value("Destination"))
 
@@ -729,79 +729,79 @@ ErrorHandler:
                 PostConnectionEvent(Packet.Value("Device"), "*", "CLEARED")
 
             Case "ANSWER"
-                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, fnAnswer)
+                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                sHeader &= csPack(&H2, fnAnswer)
 
-                str02 = csPackConnection(&H6B, nConnId, connectedDevice)
+                sMessage = csPackConnection(&H6B, nConnId, connectedDevice)
 
-                str02 = csPack(48, str02)
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(48, sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
 
             Case "CONFERENCECOMPLETE"
-                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, fnConference)
+                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                sHeader &= csPack(&H2, fnConference)
 
-                str01 = csPackConnection(&H6B, nConnId, connectedDevice)
+                sTarget = csPackConnection(&H6B, nConnId, connectedDevice)
 
-                str02 = csPackConnection(&H6B, consultationCall, consultationDevice)
+                sMessage = csPackConnection(&H6B, consultationCall, consultationDevice)
 
-                str02 = csPack(48, str01 & str02)
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(48, sTarget & sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
             Case "DEFLECT"
-                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, fnDeflect, 2)
+                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                sHeader &= csPack(&H2, fnDeflect, 2)
 
-                str01 = csPackConnection(&H6B, nConnId, connectedDevice)
+                sTarget = csPackConnection(&H6B, nConnId, connectedDevice)
 
-                str02 = csPack(48, csPack(&H80, sDestination))
+                sMessage = csPack(48, csPack(&H80, sDestination))
 
-                str02 = csPack(48, str01 & str02)
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(48, sTarget & sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
             Case "HANGUP"
                 ' hang up the designated connection
 
-                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, fnClearConn)
+                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                sHeader &= csPack(&H2, fnClearConn)
 
-                str02 = csPackConnection(&H6B, nConnId, connectedDevice)
+                sMessage = csPackConnection(&H6B, nConnId, connectedDevice)
 
-                str02 = csPack(48, str02)
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(48, sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
             Case "HOLD"
                 ' put the designated call on hold
 
-                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, fnHold)
+                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                sHeader &= csPack(&H2, fnHold)
 
-                str02 = csPackConnection(&H6B, nConnId, connectedDevice)
+                sMessage = csPackConnection(&H6B, nConnId, connectedDevice)
 
-                str02 = csPack(48, str02)
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(48, sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
             Case "MAKECALL", "FEATURE"
                 ' Make a call from the designated extension
                 ' FEATURE is used for pickup
-                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, fnMakecall)
+                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                sHeader &= csPack(&H2, fnMakecall)
 
-                str01 = csPack(48, csPack(&H80, Packet.Value("Device")))
+                sTarget = csPack(48, csPack(&H80, Packet.Value("Device")))
 
-                str02 = csPack(&H80, sDestination)
+                sMessage = csPack(&H80, sDestination)
 
-                str02 = csPack(&H30, str02)
+                sMessage = csPack(&H30, sMessage)
 
-                str02 = csPack(48, str01 & str02)
+                sMessage = csPack(48, sTarget & sMessage)
 
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
             Case "PICKUP"
                 ' Pickup the specified call from the specified device
@@ -810,68 +810,68 @@ ErrorHandler:
             Case "PICKUP2"
                 ' Pickup the specified call from the specified device
 
-                sDevice1 = csPack(&H2, NextInvokeId("PICKUP"))
+                sHeader = csPack(&H2, NextInvokeId("PICKUP"))
                 ' Always tagged "PICKUP", so a failure response matches only the empty PICKUP case
                 ' in ProcessResponse.
-                sDevice1 &= csPack(&H2, fnDeflect, 2)
+                sHeader &= csPack(&H2, fnDeflect, 2)
 
-                str01 = csPackConnection(&H6B, nConnId, connectedDevice)
+                sTarget = csPackConnection(&H6B, nConnId, connectedDevice)
 
                 Dim str03 As String = csPack(&H80, sDestination)
-                str02 = csPack(48, str03)
+                sMessage = csPack(48, str03)
 
 
-                str02 = csPack(48, str01 & str02)
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(48, sTarget & sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
             Case "RECORDSTART", "RECORDSTOP"
-                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, fnEscape)
+                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                sHeader &= csPack(&H2, fnEscape)
 
-                str01 = csPackConnection(&H6B, nConnId, connectedDevice)
+                sTarget = csPackConnection(&H6B, nConnId, connectedDevice)
 
-                str02 = csPack(48, str01 & csPack(&H16, m_VM))
+                sMessage = csPack(48, sTarget & csPack(&H16, m_VM))
 
-                str02 = sDevice1 & csPack(48, csPack(&HA1, csPack(&HA5, str02)))
-                str02 = csPack(&HA1, str02)
-                S5Send(str02)
+                sMessage = sHeader & csPack(48, csPack(&HA1, csPack(&HA5, sMessage)))
+                sMessage = csPack(&HA1, sMessage)
+                S5Send(sMessage)
 
             Case "TRANSFERVM"
 
             Case "TRANSFERCANCEL"
                 ' release the consultation call
 
-                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, fnClearConn)
+                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                sHeader &= csPack(&H2, fnClearConn)
 
-                str02 = csPackConnection(&H6B, consultationCall, connectedDevice)
+                sMessage = csPackConnection(&H6B, consultationCall, connectedDevice)
 
-                str02 = csPack(48, str02)
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(48, sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
                 ' takeback the held call
 
-                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, fnRetrieve)
+                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                sHeader &= csPack(&H2, fnRetrieve)
 
-                str02 = csPackConnection(&H6B, nConnId, connectedDevice)
+                sMessage = csPackConnection(&H6B, nConnId, connectedDevice)
 
-                str02 = csPack(48, str02)
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(48, sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
                 ' Answer the call just picked up to release the call on the switch
 
-                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, fnAnswer)
+                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                sHeader &= csPack(&H2, fnAnswer)
 
-                str02 = csPackConnection(&H6B, nConnId, connectedDevice)
+                sMessage = csPackConnection(&H6B, nConnId, connectedDevice)
 
-                str02 = csPack(48, str02)
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(48, sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
             Case "UNHOLD"
                 ' takeback the held call
@@ -889,14 +889,14 @@ ErrorHandler:
                                         consultationCall = Val(Mid(cbTemp, InStr(cbTemp & "-", "-") + 1))
 
                                         ' Get rid of the dialtone caller on the held call
-                                        sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                                        sDevice1 &= csPack(&H2, fnClearConn)
+                                        sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                                        sHeader &= csPack(&H2, fnClearConn)
 
-                                        str02 = csPackConnection(&H6B, consultationCall, connectedDevice)
+                                        sMessage = csPackConnection(&H6B, consultationCall, connectedDevice)
 
-                                        str02 = csPack(48, str02)
-                                        str02 = csPack(&HA1, sDevice1 & str02)
-                                        S5Send(str02)
+                                        sMessage = csPack(48, sMessage)
+                                        sMessage = csPack(&HA1, sHeader & sMessage)
+                                        S5Send(sMessage)
 
 
 
@@ -909,26 +909,26 @@ ErrorHandler:
                 Next
                 ' takeback the held call
 
-                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, fnRetrieve)
+                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                sHeader &= csPack(&H2, fnRetrieve)
 
-                str02 = csPackConnection(&H6B, nConnId, connectedDevice)
+                sMessage = csPackConnection(&H6B, nConnId, connectedDevice)
 
-                str02 = csPack(48, str02)
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(48, sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
 
             Case "SENDMESSAGE"
 
-                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, fnSetDisplay)
+                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                sHeader &= csPack(&H2, fnSetDisplay)
 
-                str02 = csPack(&H80, Packet.Value("Device")) & csPack(4, Packet.Value("Text"))
+                sMessage = csPack(&H80, Packet.Value("Device")) & csPack(4, Packet.Value("Text"))
 
-                str02 = csPack(48, str02)
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(48, sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
 
             Case "SENDDTMF"
@@ -943,16 +943,16 @@ ErrorHandler:
                             cbTemp = Connections(nTest).Id
                             sName = Left(cbTemp, InStr(cbTemp & "-", "-") - 1)
                             If Mid(cbTemp, InStr(cbTemp & "-", "-") + 1) = nConnId Then
-                                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                                sDevice1 &= csPack(&H2, fnGenerateDigits, 2)
+                                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                                sHeader &= csPack(&H2, fnGenerateDigits, 2)
 
-                                str01 = csPackConnection(&H6B, nConnId, sName)
+                                sTarget = csPackConnection(&H6B, nConnId, sName)
 
-                                str02 = csPack(&H16, Packet.Value("DTMF"))
+                                sMessage = csPack(&H16, Packet.Value("DTMF"))
 
-                                str02 = csPack(48, str01 & str02)
-                                str02 = csPack(&HA1, sDevice1 & str02)
-                                S5Send(str02)
+                                sMessage = csPack(48, sTarget & sMessage)
+                                sMessage = csPack(&HA1, sHeader & sMessage)
+                                S5Send(sMessage)
 
                             End If
                         End If
@@ -968,18 +968,18 @@ ErrorHandler:
                 ' transfer is forced but the consultation call will not have to
                 ' be first answered
 
-                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, fnConsult)
+                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                sHeader &= csPack(&H2, fnConsult)
 
-                str01 = csPackConnection(&HA0, nConnId, connectedDevice)
+                sTarget = csPackConnection(&HA0, nConnId, connectedDevice)
 
-                str02 = csPack(&HA1, csPack(48, csPack(&H80, sDestination))) & csPack(&H8A, 2)
+                sMessage = csPack(&HA1, csPack(48, csPack(&H80, sDestination))) & csPack(&H8A, 2)
 
 
-                str02 = csPack(48, str01 & str02)
+                sMessage = csPack(48, sTarget & sMessage)
 
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
             Case "TRANSFERBLIND"
                 ' Hold the call and make a call from the device on which the call was
@@ -987,18 +987,18 @@ ErrorHandler:
 
                 sRequestId = NextInvokeId("BLIND:" & connectedDevice & "-" & nConnId)
 
-                sDevice1 = csPack(&H2, CInt(sRequestId))
-                sDevice1 &= csPack(&H2, fnConsult)
+                sHeader = csPack(&H2, CInt(sRequestId))
+                sHeader &= csPack(&H2, fnConsult)
 
                 ' make the call
-                str01 = csPackConnection(&HA0, nConnId, connectedDevice)
+                sTarget = csPackConnection(&HA0, nConnId, connectedDevice)
 
-                str02 = csPack(&HA1, csPack(48, csPack(&H80, sDestination))) & csPack(&H8A, 2)
+                sMessage = csPack(&HA1, csPack(48, csPack(&H80, sDestination))) & csPack(&H8A, 2)
 
 
-                str02 = csPack(48, str01 & str02)
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(48, sTarget & sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
 
             Case "TRANSFERCOMPLETE"
@@ -1006,17 +1006,17 @@ ErrorHandler:
 
                 'to complete the transfer, the active call is first cleared and then the held call is answered
 
-                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, fnTransfer)
+                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                sHeader &= csPack(&H2, fnTransfer)
 
 
-                str01 = csPackConnection(&H6B, nConnId, connectedDevice)
+                sTarget = csPackConnection(&H6B, nConnId, connectedDevice)
 
-                str02 = csPackConnection(&H6B, consultationCall, consultationDevice)
+                sMessage = csPackConnection(&H6B, consultationCall, consultationDevice)
 
-                str02 = csPack(48, str01 & str02)
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(48, sTarget & sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
 
         End Select
