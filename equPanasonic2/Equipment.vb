@@ -589,27 +589,27 @@ ErrorHandler:
 
     Public Function Unmonitor(ByVal sDevice As String) As UCClient.dbResult Implements UCClient.Interfaces.IEquipment.Unmonitor
         On Error GoTo ErrorHandler
-        Dim UnitorMe As Integer = -1
+        Dim iMon As Integer = -1
 
         ' Reverse lookup by device name. If a device has more than one cross-reference id, the
         ' first match is used.
         SyncLock Monitors
             For Each Entry In Monitors
                 If Entry.Value = sDevice Then
-                    UnitorMe = Entry.Key
+                    iMon = Entry.Key
                     Exit For
                 End If
             Next
         End SyncLock
 
-        If UnitorMe = -1 Then
+        If iMon = -1 Then
             Return New UCClient.dbResult("FAILURE", "NODESTINATION")
         End If
 
         Dim sHeader As String = csPack(2, NextInvokeId("Unmonitor:" & sDevice))
         sHeader &= csPack(2, fnMonitorStop)
 
-        Dim sMessage As String = csPack(48, csPack(&H55, UnitorMe, 2))
+        Dim sMessage As String = csPack(48, csPack(&H55, iMon, 2))
 
         sMessage = csPack(&HA1, sHeader & sMessage)
         S5Send(sMessage)
@@ -1072,7 +1072,7 @@ ErrorHandler:
 
         Dim iMsgSub() As Byte
 
-        Dim str01() As Byte
+        Dim Rest() As Byte
 
 
         ' Appends the new bytes after the m_BufferLen bytes already held. The array grows to
@@ -1115,18 +1115,18 @@ ErrorHandler:
 
             ' A zero-length frame empties the buffer completely.
             If m_BufferLen <= 0 Or iLen = 0 Then
-                ReDim str01(0)
+                ReDim Rest(0)
                 m_BufferLen = 0
             Else
                 ' Drops the header and body just consumed and shifts the rest to the front of a
                 ' new array.
                 m_BufferLen -= iLen + 2 ' 2 byte input message length
-                ReDim str01(Math.Max(0, m_BufferLen))
-                Array.Copy(m_Buffer, iLen + 2, str01, 0, m_BufferLen)
+                ReDim Rest(Math.Max(0, m_BufferLen))
+                Array.Copy(m_Buffer, iLen + 2, Rest, 0, m_BufferLen)
             End If
 
 
-            m_Buffer = str01
+            m_Buffer = Rest
 
             CstaReceived(iMsgSub)
 
@@ -1138,19 +1138,19 @@ ErrorHandler:
         Resume Next
     End Sub
 
-    Public Sub S5Send(ByVal s7 As String)
+    Public Sub S5Send(ByVal sMessage As String)
         On Error GoTo ErrorHandler
 
-        Dim iLen As Integer = Len(s7)
+        Dim iLen As Integer = Len(sMessage)
 
 
         ' Prefixes the two-byte big-endian length that the receiver expects. For example, a
         ' 300-character body gets the bytes 1 and 44 in front.
-        s7 = Chr(Int(iLen / 256)) & Chr(iLen Mod 256) & s7
+        sMessage = Chr(Int(iLen / 256)) & Chr(iLen Mod 256) & sMessage
 
         ' Keeps whole frames together when several threads send at once.
         SyncLock mrSend
-            m_Session.Send(s7)
+            m_Session.Send(sMessage)
         End SyncLock
         Exit Sub
 ErrorHandler:
@@ -1160,22 +1160,22 @@ ErrorHandler:
 
     Public Sub S5Start()
         On Error GoTo ErrorHandler
-        Dim s02 As String = ""
-        Dim s06 As String
+        Dim sUserInfo As String = ""
+        Dim sRequest As String
 
 
-        Dim s07 As String = csPack(&H6, "+" & vbFormFeed & vbNullChar & Chr(&H81) & "Z", 0)
+        Dim sContext As String = csPack(&H6, "+" & vbFormFeed & vbNullChar & Chr(&H81) & "Z", 0)
 
-        s07 = csPack(&H80, &H780, 0) & csPack(&HA1, s07, 0)
+        sContext = csPack(&H80, &H780, 0) & csPack(&HA1, sContext, 0)
 
-        s02 = csPack(&HBE, csPack(&H28, csPack(&H6, "+" _
+        sUserInfo = csPack(&HBE, csPack(&H28, csPack(&H6, "+" _
                 & vbFormFeed & vbNullChar & Chr(&H82) & Chr(&H1D) & Chr(&H81) & "H", 0) _
                 & csPack(&HA0, csPack(&HA0, csPack(&H3, vbNullChar & vbBack & vbNullChar, 0), 0), 0), 0), 0)
 
-        s06 = csPack(&H60, s07 & s02)
+        sRequest = csPack(&H60, sContext & sUserInfo)
 
 
-        S5Send(s06)
+        S5Send(sRequest)
 
         Exit Sub
 ErrorHandler:
@@ -1197,8 +1197,8 @@ ErrorHandler:
     Public Sub CstaReceived(ByVal Bytes() As Byte)
         On Error GoTo ErrorHandler
         Dim sText As New System.Text.StringBuilder
-        Dim iHifi As Integer
-        Dim s7 As UCClient.dbPacket
+        Dim iCmd As Integer
+        Dim pPacket As UCClient.dbPacket
         Dim iIndex As Integer
 
         ' An empty frame is ignored. Each byte becomes one character, 0 to 255, for ParseCsta.
@@ -1208,13 +1208,13 @@ ErrorHandler:
             sText.Append(Chr(Bytes(iIndex)))
         Next
 
-        iHifi = Bytes(0)
+        iCmd = Bytes(0)
 
-        s7 = ParseCsta(iHifi, sText.ToString)
+        pPacket = ParseCsta(iCmd, sText.ToString)
 
         ' Processes one event at a time, so connection state changes in order.
         SyncLock EventSynch
-            ProcessCsta(s7)
+            ProcessCsta(pPacket)
         End SyncLock
 
         Exit Sub
@@ -1523,13 +1523,13 @@ ErrorHandler:
 
     Public Sub SendStatusMessage()
         On Error GoTo ErrorHandler
-        Dim str01 As String
+        Dim sMessage As String
         ' Status messages are held back while the snapshot queue is busy.
         If SnapshotWait Then Exit Sub
 
-        str01 = csPack(&HA2, csPack(2, NextInvokeId) & csPack(&H30, csPack(2, evtSystemStatus, 2) & csPack(5, "")))
+        sMessage = csPack(&HA2, csPack(2, NextInvokeId) & csPack(&H30, csPack(2, evtSystemStatus, 2) & csPack(5, "")))
 
-        S5Send(str01)
+        S5Send(sMessage)
         Exit Sub
 ErrorHandler:
         DealError(Err.Description & "  @  SendStatusMessage")
