@@ -817,8 +817,7 @@ ErrorHandler:
 
                 sTarget = csPackConnection(&H6B, nConnId, connectedDevice)
 
-                Dim str03 As String = csPack(&H80, sDestination)
-                sMessage = csPack(48, str03)
+                sMessage = csPack(48, csPack(&H80, sDestination))
 
 
                 sMessage = csPack(48, sTarget & sMessage)
@@ -1877,18 +1876,15 @@ ErrorHandler:
 
     Public Function csPackConnection(ByVal iSequence As Integer, ByVal iConnId As Integer, ByVal sDevice As String) As String
         On Error GoTo ErrorHandler
-        Dim str04 As String
         Dim iIndex As Integer, iLine As Integer
         iIndex = Len(sDevice)
         If Left(sDevice, 1) = "L" Then
             iLine = Val(Mid(sDevice, 2))
             sDevice = Chr(1) & "1" & Chr(Int(iLine / 256)) & Chr(iLine Mod 256)
-            str04 = csPack(iSequence, csPack(48, csPack(&H80, iConnId, 2) & csPack(&HA1, csPack(48, csPack(&H81, sDevice)))))
-            Return str04
+            Return csPack(iSequence, csPack(48, csPack(&H80, iConnId, 2) & csPack(&HA1, csPack(48, csPack(&H81, sDevice)))))
         End If
 
-        str04 = csPack(iSequence, csPack(48, csPack(&H80, iConnId, 2) & csPack(&HA1, csPack(48, csPack(&H80, sDevice)))))
-        Return str04
+        Return csPack(iSequence, csPack(48, csPack(&H80, iConnId, 2) & csPack(&HA1, csPack(48, csPack(&H80, sDevice)))))
 
 ErrorHandler:
         DealError(Err.Description & "  @  csPackConnection")
