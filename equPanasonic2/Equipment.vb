@@ -630,9 +630,9 @@ ErrorHandler:
         Dim sHeader As String
         Dim sMessage As String
         Dim sDevice As String = Packet.Value("Device")
-        Dim sGroup As String
+        Dim sAgent As String
 
-        sGroup = Packet.Value("Agent")
+        sAgent = Packet.Value("Agent")
 
         Dim sAcgGroup As String = Packet.Value("AcdGroup")
 
@@ -645,13 +645,13 @@ ErrorHandler:
         Select Case UCase(Packet.Value("Command"))
             Case "AGENTLOGIN"
 
-                If Len(sGroup) = 0 Then
+                If Len(sAgent) = 0 Then
                     Return New UCClient.dbResult("FAILURE", "MISSINGPARAMETER")
                 End If
 
                 ' Removes every "A", so "A1001" is sent as "1001" to match the "A" prefix added on
                 ' agent events.
-                sGroup = Replace(sGroup, "A", "")
+                sAgent = Replace(sAgent, "A", "")
 
                 sDevice = Packet.Value("Device")
 
@@ -660,7 +660,7 @@ ErrorHandler:
 
                 sTarget = csPack(48, csPack(&H80, Packet.Value("Device")))
 
-                sMessage = csPack(typASN1_ENUMERATED, 0) & csPack(&H82, sGroup)
+                sMessage = csPack(typASN1_ENUMERATED, 0) & csPack(&H82, sAgent)
 
                 sMessage = csPack(&H30, sTarget & sMessage)
                 sMessage = csPack(&HA1, sHeader & sMessage)
@@ -1687,10 +1687,10 @@ ErrorHandler:
     Public Sub ProcessResponse(ByVal Packet As UCClient.dbPacket)
         On Error GoTo ErrorHandler
         Dim sDevice As String
-        Dim sRequest As String
+        Dim sForwardTo As String
         Dim sStat As String
         Dim Packet1 As UCClient.dbPacket
-        Dim sCall As String
+        Dim sSuffix As String
         Dim iMon As Integer
         Dim sValue As String
 
@@ -1813,29 +1813,29 @@ ErrorHandler:
 
             Case "GETFORWARD"
                 sStat = "OFF"
-                sRequest = "OFF"
+                sForwardTo = "OFF"
                 ' Reads up to eight entries, ResponseEnum through ResponseEnum8, and stops at the
                 ' first that is missing or zero. Entries with enum 8 and a true State give the
                 ' forward destination.
                 iMon = 1
                 Do
-                    sCall = IIf(iMon = 1, "", iMon)
-                    Select Case Val(Packet.Value("ResponseEnum" & sCall))
+                    sSuffix = IIf(iMon = 1, "", iMon)
+                    Select Case Val(Packet.Value("ResponseEnum" & sSuffix))
                         Case 0
                             Exit Do
                         Case forwardDndExt ' StatusDND
-                            sStat = UCase(Packet.Value("State" & sCall))
+                            sStat = UCase(Packet.Value("State" & sSuffix))
 
                         Case forwardImmExt
-                            If IsTrue(Packet.Value("State" & sCall)) Then
-                                sRequest = Packet.Value("Device" & sCall)
+                            If IsTrue(Packet.Value("State" & sSuffix)) Then
+                                sForwardTo = Packet.Value("Device" & sSuffix)
                             End If
 
                     End Select
                     iMon = iMon + 1
                 Loop While iMon <= 8
                 PostDeviceEvent("Update", sDevice, New UCClient.dbValues("DndState=" & sStat))
-                PostDeviceEvent("Update", sDevice, New UCClient.dbValues("ForwardState=" & sRequest))
+                PostDeviceEvent("Update", sDevice, New UCClient.dbValues("ForwardState=" & sForwardTo))
                 Exit Sub
 
             Case "GETMESSAGE"
