@@ -294,7 +294,7 @@ ErrorPresent:
             ' Bit &H20 set marks a constructed element, whose content is parsed again one level
             ' down with a new stem and name list. Otherwise the element is a primitive value
             ' stored under a name.
-            If iType And CTI_APP Then
+            If iType And &H20 Then
                 sNext = ""
                 ' At the top level the first constructed tag is the ROSE PDU type. It fixes the
                 ' Event and Outcome keys and the names given, in order, to the first primitives
@@ -584,9 +584,8 @@ ErrorPresent:
                 Else
                     ' Only the low four bits of the tag choose the decoding, so context tags are
                     ' read by their number, e.g. &H81 falls in the typState case and &H82 in the
-                    ' integer case. fnAnswer, fnClearConn and fnSetFeature serve here only for
-                    ' their values 2, 5 and &HF.
-                    Select Case iType And fnSetFeature
+                    ' integer case.
+                    Select Case iType And &HF
                         Case typASN1_ENUMERATED
 
                             lLen = 0
@@ -603,7 +602,7 @@ ErrorPresent:
                                 sName = Packet.Value("Event") & "Enum"
                             End If
                             vData = GetCstaText(sName, lLen)
-                        Case typState, fnAnswer, fnClearConn
+                        Case typState, typShortInt, typLongInt
                             lLen = 0
                             sData2 = Left(sData2, 4)
                             Do While Len(sData2) <> 0
@@ -707,16 +706,16 @@ ErrorPresent:
         Do While Len(sData) <> 0
             iType = Asc(Left(sData, 1))
             ' Asc reads only the first character of the rest, which is the length byte. Only the
-            ' one-byte long form is handled here: length byte &H81 (the value of typMonitorId)
-            ' means the next byte is the length, and content starts at the fourth byte.
+            ' one-byte long form is handled here: length byte &H81 means the next byte is the
+            ' length, and content starts at the fourth byte.
             lLen = Asc(Mid(sData, 2))
-            If lLen = typMonitorId Then
+            If lLen = &H81 Then
                 lLen = Asc(Mid(sData, 3))
                 iHead = 4
             Else
                 iHead = 3
             End If
-            If iType And CTI_APP Then
+            If iType And &H20 Then
                 ' Each constructed child becomes its own sub-packet named by its tag in hex, with
                 ' a "P" prefix below &HA0, so nested data keeps its structure.
                 Dim myPacket As New dbPacket(CStr(IIf(iType >= &HA0, Hex(iType), "P" & Hex(iType))))
@@ -774,7 +773,7 @@ ErrorPresent:
         Const errTitle As String = "csPack"
         On Error GoTo ErrorPresent
         csPack = ""
-        lRest = CInt(iValue)
+        lRest = iValue
 
         ' minsize -1 means no minimum. An enumerated value always gets at least one byte, so 0
         ' encodes as 00 rather than as empty content.
@@ -784,7 +783,7 @@ ErrorPresent:
         End If
         ' From &H80 up, a single byte would have its top bit set, so at least two bytes are used:
         ' 200 becomes 00 C8, and 300 becomes 01 2C.
-        If (lRest >= typDevice) And (minsize = -1) Then minsize = 2
+        If (lRest >= &H80) And (minsize = -1) Then minsize = 2
         Do While Len(csPack) < minsize Or lRest > 0
 
             lPart = Int(lRest / 256)
@@ -818,14 +817,14 @@ ErrorPresent:
         Select Case UCase(sType)
             Case "SYSTEMSTATUSENUM"
 
-                Select Case CInt(iValue)
+                Select Case iValue
                     ' -1 maps to an empty text rather than the fallback form.
                     Case -1 : Return ""
                     Case 2 : Return "Normal"
                 End Select
             Case "FORWARDENUM", "EVENTREPORTENUM"
 
-                Select Case CInt(iValue)
+                Select Case iValue
                     Case forwardDndExt : Return "DND"
                     Case forwardDndInt : Return "DNDINT"
                     Case forwardImmExt : Return "FORWARD"
@@ -834,9 +833,9 @@ ErrorPresent:
             Case "RESPONSEENUM"
 
                 ' Response enums come back as the bare number in text form.
-                Return CInt(iValue) & ""
+                Return iValue & ""
             Case "CONNECTIONSTATE"
-                Select Case CInt(iValue)
+                Select Case iValue
                     Case 0 : Return "Idle"
                     Case 1 : Return "Dialtone"
                     Case 2 : Return "Ringing"
@@ -846,7 +845,7 @@ ErrorPresent:
                     Case 6 : Return "Failed"
                 End Select
             Case "AGENTSTATE"
-                Select Case CInt(iValue)
+                Select Case iValue
                     Case 0 : Return "AVAILABLE"
                     Case 1 : Return "LOGGEDOUT"
                     Case 2 : Return "BREAK"
@@ -854,7 +853,7 @@ ErrorPresent:
                     Case 4 : Return "WRAPUP"
                 End Select
             Case "REASON"
-                Select Case CInt(iValue)
+                Select Case iValue
                     Case 1 : Return "Generic"
                     Case 2 : Return "ServiceBusy"
                     Case 3 : Return "ResourceBusy"
@@ -865,13 +864,13 @@ ErrorPresent:
                     Case 8 : Return "ConferenceMemberLimitExceeded"
                 End Select
             Case "ERRORCAUSE"
-                Select Case CInt(iValue)
-                    Case fnQuery : Return "InvalidDeviceId"
+                Select Case iValue
+                    Case 12 : Return "InvalidDeviceId"
                     ' Every error cause gets a text, so this table never reaches the fallback.
-                    Case Else : Return "Error" & CInt(iValue)
+                    Case Else : Return "Error" & iValue
                 End Select
             Case "FUNCTION"
-                Select Case CInt(iValue)
+                Select Case iValue
                     Case fnAltCall : Return "Alternate"
                     Case fnAnswer : Return "Answer"
                     Case fnClearConn : Return "ClearConn"
@@ -903,14 +902,14 @@ ErrorPresent:
                     Case fnSendDTMF : Return "SendDTMF"
                 End Select
             Case "EVENT"
-                Select Case CInt(iValue)
-                    Case fnEventReport : Return "EventReport"
+                Select Case iValue
+                    Case evtEventReport : Return "EventReport"
                     Case evtSystemStatus : Return "SystemStatus"
                     Case evtSystemDir : Return "SystemDirectory"
                     Case fnEscape : Return "Escape"
                 End Select
             Case "CAUSE"
-                Select Case CInt(iValue)
+                Select Case iValue
                     Case 9 : Return "CallForward"
                     Case 250 : Return ""          'typ SetForward
                     Case 255, -1 : Return "NormalClearing"

@@ -168,81 +168,81 @@ ErrorHandler:
                 sDevice = Packet.Value("Device")
                 sOnOff = Packet.Value("State")
 
-                Dim sDevice1 As String = csPack(2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(2, 317)
-                Dim str01 As String = csPack(48, csPack(&H80, Packet.Value("Device")))
+                Dim sHeader As String = csPack(2, NextInvokeId(sRequestId))
+                sHeader &= csPack(2, fnSetForward)
+                Dim sMessage As String = csPack(48, csPack(&H80, Packet.Value("Device")))
 
                 ' Two requests go out, differing only in the value after the first field (10, then
                 ' 11). Each gets its own invoke id.
-                Dim str02 As String = csPack(dirDoorphone, 10) & csPack(1, IIf(IsTrue(sOnOff), 255, 0), 1)
+                Dim sSetting As String = csPack(typASN1_ENUMERATED, forwardDndInt) & csPack(1, IIf(IsTrue(sOnOff), 255, 0), 1)
 
-                str01 = csPack(48, str01 & str02)
+                sMessage = csPack(48, sMessage & sSetting)
 
-                str01 = csPack(&HA1, sDevice1 & str01)
-                S5Send(str01)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
                 sDevice = Packet.Value("Device")
                 sOnOff = Packet.Value("State")
 
-                sDevice1 = csPack(2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(2, 317)
-                str01 = csPack(48, csPack(&H80, Packet.Value("Device")))
+                sHeader = csPack(2, NextInvokeId(sRequestId))
+                sHeader &= csPack(2, fnSetForward)
+                sMessage = csPack(48, csPack(&H80, Packet.Value("Device")))
 
-                str02 = csPack(dirDoorphone, dirVmGroup) & csPack(1, IIf(IsTrue(sOnOff), 255, 0), 1)
+                sSetting = csPack(typASN1_ENUMERATED, forwardDndExt) & csPack(1, IIf(IsTrue(sOnOff), 255, 0), 1)
 
-                str01 = csPack(48, str01 & str02)
+                sMessage = csPack(48, sMessage & sSetting)
 
-                str01 = csPack(&HA1, sDevice1 & str01)
-                S5Send(str01)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
 
             Case "FORWARD"
                 sDevice = Packet.Value("Device")
                 sOnOff = Packet.Value("State")
 
-                Dim sDevice1 As String = csPack(2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(2, 317)
-                Dim str02 As String
+                Dim sHeader As String = csPack(2, NextInvokeId(sRequestId))
+                sHeader &= csPack(2, fnSetForward)
+                Dim sSetting As String
 
-                Dim str01 As String = csPack(48, csPack(&H80, Packet.Value("Device")))
+                Dim sMessage As String = csPack(48, csPack(&H80, Packet.Value("Device")))
 
 
                 ' As with DND, two requests are sent, here with 7 and then 8.
-                str02 = csPack(dirDoorphone, 7)
+                sSetting = csPack(typASN1_ENUMERATED, forwardImmInt)
                 ' An empty State or "OFF" turns forwarding off. Any other State is sent as the
                 ' forward destination.
                 If Len(sOnOff) = 0 Or UCase(sOnOff) = "OFF" Then
-                    str02 &= csPack(1, 0, 1)
+                    sSetting &= csPack(1, 0, 1)
                 Else
-                    str02 &= csPack(1, 255, 1)
-                    str02 &= csPack(48, csPack(&H80, sOnOff))
+                    sSetting &= csPack(1, 255, 1)
+                    sSetting &= csPack(48, csPack(&H80, sOnOff))
                 End If
 
-                str01 = csPack(48, str01 & str02)
+                sMessage = csPack(48, sMessage & sSetting)
 
-                str01 = csPack(&HA1, sDevice1 & str01)
-                S5Send(str01)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
                 sDevice = Packet.Value("Device")
                 sOnOff = Packet.Value("State")
 
-                sDevice1 = csPack(2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(2, 317)
+                sHeader = csPack(2, NextInvokeId(sRequestId))
+                sHeader &= csPack(2, fnSetForward)
 
-                str01 = csPack(48, csPack(&H80, Packet.Value("Device")))
+                sMessage = csPack(48, csPack(&H80, Packet.Value("Device")))
 
-                str02 = csPack(dirDoorphone, 8)
+                sSetting = csPack(typASN1_ENUMERATED, forwardImmExt)
                 If Len(sOnOff) = 0 Or UCase(sOnOff) = "OFF" Then
-                    str02 &= csPack(1, 0, 1)
+                    sSetting &= csPack(1, 0, 1)
                 Else
-                    str02 &= csPack(1, 255, 1)
-                    str02 &= csPack(48, csPack(&H80, sOnOff))
+                    sSetting &= csPack(1, 255, 1)
+                    sSetting &= csPack(48, csPack(&H80, sOnOff))
                 End If
 
-                str01 = csPack(48, str01 & str02)
+                sMessage = csPack(48, sMessage & sSetting)
 
-                str01 = csPack(&HA1, sDevice1 & str01)
-                S5Send(str01)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
             Case "USERSTATE"
                 sDevice = Packet.Value("Device")
                 sOnOff = Packet.Value("UserState")
@@ -260,15 +260,15 @@ ErrorHandler:
                     End Select
                 End If
 
-                Dim sDevice1 As String = csPack(2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(2, 51)
-                Dim str01 As String = csPack(&HA1, csPack(48, csPack(&H80, sDevice)))
+                Dim sHeader As String = csPack(2, NextInvokeId(sRequestId))
+                sHeader &= csPack(2, fnEscape)
+                Dim sTarget As String = csPack(&HA1, csPack(48, csPack(&H80, sDevice)))
                 ' Only the first 16 characters of the text are sent.
                 sText = csPack(&HA2, csPack(&HA3, csPack(&HA0, csPack(4, Left(sText, 16)))))
-                Dim str02 As String = csPack(48, csPack(&HA4, csPack(&HA1, csPack(&HA1, csPack(48, str01 & sText)))))
+                Dim sMessage As String = csPack(48, csPack(&HA4, csPack(&HA1, csPack(&HA1, csPack(48, sTarget & sText)))))
 
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
             Case Else
                 Return New UCClient.dbResult("FAILURE", "COMMANDNOTSUPPORTED")
 
@@ -359,14 +359,14 @@ ErrorHandler:
         End Select
 
 
-        Dim str02 As String = csPack(2, NextInvokeId("Directory"))
-        str02 &= csPack(2, 204)
+        Dim sHeader As String = csPack(2, NextInvokeId("Directory"))
+        sHeader &= csPack(2, fnGetSwitchingFunctionDevices)
 
-        Dim str01 As String = csPack(48, csPack(dirDoorphone, iType))
+        Dim sArgs As String = csPack(48, csPack(typASN1_ENUMERATED, iType))
 
-        Dim str03 As String = csPack(&HA1, str02 & str01)
+        Dim sMessage As String = csPack(&HA1, sHeader & sArgs)
 
-        S5Send(str03)
+        S5Send(sMessage)
 
         Exit Sub
 ErrorHandler:
@@ -376,7 +376,7 @@ ErrorHandler:
 
     Public Sub GetDirectoryCustom(ByVal sType As String)
         On Error GoTo ErrorHandler
-        Dim sDevice As String
+        Dim sMessage As String
 
 
         If Len(sType) = 0 Then
@@ -394,24 +394,24 @@ ErrorHandler:
 
         ' The invoke id is the letter's character code and is not added to Requests. The reply
         ' reaches ProcessDirectoryCustom, not ProcessResponse.
-        Dim str02 As String = csPack(2, Asc(sType))
-        str02 &= csPack(2, 51)
+        Dim sHeader As String = csPack(2, Asc(sType))
+        sHeader &= csPack(2, fnEscape)
 
         Select Case sType
             Case "I"
-                sDevice = csPack(&HA0, csPack(dirDoorphone, dirWhoAmi))
+                sMessage = csPack(&HA0, csPack(typASN1_ENUMERATED, dirWhoAmi))
 
             Case "V"
-                sDevice = csPack(&HA0, csPack(dirDoorphone, dirVersion))
+                sMessage = csPack(&HA0, csPack(typASN1_ENUMERATED, dirVersion))
 
             Case "E"
-                sDevice = csPack(&HA2, csPack(2, 255) & csPack(dirDoorphone, 1))
+                sMessage = csPack(&HA2, csPack(2, 255) & csPack(typASN1_ENUMERATED, 1))
 
             Case "T"
-                sDevice = csPack(&HA2, csPack(2, 255) & csPack(dirDoorphone, 0))
+                sMessage = csPack(&HA2, csPack(2, 255) & csPack(typASN1_ENUMERATED, 0))
 
             Case "G"
-                sDevice = csPack(&HA0, csPack(dirDoorphone, 8))
+                sMessage = csPack(&HA0, csPack(typASN1_ENUMERATED, 8))
 
             ' An unknown letter sends nothing, and the chain stops here, because only a reply
             ' triggers the next fetch.
@@ -419,12 +419,12 @@ ErrorHandler:
                 Exit Sub
         End Select
 
-        sDevice = csPack(&H30, csPack(&HA4, csPack(&HA0, sDevice)))
+        sMessage = csPack(&H30, csPack(&HA4, csPack(&HA0, sMessage)))
 
-        sDevice = csPack(&HA1, str02 & sDevice)
+        sMessage = csPack(&HA1, sHeader & sMessage)
 
 
-        S5Send(sDevice)
+        S5Send(sMessage)
 
         Exit Sub
 ErrorHandler:
@@ -472,7 +472,7 @@ ErrorHandler:
 
 
         sPacket = csPack(2, NextInvokeId("Monitor:" & sDevice), 0)
-        sPacket &= csPack(2, 71, 0)
+        sPacket &= csPack(2, fnMonitorStart, 0)
 
         ' A name starting with "L" is a line number sent as four bytes with tag &H81. For example,
         ' "L0300" gives Chr(1), "1", Chr(1), Chr(44).
@@ -493,8 +493,8 @@ ErrorHandler:
         ' For DE devices, forward and message status are requested right after the monitor request
         ' so their current state is reported.
         If sClassType = "DE" Then
-            GetStatus(309, sDevice)
-            GetStatus(267, sDevice)
+            GetStatus(fnGetFwd, sDevice)
+            GetStatus(fnGetMsg, sDevice)
         End If
 
         Return New UCClient.dbResult("PENDING")
@@ -531,7 +531,7 @@ ErrorHandler:
 
 
         sPacket = csPack(2, NextInvokeId("Snapshot:" & sDevice), 0)
-        sPacket &= csPack(2, 74, 0)
+        sPacket &= csPack(2, fnSnapshot, 0)
 
         If UCase(Left(sDevice, 1)) = "L" Then
             iLine = Val(Mid(sDevice, 2))
@@ -556,30 +556,30 @@ ErrorHandler:
 
     Private Sub GetStatus(ByVal iType As Integer, ByVal sDevice As String)
         On Error GoTo ErrorHandler
-        Dim str02 As String
-        Dim sDevice1 As String
+        Dim sHeader As String
+        Dim sMessage As String
         Dim sRequestId As String = ""
 
-        If iType = 308 Then
+        If iType = fnGetDnd Then
             sRequestId = "GetDND"
-        ElseIf iType = 304 Then
+        ElseIf iType = fnGetAgent Then
             sRequestId = "GetAgent"
-        ElseIf iType = 309 Then
+        ElseIf iType = fnGetFwd Then
             sRequestId = "GetForward"
-        ElseIf iType = 267 Then
+        ElseIf iType = fnGetMsg Then
             sRequestId = "GetMessage"
         End If
 
-        str02 = csPack(2, NextInvokeId(sRequestId & ":" & sDevice))
-        str02 &= csPack(2, iType)
+        sHeader = csPack(2, NextInvokeId(sRequestId & ":" & sDevice))
+        sHeader &= csPack(2, iType)
 
-        sDevice1 = csPack(&H80, sDevice)
+        sMessage = csPack(&H80, sDevice)
 
-        sDevice1 = csPack(48, csPack(48, sDevice1))
+        sMessage = csPack(48, csPack(48, sMessage))
 
-        sDevice1 = csPack(&HA1, str02 & sDevice1)
+        sMessage = csPack(&HA1, sHeader & sMessage)
 
-        S5Send(sDevice1)
+        S5Send(sMessage)
 
         Exit Sub
 ErrorHandler:
@@ -589,30 +589,30 @@ ErrorHandler:
 
     Public Function Unmonitor(ByVal sDevice As String) As UCClient.dbResult Implements UCClient.Interfaces.IEquipment.Unmonitor
         On Error GoTo ErrorHandler
-        Dim UnitorMe As Integer = -1
+        Dim iMon As Integer = -1
 
         ' Reverse lookup by device name. If a device has more than one cross-reference id, the
         ' first match is used.
         SyncLock Monitors
             For Each Entry In Monitors
                 If Entry.Value = sDevice Then
-                    UnitorMe = Entry.Key
+                    iMon = Entry.Key
                     Exit For
                 End If
             Next
         End SyncLock
 
-        If UnitorMe = -1 Then
+        If iMon = -1 Then
             Return New UCClient.dbResult("FAILURE", "NODESTINATION")
         End If
 
-        Dim str02 As String = csPack(2, NextInvokeId("Unmonitor:" & sDevice))
-        str02 &= csPack(2, 73)
+        Dim sHeader As String = csPack(2, NextInvokeId("Unmonitor:" & sDevice))
+        sHeader &= csPack(2, fnMonitorStop)
 
-        Dim str01 As String = csPack(48, csPack(&H55, UnitorMe, 2))
+        Dim sMessage As String = csPack(48, csPack(&H55, iMon, 2))
 
-        str01 = csPack(&HA1, str02 & str01)
-        S5Send(str01)
+        sMessage = csPack(&HA1, sHeader & sMessage)
+        S5Send(sMessage)
 
         ' OFFLINE is posted before the switch answers. The MONITORSTOP response removes the
         ' cross-reference.
@@ -627,59 +627,59 @@ ErrorHandler:
 
     Public Function AgentCommand(ByVal Packet As UCClient.dbPacket) As UCClient.dbResult Implements UCClient.Interfaces.IEquipment.AgentCommand
         On Error GoTo ErrorHandler
-        Dim str02 As String
-        Dim sDevice1 As String
+        Dim sHeader As String
+        Dim sMessage As String
         Dim sDevice As String = Packet.Value("Device")
-        Dim sGroup As String
+        Dim sAgent As String
 
-        sGroup = Packet.Value("Agent")
+        sAgent = Packet.Value("Agent")
 
         Dim sAcgGroup As String = Packet.Value("AcdGroup")
 
         Dim sRequestId As String = Packet.Value("RequestId", "")
 
-        Dim str01 As String
+        Dim sTarget As String
         Dim Packet1 As New UCClient.dbPacket
 
 
         Select Case UCase(Packet.Value("Command"))
             Case "AGENTLOGIN"
 
-                If Len(sGroup) = 0 Then
+                If Len(sAgent) = 0 Then
                     Return New UCClient.dbResult("FAILURE", "MISSINGPARAMETER")
                 End If
 
                 ' Removes every "A", so "A1001" is sent as "1001" to match the "A" prefix added on
                 ' agent events.
-                sGroup = Replace(sGroup, "A", "")
+                sAgent = Replace(sAgent, "A", "")
 
                 sDevice = Packet.Value("Device")
 
-                str02 = csPack(2, NextInvokeId(sRequestId))
-                str02 &= csPack(2, 312)
+                sHeader = csPack(2, NextInvokeId(sRequestId))
+                sHeader &= csPack(2, fnSetAgentState)
 
-                str01 = csPack(48, csPack(&H80, Packet.Value("Device")))
+                sTarget = csPack(48, csPack(&H80, Packet.Value("Device")))
 
-                sDevice1 = csPack(dirDoorphone, 0) & csPack(&H82, sGroup)
+                sMessage = csPack(typASN1_ENUMERATED, 0) & csPack(&H82, sAgent)
 
-                sDevice1 = csPack(&H30, str01 & sDevice1)
-                sDevice1 = csPack(&HA1, str02 & sDevice1)
-                S5Send(sDevice1)
+                sMessage = csPack(&H30, sTarget & sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
 
             Case "AGENTLOGOUT"
                 sDevice = Packet.Value("Device")
 
-                str02 = csPack(2, NextInvokeId(sRequestId))
-                str02 &= csPack(2, 312)
+                sHeader = csPack(2, NextInvokeId(sRequestId))
+                sHeader &= csPack(2, fnSetAgentState)
 
-                str01 = csPack(48, csPack(&H80, Packet.Value("Device")))
+                sTarget = csPack(48, csPack(&H80, Packet.Value("Device")))
 
-                sDevice1 = csPack(dirDoorphone, 1)
+                sMessage = csPack(typASN1_ENUMERATED, 1)
 
-                sDevice1 = csPack(&H30, str01 & sDevice1)
-                sDevice1 = csPack(&HA1, str02 & sDevice1)
-                S5Send(sDevice1)
+                sMessage = csPack(&H30, sTarget & sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
             Case Else
                 Return New UCClient.dbResult("FAILURE", "COMMANDNOTSUPPORTED")
@@ -696,13 +696,13 @@ ErrorHandler:
 
     Public Function ConnectionCommand(ByVal Packet As UCClient.dbPacket) As UCClient.dbResult Implements UCClient.Interfaces.IEquipment.ConnectionCommand
         On Error GoTo ErrorHandler
-        Dim sDevice1 As String
+        Dim sHeader As String
         Dim connectedDevice As String
         Dim consultationCall As Integer
         Dim nConnId As Integer
         Dim consultationDevice As String
-        Dim str01 As String
-        Dim str02 As String
+        Dim sTarget As String
+        Dim sMessage As String
 
         Dim sDestination As String = DigitsOnly(Packet.Value("Destination"))
 
@@ -729,79 +729,79 @@ ErrorHandler:
                 PostConnectionEvent(Packet.Value("Device"), "*", "CLEARED")
 
             Case "ANSWER"
-                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, 2)
+                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                sHeader &= csPack(&H2, fnAnswer)
 
-                str02 = csPackConnection(&H6B, nConnId, connectedDevice)
+                sMessage = csPackConnection(&H6B, nConnId, connectedDevice)
 
-                str02 = csPack(48, str02)
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(48, sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
 
             Case "CONFERENCECOMPLETE"
-                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, 6)
+                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                sHeader &= csPack(&H2, fnConference)
 
-                str01 = csPackConnection(&H6B, nConnId, connectedDevice)
+                sTarget = csPackConnection(&H6B, nConnId, connectedDevice)
 
-                str02 = csPackConnection(&H6B, consultationCall, consultationDevice)
+                sMessage = csPackConnection(&H6B, consultationCall, consultationDevice)
 
-                str02 = csPack(48, str01 & str02)
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(48, sTarget & sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
             Case "DEFLECT"
-                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, &HDA, 2)
+                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                sHeader &= csPack(&H2, fnDeflect, 2)
 
-                str01 = csPackConnection(&H6B, nConnId, connectedDevice)
+                sTarget = csPackConnection(&H6B, nConnId, connectedDevice)
 
-                str02 = csPack(48, csPack(&H80, sDestination))
+                sMessage = csPack(48, csPack(&H80, sDestination))
 
-                str02 = csPack(48, str01 & str02)
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(48, sTarget & sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
             Case "HANGUP"
                 ' hang up the designated connection
 
-                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, 5)
+                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                sHeader &= csPack(&H2, fnClearConn)
 
-                str02 = csPackConnection(&H6B, nConnId, connectedDevice)
+                sMessage = csPackConnection(&H6B, nConnId, connectedDevice)
 
-                str02 = csPack(48, str02)
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(48, sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
             Case "HOLD"
                 ' put the designated call on hold
 
-                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, 9)
+                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                sHeader &= csPack(&H2, fnHold)
 
-                str02 = csPackConnection(&H6B, nConnId, connectedDevice)
+                sMessage = csPackConnection(&H6B, nConnId, connectedDevice)
 
-                str02 = csPack(48, str02)
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(48, sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
             Case "MAKECALL", "FEATURE"
                 ' Make a call from the designated extension
                 ' FEATURE is used for pickup
-                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, dirDoorphone)
+                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                sHeader &= csPack(&H2, fnMakecall)
 
-                str01 = csPack(48, csPack(&H80, Packet.Value("Device")))
+                sTarget = csPack(48, csPack(&H80, Packet.Value("Device")))
 
-                str02 = csPack(&H80, sDestination)
+                sMessage = csPack(&H80, sDestination)
 
-                str02 = csPack(&H30, str02)
+                sMessage = csPack(&H30, sMessage)
 
-                str02 = csPack(48, str01 & str02)
+                sMessage = csPack(48, sTarget & sMessage)
 
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
             Case "PICKUP"
                 ' Pickup the specified call from the specified device
@@ -810,68 +810,67 @@ ErrorHandler:
             Case "PICKUP2"
                 ' Pickup the specified call from the specified device
 
-                sDevice1 = csPack(&H2, NextInvokeId("PICKUP"))
+                sHeader = csPack(&H2, NextInvokeId("PICKUP"))
                 ' Always tagged "PICKUP", so a failure response matches only the empty PICKUP case
                 ' in ProcessResponse.
-                sDevice1 &= csPack(&H2, &HDA, 2)
+                sHeader &= csPack(&H2, fnDeflect, 2)
 
-                str01 = csPackConnection(&H6B, nConnId, connectedDevice)
+                sTarget = csPackConnection(&H6B, nConnId, connectedDevice)
 
-                Dim str03 As String = csPack(&H80, sDestination)
-                str02 = csPack(48, str03)
+                sMessage = csPack(48, csPack(&H80, sDestination))
 
 
-                str02 = csPack(48, str01 & str02)
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(48, sTarget & sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
             Case "RECORDSTART", "RECORDSTOP"
-                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, &H33)
+                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                sHeader &= csPack(&H2, fnEscape)
 
-                str01 = csPackConnection(&H6B, nConnId, connectedDevice)
+                sTarget = csPackConnection(&H6B, nConnId, connectedDevice)
 
-                str02 = csPack(48, str01 & csPack(&H16, m_VM))
+                sMessage = csPack(48, sTarget & csPack(&H16, m_VM))
 
-                str02 = sDevice1 & csPack(48, csPack(&HA1, csPack(&HA5, str02)))
-                str02 = csPack(&HA1, str02)
-                S5Send(str02)
+                sMessage = sHeader & csPack(48, csPack(&HA1, csPack(&HA5, sMessage)))
+                sMessage = csPack(&HA1, sMessage)
+                S5Send(sMessage)
 
             Case "TRANSFERVM"
 
             Case "TRANSFERCANCEL"
                 ' release the consultation call
 
-                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, 5)
+                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                sHeader &= csPack(&H2, fnClearConn)
 
-                str02 = csPackConnection(&H6B, consultationCall, connectedDevice)
+                sMessage = csPackConnection(&H6B, consultationCall, connectedDevice)
 
-                str02 = csPack(48, str02)
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(48, sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
                 ' takeback the held call
 
-                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, dirVersion)
+                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                sHeader &= csPack(&H2, fnRetrieve)
 
-                str02 = csPackConnection(&H6B, nConnId, connectedDevice)
+                sMessage = csPackConnection(&H6B, nConnId, connectedDevice)
 
-                str02 = csPack(48, str02)
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(48, sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
                 ' Answer the call just picked up to release the call on the switch
 
-                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, 2)
+                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                sHeader &= csPack(&H2, fnAnswer)
 
-                str02 = csPackConnection(&H6B, nConnId, connectedDevice)
+                sMessage = csPackConnection(&H6B, nConnId, connectedDevice)
 
-                str02 = csPack(48, str02)
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(48, sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
             Case "UNHOLD"
                 ' takeback the held call
@@ -889,14 +888,14 @@ ErrorHandler:
                                         consultationCall = Val(Mid(cbTemp, InStr(cbTemp & "-", "-") + 1))
 
                                         ' Get rid of the dialtone caller on the held call
-                                        sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                                        sDevice1 &= csPack(&H2, 5)
+                                        sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                                        sHeader &= csPack(&H2, fnClearConn)
 
-                                        str02 = csPackConnection(&H6B, consultationCall, connectedDevice)
+                                        sMessage = csPackConnection(&H6B, consultationCall, connectedDevice)
 
-                                        str02 = csPack(48, str02)
-                                        str02 = csPack(&HA1, sDevice1 & str02)
-                                        S5Send(str02)
+                                        sMessage = csPack(48, sMessage)
+                                        sMessage = csPack(&HA1, sHeader & sMessage)
+                                        S5Send(sMessage)
 
 
 
@@ -909,26 +908,26 @@ ErrorHandler:
                 Next
                 ' takeback the held call
 
-                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, dirVersion)
+                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                sHeader &= csPack(&H2, fnRetrieve)
 
-                str02 = csPackConnection(&H6B, nConnId, connectedDevice)
+                sMessage = csPackConnection(&H6B, nConnId, connectedDevice)
 
-                str02 = csPack(48, str02)
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(48, sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
 
             Case "SENDMESSAGE"
 
-                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, 274)
+                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                sHeader &= csPack(&H2, fnSetDisplay)
 
-                str02 = csPack(&H80, Packet.Value("Device")) & csPack(4, Packet.Value("Text"))
+                sMessage = csPack(&H80, Packet.Value("Device")) & csPack(4, Packet.Value("Text"))
 
-                str02 = csPack(48, str02)
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(48, sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
 
             Case "SENDDTMF"
@@ -943,16 +942,16 @@ ErrorHandler:
                             cbTemp = Connections(nTest).Id
                             sName = Left(cbTemp, InStr(cbTemp & "-", "-") - 1)
                             If Mid(cbTemp, InStr(cbTemp & "-", "-") + 1) = nConnId Then
-                                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                                sDevice1 &= csPack(&H2, 232, 2)
+                                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                                sHeader &= csPack(&H2, fnGenerateDigits, 2)
 
-                                str01 = csPackConnection(&H6B, nConnId, sName)
+                                sTarget = csPackConnection(&H6B, nConnId, sName)
 
-                                str02 = csPack(&H16, Packet.Value("DTMF"))
+                                sMessage = csPack(&H16, Packet.Value("DTMF"))
 
-                                str02 = csPack(48, str01 & str02)
-                                str02 = csPack(&HA1, sDevice1 & str02)
-                                S5Send(str02)
+                                sMessage = csPack(48, sTarget & sMessage)
+                                sMessage = csPack(&HA1, sHeader & sMessage)
+                                S5Send(sMessage)
 
                             End If
                         End If
@@ -968,18 +967,18 @@ ErrorHandler:
                 ' transfer is forced but the consultation call will not have to
                 ' be first answered
 
-                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, 7)
+                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                sHeader &= csPack(&H2, fnConsult)
 
-                str01 = csPackConnection(&HA0, nConnId, connectedDevice)
+                sTarget = csPackConnection(&HA0, nConnId, connectedDevice)
 
-                str02 = csPack(&HA1, csPack(48, csPack(&H80, sDestination))) & csPack(&H8A, 2)
+                sMessage = csPack(&HA1, csPack(48, csPack(&H80, sDestination))) & csPack(&H8A, 2)
 
 
-                str02 = csPack(48, str01 & str02)
+                sMessage = csPack(48, sTarget & sMessage)
 
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
             Case "TRANSFERBLIND"
                 ' Hold the call and make a call from the device on which the call was
@@ -987,18 +986,18 @@ ErrorHandler:
 
                 sRequestId = NextInvokeId("BLIND:" & connectedDevice & "-" & nConnId)
 
-                sDevice1 = csPack(&H2, CInt(sRequestId))
-                sDevice1 &= csPack(&H2, 7)
+                sHeader = csPack(&H2, CInt(sRequestId))
+                sHeader &= csPack(&H2, fnConsult)
 
                 ' make the call
-                str01 = csPackConnection(&HA0, nConnId, connectedDevice)
+                sTarget = csPackConnection(&HA0, nConnId, connectedDevice)
 
-                str02 = csPack(&HA1, csPack(48, csPack(&H80, sDestination))) & csPack(&H8A, 2)
+                sMessage = csPack(&HA1, csPack(48, csPack(&H80, sDestination))) & csPack(&H8A, 2)
 
 
-                str02 = csPack(48, str01 & str02)
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(48, sTarget & sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
 
             Case "TRANSFERCOMPLETE"
@@ -1006,17 +1005,17 @@ ErrorHandler:
 
                 'to complete the transfer, the active call is first cleared and then the held call is answered
 
-                sDevice1 = csPack(&H2, NextInvokeId(sRequestId))
-                sDevice1 &= csPack(&H2, 16)
+                sHeader = csPack(&H2, NextInvokeId(sRequestId))
+                sHeader &= csPack(&H2, fnTransfer)
 
 
-                str01 = csPackConnection(&H6B, nConnId, connectedDevice)
+                sTarget = csPackConnection(&H6B, nConnId, connectedDevice)
 
-                str02 = csPackConnection(&H6B, consultationCall, consultationDevice)
+                sMessage = csPackConnection(&H6B, consultationCall, consultationDevice)
 
-                str02 = csPack(48, str01 & str02)
-                str02 = csPack(&HA1, sDevice1 & str02)
-                S5Send(str02)
+                sMessage = csPack(48, sTarget & sMessage)
+                sMessage = csPack(&HA1, sHeader & sMessage)
+                S5Send(sMessage)
 
 
         End Select
@@ -1072,7 +1071,7 @@ ErrorHandler:
 
         Dim iMsgSub() As Byte
 
-        Dim str01() As Byte
+        Dim Rest() As Byte
 
 
         ' Appends the new bytes after the m_BufferLen bytes already held. The array grows to
@@ -1115,18 +1114,18 @@ ErrorHandler:
 
             ' A zero-length frame empties the buffer completely.
             If m_BufferLen <= 0 Or iLen = 0 Then
-                ReDim str01(0)
+                ReDim Rest(0)
                 m_BufferLen = 0
             Else
                 ' Drops the header and body just consumed and shifts the rest to the front of a
                 ' new array.
                 m_BufferLen -= iLen + 2 ' 2 byte input message length
-                ReDim str01(Math.Max(0, m_BufferLen))
-                Array.Copy(m_Buffer, iLen + 2, str01, 0, m_BufferLen)
+                ReDim Rest(Math.Max(0, m_BufferLen))
+                Array.Copy(m_Buffer, iLen + 2, Rest, 0, m_BufferLen)
             End If
 
 
-            m_Buffer = str01
+            m_Buffer = Rest
 
             CstaReceived(iMsgSub)
 
@@ -1138,19 +1137,19 @@ ErrorHandler:
         Resume Next
     End Sub
 
-    Public Sub S5Send(ByVal s7 As String)
+    Public Sub S5Send(ByVal sMessage As String)
         On Error GoTo ErrorHandler
 
-        Dim iLen As Integer = Len(s7)
+        Dim iLen As Integer = Len(sMessage)
 
 
         ' Prefixes the two-byte big-endian length that the receiver expects. For example, a
         ' 300-character body gets the bytes 1 and 44 in front.
-        s7 = Chr(Int(iLen / 256)) & Chr(iLen Mod 256) & s7
+        sMessage = Chr(Int(iLen / 256)) & Chr(iLen Mod 256) & sMessage
 
         ' Keeps whole frames together when several threads send at once.
         SyncLock mrSend
-            m_Session.Send(s7)
+            m_Session.Send(sMessage)
         End SyncLock
         Exit Sub
 ErrorHandler:
@@ -1160,22 +1159,22 @@ ErrorHandler:
 
     Public Sub S5Start()
         On Error GoTo ErrorHandler
-        Dim s02 As String = ""
-        Dim s06 As String
+        Dim sUserInfo As String = ""
+        Dim sRequest As String
 
 
-        Dim s07 As String = csPack(&H6, "+" & vbFormFeed & vbNullChar & Chr(&H81) & "Z", 0)
+        Dim sContext As String = csPack(&H6, "+" & vbFormFeed & vbNullChar & Chr(&H81) & "Z", 0)
 
-        s07 = csPack(&H80, &H780, 0) & csPack(&HA1, s07, 0)
+        sContext = csPack(&H80, &H780, 0) & csPack(&HA1, sContext, 0)
 
-        s02 = csPack(&HBE, csPack(&H28, csPack(&H6, "+" _
+        sUserInfo = csPack(&HBE, csPack(&H28, csPack(&H6, "+" _
                 & vbFormFeed & vbNullChar & Chr(&H82) & Chr(&H1D) & Chr(&H81) & "H", 0) _
                 & csPack(&HA0, csPack(&HA0, csPack(&H3, vbNullChar & vbBack & vbNullChar, 0), 0), 0), 0), 0)
 
-        s06 = csPack(&H60, s07 & s02)
+        sRequest = csPack(&H60, sContext & sUserInfo)
 
 
-        S5Send(s06)
+        S5Send(sRequest)
 
         Exit Sub
 ErrorHandler:
@@ -1197,8 +1196,8 @@ ErrorHandler:
     Public Sub CstaReceived(ByVal Bytes() As Byte)
         On Error GoTo ErrorHandler
         Dim sText As New System.Text.StringBuilder
-        Dim iHifi As Integer
-        Dim s7 As UCClient.dbPacket
+        Dim iCmd As Integer
+        Dim pPacket As UCClient.dbPacket
         Dim iIndex As Integer
 
         ' An empty frame is ignored. Each byte becomes one character, 0 to 255, for ParseCsta.
@@ -1208,13 +1207,13 @@ ErrorHandler:
             sText.Append(Chr(Bytes(iIndex)))
         Next
 
-        iHifi = Bytes(0)
+        iCmd = Bytes(0)
 
-        s7 = ParseCsta(iHifi, sText.ToString)
+        pPacket = ParseCsta(iCmd, sText.ToString)
 
         ' Processes one event at a time, so connection state changes in order.
         SyncLock EventSynch
-            ProcessCsta(s7)
+            ProcessCsta(pPacket)
         End SyncLock
 
         Exit Sub
@@ -1523,13 +1522,13 @@ ErrorHandler:
 
     Public Sub SendStatusMessage()
         On Error GoTo ErrorHandler
-        Dim str01 As String
+        Dim sMessage As String
         ' Status messages are held back while the snapshot queue is busy.
         If SnapshotWait Then Exit Sub
 
-        str01 = csPack(&HA2, csPack(2, NextInvokeId) & csPack(&H30, csPack(2, &HD3, 2) & csPack(5, "")))
+        sMessage = csPack(&HA2, csPack(2, NextInvokeId) & csPack(&H30, csPack(2, evtSystemStatus, 2) & csPack(5, "")))
 
-        S5Send(str01)
+        S5Send(sMessage)
         Exit Sub
 ErrorHandler:
         DealError(Err.Description & "  @  SendStatusMessage")
@@ -1688,10 +1687,10 @@ ErrorHandler:
     Public Sub ProcessResponse(ByVal Packet As UCClient.dbPacket)
         On Error GoTo ErrorHandler
         Dim sDevice As String
-        Dim sRequest As String
+        Dim sForwardTo As String
         Dim sStat As String
         Dim Packet1 As UCClient.dbPacket
-        Dim sCall As String
+        Dim sSuffix As String
         Dim iMon As Integer
         Dim sValue As String
 
@@ -1814,29 +1813,29 @@ ErrorHandler:
 
             Case "GETFORWARD"
                 sStat = "OFF"
-                sRequest = "OFF"
+                sForwardTo = "OFF"
                 ' Reads up to eight entries, ResponseEnum through ResponseEnum8, and stops at the
                 ' first that is missing or zero. Entries with enum 8 and a true State give the
                 ' forward destination.
                 iMon = 1
                 Do
-                    sCall = IIf(iMon = 1, "", iMon)
-                    Select Case Val(Packet.Value("ResponseEnum" & sCall))
+                    sSuffix = IIf(iMon = 1, "", iMon)
+                    Select Case Val(Packet.Value("ResponseEnum" & sSuffix))
                         Case 0
                             Exit Do
-                        Case 11 ' StatusDND
-                            sStat = UCase(Packet.Value("State" & sCall))
+                        Case forwardDndExt ' StatusDND
+                            sStat = UCase(Packet.Value("State" & sSuffix))
 
-                        Case 8
-                            If IsTrue(Packet.Value("State" & sCall)) Then
-                                sRequest = Packet.Value("Device" & sCall)
+                        Case forwardImmExt
+                            If IsTrue(Packet.Value("State" & sSuffix)) Then
+                                sForwardTo = Packet.Value("Device" & sSuffix)
                             End If
 
                     End Select
                     iMon = iMon + 1
                 Loop While iMon <= 8
                 PostDeviceEvent("Update", sDevice, New UCClient.dbValues("DndState=" & sStat))
-                PostDeviceEvent("Update", sDevice, New UCClient.dbValues("ForwardState=" & sRequest))
+                PostDeviceEvent("Update", sDevice, New UCClient.dbValues("ForwardState=" & sForwardTo))
                 Exit Sub
 
             Case "GETMESSAGE"
@@ -1877,18 +1876,15 @@ ErrorHandler:
 
     Public Function csPackConnection(ByVal iSequence As Integer, ByVal iConnId As Integer, ByVal sDevice As String) As String
         On Error GoTo ErrorHandler
-        Dim str04 As String
         Dim iIndex As Integer, iLine As Integer
         iIndex = Len(sDevice)
         If Left(sDevice, 1) = "L" Then
             iLine = Val(Mid(sDevice, 2))
             sDevice = Chr(1) & "1" & Chr(Int(iLine / 256)) & Chr(iLine Mod 256)
-            str04 = csPack(iSequence, csPack(48, csPack(&H80, iConnId, 2) & csPack(&HA1, csPack(48, csPack(&H81, sDevice)))))
-            Return str04
+            Return csPack(iSequence, csPack(48, csPack(&H80, iConnId, 2) & csPack(&HA1, csPack(48, csPack(&H81, sDevice)))))
         End If
 
-        str04 = csPack(iSequence, csPack(48, csPack(&H80, iConnId, 2) & csPack(&HA1, csPack(48, csPack(&H80, sDevice)))))
-        Return str04
+        Return csPack(iSequence, csPack(48, csPack(&H80, iConnId, 2) & csPack(&HA1, csPack(48, csPack(&H80, sDevice)))))
 
 ErrorHandler:
         DealError(Err.Description & "  @  csPackConnection")
