@@ -194,8 +194,8 @@ HandleError:
 
         Dim xVals As dbPacket
         Dim sCompany As String, sContact As String
-        Dim bCompany As Boolean
-        Dim bContact As Boolean
+        Dim bExists As Boolean
+        Dim bSuccess As Boolean
         Dim nRows As Integer
         nRows = 0
 
@@ -240,33 +240,33 @@ HandleError:
             ' field names.
             RenameContactVars(xVals)
 
-            bContact = False
-            bCompany = False
+            bSuccess = False
+            bExists = False
 
             ' An existing company is looked up by display name, and only its Id is requested.
             dbRes = gSession.dbGet("COMPANY", New dbFilter("DisplayName", xVals.Value("DisplayName", Nothing)), New UCClient.dbFields("Id"))
             If dbRes.Success Then
-                bCompany = Len(dbRes.FirstEntity.Value("Id", Nothing)) > 0
+                bExists = Len(dbRes.FirstEntity.Value("Id", Nothing)) > 0
             End If
 
-            If (bCompany = False) Then
+            If (bExists = False) Then
                 ' Id is blanked so no source Id is passed to dbCreate.
                 xVals.Value("Id", Nothing) = ""
                 ' Only import mode writes. In sample mode dbRes still holds the lookup result, so
-                ' bContact takes the lookup's success.
+                ' bSuccess takes the lookup's success.
                 If m_Import Then dbRes = gSession.dbCreate("COMPANY", xVals.XmlElement(""))
-                bContact = dbRes.Success
+                bSuccess = dbRes.Success
             Else
                 ' An existing company is updated by its Id with the record's values (Set leaves the
-                ' Id itself alone). In sample mode bContact again takes the lookup's success.
+                ' Id itself alone). In sample mode bSuccess again takes the lookup's success.
                 Dim xSet As New dbValues : xSet.Merge(xVals, False)
                 If m_Import Then dbRes = gSession.dbSet("COMPANY", New dbFilter("Id", dbRes.FirstEntity.Value("Id", Nothing)), xSet)
-                bContact = dbRes.Success
+                bSuccess = dbRes.Success
             End If
 
             xVals.Value("Result", Nothing) = ""
-            If bContact Then
-                If bCompany Then
+            If bSuccess Then
+                If bExists Then
                     xVals.Value("Command", Nothing) = "Update"
                 Else
                     xVals.Value("Command", Nothing) = "Add"
