@@ -271,13 +271,13 @@ ErrorPresent:
                 sData2 = Mid(sData, 4, lLen)
                 sData = Mid(sData, lLen + 4)
 
-            ElseIf lLen = &H81& Then    'Monitor Id
+            ElseIf lLen = &H81& Then
                 ' Length byte &H81 means the real length is in the next single byte, and content
                 ' starts at the fourth byte.
                 lLen = Asc(Mid(sData & vbNullChar, 3, 1))
                 sData2 = Mid(sData, 4, lLen)
                 sData = Mid(sData, lLen + 4)
-            ElseIf lLen = &H82& Then    'Call Id
+            ElseIf lLen = &H82& Then
                 ' Length byte &H82 means a two-byte big-endian length follows, e.g. 01 2C gives 1
                 ' * 256 + 44 = 300 bytes of content starting at the fifth byte.
                 lLen = Asc(Mid(sData, 3, 1))
